@@ -9,7 +9,6 @@ Imports System.Drawing.Printing
 Imports MTV3D65
 Imports Microsoft.DirectX.Direct3D
 Imports Microsoft.DirectX
-Imports Interop.MSXML2
 
 Partial Module MainEngine
 

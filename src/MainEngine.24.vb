@@ -196,6 +196,17 @@ Partial Module MainEngine
 		AI_Actor_State_DIE = 16
 	End Enum
 
+	''' <summary>
+	''' The internal AI scripts begin at their first state (Case 1), searching along the path.
+	''' </summary>
+	Public Enum ENUM_AI_Actor_Internal_State
+		AI_Actor_Internal_State_Search_Path = 1
+	End Enum
+
+	Public Enum ENUM_AI_Actor_Internal_Action
+		AI_Actor_Internal_Action_Mover = 1
+	End Enum
+
 	Private Structure AI_Actor_Params
 		Dim Actor_Health As ENUM_Actor_Health
 		Dim Actor_Ammo As ENUM_Actor_Ammo

@@ -154,7 +154,6 @@ Partial Module MainEngine
 
 #Region "Initialize Subs/Functions"
 
-    Public Declare Function GetFocus Lib "user32" () As Integer
 
 
     Public Sub Engine_Init()

@@ -9,7 +9,11 @@ Imports System.Drawing
 
 Partial Module MainEngine
     ' API
-    Public Declare Function GetFocus Lib "user32" Alias "GetFocus" () As Integer
+    ' user32 is not there under Mono: the active form of this process holds the keyboard focus.
+    Public Function GetFocus() As Integer
+        If System.Windows.Forms.Form.ActiveForm Is Nothing Then Return 0
+        Return System.Windows.Forms.Form.ActiveForm.Handle.ToInt32
+    End Function
 
 #Region "Engine/Level loader variables"
     '--------------------------------------------------
@@ -631,7 +635,7 @@ Partial Module MainEngine
     ''' forces the default volume to 1. If all 200 lAllSounds slots are taken, the handle is not
     ''' recorded and Sound_UnloadLevelSounds will not release it.
     ''' </summary>
-    Private Function Sound_Create(ByRef szFile As String, ByRef sMinDist As Single, ByRef sMaxDist As Single, ByRef bLoop As Boolean, ByRef b2DSound As Boolean, Optional ByRef lSoundPriority As Integer = 128, Optional ByVal bLoud As Boolean = False) As soundtype
+    Private Function Sound_Create(ByRef szFile As String, Optional ByRef sMinDist As Single = 0, Optional ByRef sMaxDist As Single = 0, Optional ByRef bLoop As Boolean = False, Optional ByRef b2DSound As Boolean = False, Optional ByRef lSoundPriority As Integer = 128, Optional ByVal bLoud As Boolean = False) As soundtype
         Dim sngFrequency, sngPan As Single
         Dim lPriority As Integer
         Dim sngVolume As Single
