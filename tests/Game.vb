@@ -1,0 +1,157 @@
+Imports System.Collections.Concurrent
+Imports System.Reflection
+Imports System.Threading
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+''' <summary>
+''' Drives the program as a player does: the setup window's controls, the game window's keys and
+''' mouse, and the program's own game loop, all on one window thread. MainEngine's routines and
+''' fields are Private, so they are reached by reflection.
+''' </summary>
+Public Module Game
+    Public ReadOnly tEngine As Type = GetType(ZaltaRel.GameForm).Assembly.GetType("ZaltaRel.MainEngine")
+    Private Const BF As BindingFlags = BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic
+    Private qWork As New BlockingCollection(Of Action)
+    Private thrGame As Thread
+    Private WithEvents tmrBreak As System.Windows.Forms.Timer    ' ends the game loop after iStopAt ticks, a tick a frame
+    Private iTicks, iStopAt As Integer
+
+#Region "Thread"
+    ''' <summary>Runs a test's steps on the window thread, and rethrows what failed there.</summary>
+    Public Sub Run(ByVal actSteps As Action)
+        Dim exFailed As Exception = Nothing
+        Dim evDone As New ManualResetEventSlim
+        If thrGame Is Nothing Then
+            thrGame = New Thread(Sub()
+                                     For Each actWork As Action In qWork.GetConsumingEnumerable()
+                                         actWork()
+                                     Next
+                                 End Sub) With {.IsBackground = True}
+            thrGame.SetApartmentState(ApartmentState.STA)
+            thrGame.Start()
+        End If
+        qWork.Add(Sub()
+                      Try
+                          actSteps()
+                      Catch ex As Exception
+                          exFailed = ex
+                      End Try
+                      evDone.Set()
+                  End Sub)
+        If Not evDone.Wait(300000) Then Throw New TimeoutException("the game thread did not finish")
+        If exFailed IsNot Nothing Then Throw New Exception(exFailed.Message, exFailed)
+    End Sub
+#End Region
+
+#Region "Module state"
+    Public Function Field(ByVal szName As String) As Object
+        Return tEngine.GetField(szName, BF).GetValue(Nothing)
+    End Function
+
+    Public Sub SetField(ByVal szName As String, ByVal oValue As Object)
+        tEngine.GetField(szName, BF).SetValue(Nothing, oValue)
+    End Sub
+
+    ''' <summary>A field of a structure held in a module field, e.g. Member("Player", "iHealth").</summary>
+    Public Function Member(ByVal szField As String, ByVal szMember As String) As Object
+        Dim oBox As Object = Field(szField)
+        Return oBox.GetType().GetField(szMember, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic).GetValue(oBox)
+    End Function
+
+    Public Sub SetMember(ByVal szField As String, ByVal szMember As String, ByVal oValue As Object)
+        Dim oBox As Object = Field(szField)
+        oBox.GetType().GetField(szMember, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic).SetValue(oBox, oValue)
+        SetField(szField, oBox)
+    End Sub
+
+    Public Function CallSub(ByVal szName As String, ByVal ParamArray oArgs() As Object) As Object
+        Return tEngine.GetMethod(szName, BF).Invoke(Nothing, oArgs)
+    End Function
+#End Region
+
+#Region "Start and frames"
+    Public ReadOnly Property Window As ZaltaRel.GameForm
+        Get
+            Return Application.OpenForms.OfType(Of ZaltaRel.GameForm)().FirstOrDefault()
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' Starts a level from a new setup window as the player does: options named with + are
+    ''' checked, with - unchecked; then New game (or Continue), the intro ends at its timer tick,
+    ''' Create_All builds the level and the loop runs a frame.
+    ''' </summary>
+    Public Function Start(ByVal szLevel As String, Optional ByVal szOptions As String = "", Optional ByVal iHardness As Integer = 2, Optional ByVal bContinue As Boolean = False) As ZaltaRel.SetupForm
+        If tmrBreak Is Nothing Then tmrBreak = New System.Windows.Forms.Timer With {.Interval = 1, .Enabled = True}
+        If Field("Engine") IsNot Nothing AndAlso Field("bDoLoop") Then CallSub("Engine_LevelUnLoad")
+        Dim frmSetup As New ZaltaRel.SetupForm
+        frmSetup.cboLevel.SelectedItem = szLevel
+        frmSetup.cboHardness.SelectedIndex = iHardness - 1
+        For Each szOption As String In szOptions.Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim iItem As Integer = frmSetup.lstOptions.Items.IndexOf(szOption.Trim().Substring(1))
+            frmSetup.lstOptions.SetItemChecked(iItem, szOption.Trim().StartsWith("+"))
+        Next
+        frmSetup.Show()
+        iStopAt = iTicks + 1
+        If bContinue Then frmSetup.btnContinue.PerformClick() Else frmSetup.btnNewGame.PerformClick()
+        Pump(Function() Window.VideoTimer.Enabled = False)
+        Return frmSetup
+    End Function
+
+    ''' <summary>Runs the program's own game loop for about iFrames frames.</summary>
+    Public Sub Frames(Optional ByVal iFrames As Integer = 1)
+        iStopAt = iTicks + iFrames
+        SetField("bQuitLoop", False)
+        CallSub("Engine_GameLoop")
+    End Sub
+
+    ''' <summary>Pumps window messages until the condition holds (or 20 seconds pass).</summary>
+    Public Sub Pump(ByVal fnDone As Func(Of Boolean))
+        Dim swWait As Stopwatch = Stopwatch.StartNew()
+        Do Until fnDone() OrElse swWait.ElapsedMilliseconds > 20000
+            Application.DoEvents()
+            Thread.Sleep(1)
+        Loop
+    End Sub
+
+    Private Sub tmrBreak_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles tmrBreak.Tick
+        iTicks += 1
+        If iTicks >= iStopAt Then SetField("bQuitLoop", True)
+    End Sub
+#End Region
+
+#Region "Keys and mouse, given to the game window"
+    Private Sub Raise(ByVal szEvent As String, ByVal eArgs As EventArgs)
+        GetType(Control).GetMethod(szEvent, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Window, New Object() {eArgs})
+    End Sub
+
+    Public Sub KeyDown(ByVal kKey As Keys)
+        Raise("OnKeyDown", New KeyEventArgs(kKey))
+    End Sub
+
+    Public Sub KeyUp(ByVal kKey As Keys)
+        Raise("OnKeyUp", New KeyEventArgs(kKey))
+    End Sub
+
+    ''' <summary>Holds a key down for some frames, then lets it go.</summary>
+    Public Sub Press(ByVal kKey As Keys, Optional ByVal iFrames As Integer = 1)
+        KeyDown(kKey)
+        Frames(iFrames)
+        KeyUp(kKey)
+        Frames(1)
+    End Sub
+
+    Public Sub MouseMove(ByVal iX As Integer, ByVal iY As Integer)
+        Raise("OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, iX, iY, 0))
+    End Sub
+
+    Public Sub Click(ByVal mbButton As MouseButtons, Optional ByVal iFrames As Integer = 1)
+        Raise("OnMouseDown", New MouseEventArgs(mbButton, 1, 0, 0, 0))
+        Frames(iFrames)
+        Raise("OnMouseUp", New MouseEventArgs(mbButton, 1, 0, 0, 0))
+        Frames(1)
+    End Sub
+#End Region
+
+End Module
