@@ -44,7 +44,7 @@ Public Class AddModel
 
     Private Function AddModel_Vector(ByVal txtBox As TextBox) As TV_3DVECTOR
         Dim szPart() As String = txtBox.Text.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
-        Return New TV_3DVECTOR(CSng(szPart(0)), CSng(szPart(1)), CSng(szPart(2)))
+        Return UpgradeSupport.TV3D65TVGlobals_definst.Vector(CSng(szPart(0)), CSng(szPart(1)), CSng(szPart(2)))
     End Function
 
     Private Sub btnOK_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnOK.Click
