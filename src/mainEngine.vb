@@ -9,10 +9,12 @@ Imports System.Drawing
 
 Partial Module MainEngine
     ' API
-    ' user32 is not there under Mono: the active form of this process holds the keyboard focus.
+    ' user32 is not there under Mono: the open form that holds the keyboard focus stands for the focused window.
     Public Function GetFocus() As Integer
-        If System.Windows.Forms.Form.ActiveForm Is Nothing Then Return 0
-        Return System.Windows.Forms.Form.ActiveForm.Handle.ToInt32
+        For Each frmOpen As System.Windows.Forms.Form In System.Windows.Forms.Application.OpenForms
+            If frmOpen.ContainsFocus Then Return frmOpen.Handle.ToInt32
+        Next
+        Return 0
     End Function
 
 #Region "Engine/Level loader variables"

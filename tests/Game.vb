@@ -1,46 +1,34 @@
-Imports System.Collections.Concurrent
 Imports System.Reflection
 Imports System.Threading
 
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 ''' <summary>
 ''' Drives the program as a player does: the setup window's controls, the game window's keys and
-''' mouse, and the program's own game loop, all on one window thread. MainEngine's routines and
+''' mouse, and the program's own game loop. MainEngine's routines and
 ''' fields are Private, so they are reached by reflection.
 ''' </summary>
 Public Module Game
     Public ReadOnly tEngine As Type = GetType(ZaltaRel.GameForm).Assembly.GetType("ZaltaRel.MainEngine")
     Private Const BF As BindingFlags = BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic
-    Private qWork As New BlockingCollection(Of Action)
-    Private thrGame As Thread
     Private WithEvents tmrBreak As System.Windows.Forms.Timer    ' ends the game loop after iStopAt ticks, a tick a frame
     Private iTicks, iStopAt As Integer
 
-#Region "Thread"
-    ''' <summary>Runs a test's steps on the window thread, and rethrows what failed there.</summary>
-    Public Sub Run(ByVal actSteps As Action)
-        Dim exFailed As Exception = Nothing
-        Dim evDone As New ManualResetEventSlim
-        If thrGame Is Nothing Then
-            thrGame = New Thread(Sub()
-                                     For Each actWork As Action In qWork.GetConsumingEnumerable()
-                                         actWork()
-                                     Next
-                                 End Sub) With {.IsBackground = True}
-            thrGame.SetApartmentState(ApartmentState.STA)
-            thrGame.Start()
+#Region "Child process"
+    Public bInChild As Boolean      ' this copy is the child that plays a test's steps
+
+    ''' <summary>
+    ''' Plays a test's steps in a child copy of the test exe, so the program starts from its own
+    ''' folder with fresh state; a failure there fails the test with the child's output.
+    ''' bEnds: the steps end the program (quit, end of game), as End does, with exit code 0.
+    ''' </summary>
+    Public Sub Play(ByVal oTest As Object, ByVal actSteps As Action, Optional ByVal bEnds As Boolean = False, <Runtime.CompilerServices.CallerMemberName> Optional ByVal szTest As String = "")
+        If bInChild Then
+            actSteps()
+            If bEnds Then Console.WriteLine("The program did not end.") : Environment.Exit(4)
+            Exit Sub
         End If
-        qWork.Add(Sub()
-                      Try
-                          actSteps()
-                      Catch ex As Exception
-                          exFailed = ex
-                      End Try
-                      evDone.Set()
-                  End Sub)
-        If Not evDone.Wait(300000) Then Throw New TimeoutException("the game thread did not finish")
-        If exFailed IsNot Nothing Then Throw New Exception(exFailed.Message, exFailed)
+        Dim szOutput As String = ""
+        Dim iExit As Integer = ChildProcess.RunChild(oTest.GetType(), szTest, szOutput)
+        Assert.True(iExit = 0, "exit code " & iExit & ": " & szOutput)
     End Sub
 #End Region
 
