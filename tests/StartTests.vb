@@ -28,4 +28,48 @@ Public Class StartTests
                       End Sub)
     End Sub
 
+    <Fact>
+    Public Sub Continue_ResumesTheSavedLevelHardnessHealthAndWeapons()
+        Game.Play(Me, Sub()
+                          File.WriteAllLines(Path.Combine(Application.StartupPath, "data", "data.dat"), {"00_prison.xml", "1", "55", "0", "-1", "12", "0", "0", "-1", "30"})
+                          Game.Start("01_start.xml", bContinue:=True)
+                          Assert.Equal("00_prison.xml", Game.Member("EngineSettings", "szLevel"))
+                          Assert.Equal(1, CInt(Game.Member("EngineSettings", "GameHardness")))
+                          Dim oPlayer As Object = Game.Field("Player")
+                          Assert.Equal(55, CInt(oPlayer.iHealth))
+                          Assert.Equal(0, CInt(oPlayer.iSelWeapon))
+                          Assert.False(oPlayer.Weapon(1).bHasIt)
+                          Assert.True(oPlayer.Weapon(2).bHasIt)
+                          Assert.Equal(30, CInt(oPlayer.Weapon(2).CurrentAmmo))
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub LevelCutscene_EndsAtATimerTickAndTheLoopResumes()
+        Game.Play(Me, Sub()
+                          Game.Start("04_boss.xml")
+                          Assert.Equal(2, CInt(Game.Field("iCurrVideo")))
+                          Assert.Null(Game.Field("VideoPlayer")(2))
+                          Assert.False(Game.Window.VideoPicture.Visible)
+                          Assert.True(Game.Field("bEnableEngine"))
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ClosingTheSetupWindow_EndsTheMessageLoop()
+        Game.Play(Me, Sub()
+                          Dim tmrClose As New Timer With {.Interval = 200, .Enabled = True}
+                          AddHandler tmrClose.Tick, Sub() Application.OpenForms.OfType(Of ZaltaRel.SetupForm)().FirstOrDefault()?.Close()
+                          Game.CallSub("Main", New Object() {New String() {}})
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ClosingTheGameWindow_EndsTheProgram()
+        Game.Play(Me, Sub()
+                          Game.Start("00_prison.xml")
+                          Game.Window.Close()
+                      End Sub, bEnds:=True)
+    End Sub
+
 End Class
