@@ -464,6 +464,7 @@ Partial Module MainEngine
             Else
                 WaterMesh = Nothing
             End If
+            bLevelHasWater = False
         End If
 #End Region
 

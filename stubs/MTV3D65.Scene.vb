@@ -732,7 +732,7 @@ Namespace MTV3D65
         End Function
         ''' <summary>Arc cosine, the argument clamped to [-1, 1].</summary>
         Public Function ACos(ByVal sng As Single) As Single
-            Return Acos(Max(-1, Min(1, sng)))
+            Return System.Math.Acos(Max(-1, Min(1, sng)))
         End Function
         Public Function GetDistance2D(ByVal x1 As Single, ByVal z1 As Single, ByVal x2 As Single, ByVal z2 As Single) As Single
             Return Sqrt((x2 - x1) ^ 2 + (z2 - z1) ^ 2)

@@ -48,7 +48,7 @@ Public Module Game
     End Function
 
     Public Sub SetMember(ByVal szField As String, ByVal szMember As String, ByVal oValue As Object)
-        Dim oBox As Object = Field(szField)
+        Dim oBox As ValueType = Field(szField)      ' a ValueType, not an Object, so VB sets the box itself and not a copy
         oBox.GetType().GetField(szMember, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic).SetValue(oBox, oValue)
         SetField(szField, oBox)
     End Sub
