@@ -436,7 +436,7 @@ Partial Module MainEngine
                         ' by 1 and BarCounter rises by 1. Ammo is not checked here.
                         If AI_Actor_Func_IsAniFinished(intActorNo, False) = True Then
                             AI_Actor_Func_CreateBullet(intActorNo)  'ShootBullet
-                            .Weapon.CurrentAmmo -= 1    'LessAmmo
+                            .intActorAmmo -= 1    'LessAmmo
                             .Weapon.BarCounter += 1
                             Sound_Play(.Weapon.sShoot, .vAPos)
                         End If

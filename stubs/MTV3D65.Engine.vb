@@ -387,6 +387,13 @@ Namespace MTV3D65
             Public bStatic, bFrozen As Boolean
             Public bMovable As Boolean = True
             Public iMaterial As Integer
+            Public sngDamping As Single
+        End Class
+        ''' <summary>A vehicle: its chassis body and each wheel's torque and steering angle.</summary>
+        Private Class PhyVehicle
+            Public iChassis As Integer
+            Public dTorque As New Dictionary(Of Integer, Single)
+            Public dSteer As New Dictionary(Of Integer, Single)
         End Class
         Private Class PhyHinge
             Public sngAngle, sngSpeed, sngLow, sngHigh As Single
@@ -395,6 +402,7 @@ Namespace MTV3D65
 
         Private dBodies As New Dictionary(Of Integer, PhyBody)
         Private dHinges As New Dictionary(Of Integer, PhyHinge)
+        Private dVehicles As New Dictionary(Of Integer, PhyVehicle)
         Private dMaterials As New Dictionary(Of String, Integer)
         Private iLastHandle As Integer
 
@@ -403,9 +411,10 @@ Namespace MTV3D65
             Return iLastHandle
         End Function
 
-        ''' <summary>The body of a handle; an unknown handle gives a loose body that nothing keeps.</summary>
+        ''' <summary>The body of a handle (a vehicle's is its chassis); an unknown handle gives a loose body that nothing keeps.</summary>
         Private Function Body(ByVal iBody As Integer) As PhyBody
             Dim b As PhyBody = Nothing
+            If dVehicles.ContainsKey(iBody) Then iBody = dVehicles(iBody).iChassis
             If Not dBodies.TryGetValue(iBody, b) Then b = New PhyBody
             Return b
         End Function
@@ -502,14 +511,26 @@ Namespace MTV3D65
             Body(iBody).bFrozen = False
         End Sub
 
-        ''' <summary>Moves each movable, unfrozen body by its velocities times the step; turns each hinge with its motor on.</summary>
+        ''' <summary>
+        ''' Gives each vehicle's chassis a speed along its facing of its wheels' torque over its mass, turning by that
+        ''' speed times the mean steering angle; moves each movable, unfrozen body by its velocities times the step, then
+        ''' damps its velocity; turns each hinge with its motor on.
+        ''' </summary>
         Public Sub Simulate(ByVal sngStep As Single)
+            For Each v As PhyVehicle In dVehicles.Values
+                Dim c As PhyBody = Body(v.iChassis)
+                Dim sngSpeed As Single = If(c.sngMass > 0, Linq.Enumerable.Sum(v.dTorque.Values) / c.sngMass, 0)
+                Dim m As TV_3DMATRIX = TVRotation.Matrix(c.vRot, c.vPos)
+                c.vVel = New TV_3DVECTOR(m.m31 * sngSpeed, m.m32 * sngSpeed, m.m33 * sngSpeed)
+                c.vAngVel = New TV_3DVECTOR(0, sngSpeed * If(v.dSteer.Count > 0, Linq.Enumerable.Average(v.dSteer.Values), 0), 0)
+            Next
             For Each b As PhyBody In dBodies.Values
                 If b.bStatic Or b.bFrozen Or Not b.bMovable Then Continue For
                 If b.vVel.x = 0 And b.vVel.y = 0 And b.vVel.z = 0 And b.vAngVel.x = 0 And b.vAngVel.y = 0 And b.vAngVel.z = 0 Then Continue For
                 b.vPos = New TV_3DVECTOR(b.vPos.x + b.vVel.x * sngStep, b.vPos.y + b.vVel.y * sngStep, b.vPos.z + b.vVel.z * sngStep)
                 b.vRot = New TV_3DVECTOR(b.vRot.x + b.vAngVel.x * sngStep, b.vRot.y + b.vAngVel.y * sngStep, b.vRot.z + b.vAngVel.z * sngStep)
                 Carry(b)
+                If b.sngDamping > 0 Then b.vVel = New TV_3DVECTOR(b.vVel.x * System.Math.Max(0, 1 - b.sngDamping * sngStep), b.vVel.y * System.Math.Max(0, 1 - b.sngDamping * sngStep), b.vVel.z * System.Math.Max(0, 1 - b.sngDamping * sngStep))
             Next
             For Each h As PhyHinge In dHinges.Values
                 If Not h.bMotor Then Continue For
@@ -571,7 +592,8 @@ Namespace MTV3D65
         End Function
 
         Public Function CreateVehicle(ByVal iChassis As Integer) As Integer
-            Return NewHandle()
+            CreateVehicle = NewHandle()
+            dVehicles(CreateVehicle) = New PhyVehicle With {.iChassis = iChassis}
         End Function
         Public Function AddVehicleWheelEx(ByVal iVehicle As Integer, ByVal sngMass As Single, ByVal sngWidth As Single, ByVal sngRadius As Single, ByVal vDir As TV_3DVECTOR, ByVal x As Single, ByVal y As Single, ByVal z As Single, ByVal rx As Single, ByVal ry As Single, ByVal rz As Single, ByVal sngSuspLength As Single, ByVal sngSuspShock As Single, ByVal sngSuspSpring As Single, ByVal mWheel As TVMesh) As Integer
             Return NewHandle()
@@ -581,7 +603,7 @@ Namespace MTV3D65
             sngLon = 0 : sngLat = 0
         End Sub
 
-        ' Tuning, vehicles' wheels and debug drawing: nothing to do without a solver.
+        ' Tuning and debug drawing: nothing to do without a solver.
         Public Sub Initialize()
         End Sub
         Public Sub EnableCPUOptimizations(ByVal bEnable As Boolean)
@@ -602,7 +624,9 @@ Namespace MTV3D65
         End Sub
         Public Sub SetBodyCollidable(ByVal iBody As Integer, ByVal bCollidable As Boolean)
         End Sub
+        ''' <summary>Linear damping: each step takes damping x step of the velocity away.</summary>
         Public Sub SetDamping(ByVal iBody As Integer, ByVal sngLinear As Single, ByVal vAngular As TV_3DVECTOR)
+            Body(iBody).sngDamping = sngLinear
         End Sub
         Public Sub Explosion(ByVal vCenter As TV_3DVECTOR, ByVal sngRadius As Single, ByVal sngForce As Single, ByVal bFlag As Boolean)
         End Sub
@@ -621,8 +645,12 @@ Namespace MTV3D65
         Public Sub SetVehicleWheelParameters(ByVal iVehicle As Integer, ByVal iWheel As Integer, ByVal a As Single, ByVal b As Single, ByVal c As Single, ByVal d As Single)
         End Sub
         Public Sub SetVehicleWheelSteering(ByVal iVehicle As Integer, ByVal iWheel As Integer, ByVal sngSteer As Single)
+            dVehicles(iVehicle).dSteer(iWheel) = sngSteer
         End Sub
+        ''' <summary>A torque other than 0 wakes a frozen vehicle.</summary>
         Public Sub SetVehicleWheelTorque(ByVal iVehicle As Integer, ByVal iWheel As Integer, ByVal sngTorque As Single, ByVal sngMaxOmega As Single)
+            dVehicles(iVehicle).dTorque(iWheel) = sngTorque
+            If sngTorque <> 0 Then Body(iVehicle).bFrozen = False
         End Sub
         Public Sub VehicleReset(ByVal iVehicle As Integer)
         End Sub
