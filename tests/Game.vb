@@ -1,6 +1,9 @@
 Imports System.Reflection
 Imports System.Threading
 
+' The children run one at a time: the game's own timing is real time, which a busy machine stretches.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' Drives the program as a player does: the setup window's controls, the game window's keys and
 ''' mouse, and the program's own game loop. MainEngine's routines and
