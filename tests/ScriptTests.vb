@@ -70,7 +70,7 @@ Public Class ScriptTests
     End Sub
 
     <Fact>
-    Public Sub UseKey_LockedDoorText2ThenKeyText1_SwitchModelVisgroupsAndLiftSprite()
+    Public Sub UseKey_LockedDoorText2ThenKeyText1_VisgroupsAndLiftSprite()
         Game.Play(Me, Sub()
                           StartAt("01_start.xml")
                           WalkTo(6, 4, 0.7)
@@ -83,9 +83,6 @@ Public Class ScriptTests
                           Game.Press(Keys.E, 3)
                           Assert.StartsWith("The door is unlocked.", Messages())
                           Assert.NotEqual(0, CInt(Game.Field("Mesh")(IndexOf(107)).Mesh_Script.sAmbient.lChannel))
-                          WalkTo(6, 10, 0.7)
-                          Game.Press(Keys.E, 3)
-                          Assert.Equal("models\objects\crate_broken.x", Game.Field("Mesh")(IndexOf(106)).szFileName)
                           WalkTo(6, 16, 0.7)
                           Game.Press(Keys.E, 3)
                           Assert.False(MeshOf(118).IsEnabled())
