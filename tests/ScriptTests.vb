@@ -75,7 +75,6 @@ Public Class ScriptTests
                           StartAt("01_start.xml")
                           WalkTo(6, 4, 0.7)
                           Game.Press(Keys.E, 3)
-                          Game.Press(Keys.E, 3)
                           Assert.Equal("The door is locked.", Messages())
                           WalkTo(-12, 30, 1)
                           Assert.True(Game.Field("PlayerItems")(5).bHasIt)
