@@ -389,8 +389,13 @@ Partial Module MainEngine
                         Meshes(intMeshID).SetTexture(.Mesh_Script.lTextures(dc), .Mesh_Script.lTexturesGroup(dc))
                     Next
                 End If
-                ' A one-shot script locks itself out of Script_Update after its first pass.
-                If .Mesh_Script.intRepeat = 1 Then .Mesh_Script.bNoPlay = True
+                ' A refused pickup does not count as a run, so it stays for later. A one-shot
+                ' script locks itself out of Script_Update after its first pass.
+                If bSoundExists Then
+                    .Mesh_Script.intRepeatCounter -= 1
+                ElseIf .Mesh_Script.intRepeat = 1 Then
+                    .Mesh_Script.bNoPlay = True
+                End If
             End If
         End With
     End Sub

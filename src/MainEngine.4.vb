@@ -82,6 +82,7 @@ Partial Module MainEngine
             Player.sngFOV = NodePlayer.selectSingleNode("farplane").Attributes.getNamedItem("fov").Text
             Scene.SetViewFrustum(Player.sngFOV, Player.sngFarPlane)
 
+            Player.bDead = False
             'Prepare Weapons
             NodeWeapon = NodePlayer.selectNodes("weapons/weapon")
 
@@ -118,7 +119,6 @@ Partial Module MainEngine
 
         Next
 
-        Player.bDead = False
         sngPlayerHeight = 1
         bEngineModePlayer = True : bEngineModeInVehicle = False
         ' Armor is set only here; a continued game then overwrites health from the save file but
@@ -141,6 +141,8 @@ Partial Module MainEngine
                 Player.Weapon(i).bHasIt = F.ReadLine
                 Player.Weapon(i).CurrentAmmo = CInt(F.ReadLine)
             Next i
+            ' The save is read once; later levels and deaths go on from the game in play.
+            EngineSettings.bContinueGame = False
 
         End If
 

@@ -1,7 +1,8 @@
 ''' A plain stand-in for the MTV3D65 engine's device side: engine, input, 2D text and boxes, physics, viewport, render
 ''' surfaces and effects. No 3D rendering: each frame is a bitmap of the game window's client area that 2D text and
 ''' filled boxes are drawn into, shown on the window by RenderToScreen. Input is the game window's keyboard and mouse.
-''' Physics has no gravity and no collision: bodies move by their velocity and carry their mesh or actor along.
+''' Physics: bodies move by their velocity, gravity and forces, stop falling on the top of a static body's box or a landscape
+''' under them, and carry their mesh or actor along; there is no other collision response.
 Imports System.Diagnostics
 Imports System.Drawing
 Imports System.Windows.Forms
@@ -377,11 +378,13 @@ Namespace MTV3D65
     ''' <summary>
     ''' Bodies by handle. A body starts at its mesh's or actor's position and rotation; Simulate moves each movable,
     ''' unfrozen body by its velocities times the step and sets its mesh or actor there. A hinge motor turns the hinge
-    ''' angle by its speed times the step, within the limits. No gravity, no collision; the rest is stored or ignored.
+    ''' angle by its speed times the step, within the limits. Gravity and forces pull, a floor stops the fall; no other
+    ''' collision response; the rest is stored or ignored.
     ''' </summary>
     Public Class TVPhysics
         Private Class PhyBody
             Public entAttached As TVEntity
+            Public lndAttached As TVLandscape
             Public vPos, vRot, vVel, vAngVel, vForce As TV_3DVECTOR
             Public sngMass As Single
             Public bStatic, bFrozen As Boolean
@@ -405,6 +408,7 @@ Namespace MTV3D65
         Private dVehicles As New Dictionary(Of Integer, PhyVehicle)
         Private dMaterials As New Dictionary(Of String, Integer)
         Private iLastHandle As Integer
+        Private vGravity As TV_3DVECTOR
 
         Private Function NewHandle() As Integer
             iLastHandle += 1
@@ -438,6 +442,7 @@ Namespace MTV3D65
         Public Function CreateStaticTerrainBody(ByVal lLand As TVLandscape) As Integer
             CreateStaticTerrainBody = AddBody(Nothing, 0, True)
             dBodies(CreateStaticTerrainBody).vPos = lLand.GetPosition()
+            dBodies(CreateStaticTerrainBody).lndAttached = lLand
         End Function
 
         Public Sub DestroyBody(ByVal iBody As Integer)
@@ -501,6 +506,9 @@ Namespace MTV3D65
         Public Function GetBodyMass(ByVal iBody As Integer) As Single
             Return Body(iBody).sngMass
         End Function
+        Public Sub SetGlobalGravity(ByVal vNewGravity As TV_3DVECTOR)
+            vGravity = vNewGravity
+        End Sub
         Public Sub SetBodyMovable(ByVal iBody As Integer, ByVal bMovable As Boolean)
             Body(iBody).bMovable = bMovable
         End Sub
@@ -513,8 +521,9 @@ Namespace MTV3D65
 
         ''' <summary>
         ''' Gives each vehicle's chassis a speed along its facing of its wheels' torque over its mass, turning by that
-        ''' speed times the mean steering angle; moves each movable, unfrozen body by its velocities times the step, then
-        ''' damps its velocity; turns each hinge with its motor on.
+        ''' speed times the mean steering angle; speeds up each movable, unfrozen body by gravity and its force over its
+        ''' mass, moves it by its velocities times the step, down to no lower than its floor, then damps its velocity;
+        ''' turns each hinge with its motor on.
         ''' </summary>
         Public Sub Simulate(ByVal sngStep As Single)
             For Each v As PhyVehicle In dVehicles.Values
@@ -526,8 +535,13 @@ Namespace MTV3D65
             Next
             For Each b As PhyBody In dBodies.Values
                 If b.bStatic Or b.bFrozen Or Not b.bMovable Then Continue For
+                Dim sngPerMass As Single = If(b.sngMass > 0, sngStep / b.sngMass, 0)
+                b.vVel = New TV_3DVECTOR(b.vVel.x + vGravity.x * sngStep + b.vForce.x * sngPerMass, b.vVel.y + vGravity.y * sngStep + b.vForce.y * sngPerMass, b.vVel.z + vGravity.z * sngStep + b.vForce.z * sngPerMass)
+                Dim sngHalf As Single, sngFloor As Single = Floor(b, sngHalf)
+                If b.vPos.y - sngHalf <= sngFloor + 0.001 And b.vVel.y < 0 Then b.vVel.y = 0
                 If b.vVel.x = 0 And b.vVel.y = 0 And b.vVel.z = 0 And b.vAngVel.x = 0 And b.vAngVel.y = 0 And b.vAngVel.z = 0 Then Continue For
                 b.vPos = New TV_3DVECTOR(b.vPos.x + b.vVel.x * sngStep, b.vPos.y + b.vVel.y * sngStep, b.vPos.z + b.vVel.z * sngStep)
+                If b.vPos.y - sngHalf < sngFloor Then b.vPos.y = sngFloor + sngHalf : b.vVel.y = 0
                 b.vRot = New TV_3DVECTOR(b.vRot.x + b.vAngVel.x * sngStep, b.vRot.y + b.vAngVel.y * sngStep, b.vRot.z + b.vAngVel.z * sngStep)
                 Carry(b)
                 If b.sngDamping > 0 Then b.vVel = New TV_3DVECTOR(b.vVel.x * System.Math.Max(0, 1 - b.sngDamping * sngStep), b.vVel.y * System.Math.Max(0, 1 - b.sngDamping * sngStep), b.vVel.z * System.Math.Max(0, 1 - b.sngDamping * sngStep))
@@ -538,6 +552,27 @@ Namespace MTV3D65
                 If h.bLimits Then h.sngAngle = System.Math.Max(h.sngLow, System.Math.Min(h.sngHigh, h.sngAngle))
             Next
         End Sub
+        ''' <summary>
+        ''' Under gravity, the floor of a body: the highest top of a static body's box or landscape under the body's centre
+        ''' and not above it (else no floor); sngHalf is half the height of the body's own box.
+        ''' </summary>
+        Private Function Floor(ByVal b As PhyBody, ByRef sngHalf As Single) As Single
+            Dim vMin, vMax As TV_3DVECTOR
+            Floor = Single.MinValue
+            If b.entAttached IsNot Nothing Then b.entAttached.GetBox(vMin, vMax) : sngHalf = (vMax.y - vMin.y) / 2
+            If vGravity.y >= 0 Then Exit Function
+            For Each s As PhyBody In dBodies.Values
+                If Not s.bStatic Then Continue For
+                If s.entAttached IsNot Nothing Then
+                    s.entAttached.GetBox(vMin, vMax)
+                ElseIf s.lndAttached IsNot Nothing Then
+                    s.lndAttached.GetBox(vMin, vMax)
+                Else
+                    Continue For
+                End If
+                If b.vPos.x >= vMin.x And b.vPos.x <= vMax.x And b.vPos.z >= vMin.z And b.vPos.z <= vMax.z And vMax.y <= b.vPos.y Then Floor = System.Math.Max(Floor, vMax.y)
+            Next
+        End Function
         Public Sub SimulateFixedStep(ByVal sngStep As Single, ByVal sngMaxStep As Single)
             Simulate(sngStep)
         End Sub
@@ -585,10 +620,9 @@ Namespace MTV3D65
             Return Body(iBody).iMaterial
         End Function
 
-        ''' <summary>Nothing is ever in the way.</summary>
+        ''' <summary>The nearest mesh, actor or landscape on the segment, as the scene's test finds it.</summary>
         Public Function AdvancedCollision(ByVal vFrom As TV_3DVECTOR, ByVal vTo As TV_3DVECTOR, ByRef tResult As TV_COLLISIONRESULT) As Boolean
-            tResult = New TV_COLLISIONRESULT
-            Return False
+            Return TVHits.Nearest(vFrom, vTo, 0, tResult)
         End Function
 
         Public Function CreateVehicle(ByVal iChassis As Integer) As Integer
@@ -611,8 +645,6 @@ Namespace MTV3D65
         Public Sub SetSolverModel(ByVal eModel As CONST_TV_PHYSICS_SOLVER)
         End Sub
         Public Sub SetFrictionModel(ByVal eModel As CONST_TV_PHYSICS_FRICTION)
-        End Sub
-        Public Sub SetGlobalGravity(ByVal vGravity As TV_3DVECTOR)
         End Sub
         Public Sub CreateUpJoint(ByVal iBody As Integer, ByVal vUp As TV_3DVECTOR)
         End Sub

@@ -1,7 +1,9 @@
 ''' A plain stand-in for the MTV3D65 engine's scene side: globals, maths, scene, meshes, actors, camera, landscape,
 ''' node paths, materials, textures, lights and atmosphere. It keeps the state the program reads back and draws nothing.
 ''' Angles are radians: rotation (x pitch, y yaw, z roll); yaw θ faces (sin θ, 0, cos θ); row 3 of a rotation matrix is forward.
-''' Collision tests and picking never hit.
+''' Hits: each mesh stands for a box (CreateBox's size, CreateSphere's diameter, AddFloor's floor, else a unit box) scaled and
+''' centred on its position, each actor for a person-sized box on its position, each landscape for a flat rectangle at its
+''' height; segment tests and picks report the nearest enabled one whose collision is on.
 Imports System.Math
 
 Namespace MTV3D65
@@ -34,6 +36,61 @@ Namespace MTV3D65
     End Module
 #End Region
 
+#Region "Hit tests"
+    ''' <summary>Segment tests shared by the scene, meshes, picks and the physics stand-in.</summary>
+    Friend Module TVHits
+        Friend lLandscapes As New List(Of TVLandscape)        ' the generated landscapes
+        Friend sngFOV As Single = 60, sngFar As Single = 1000  ' the view frustum last set (degrees, units)
+
+        ''' <summary>True when the segment meets the box; sngAt is where it enters, as a share of the way (0 when it starts inside).</summary>
+        Friend Function SegmentBox(ByVal vFrom As TV_3DVECTOR, ByVal vTo As TV_3DVECTOR, ByVal vMin As TV_3DVECTOR, ByVal vMax As TV_3DVECTOR, ByRef sngAt As Single) As Boolean
+            Dim aFrom() As Single = {vFrom.x, vFrom.y, vFrom.z}, aTo() As Single = {vTo.x, vTo.y, vTo.z}
+            Dim aMin() As Single = {vMin.x, vMin.y, vMin.z}, aMax() As Single = {vMax.x, vMax.y, vMax.z}
+            Dim sngIn As Single = 0, sngOut As Single = 1
+            For i As Integer = 0 To 2
+                Dim sngLow As Single = Min(aMin(i), aMax(i)), sngHigh As Single = Max(aMin(i), aMax(i))
+                If aTo(i) = aFrom(i) Then
+                    If aFrom(i) < sngLow Or aFrom(i) > sngHigh Then Return False
+                Else
+                    Dim t1 As Single = (sngLow - aFrom(i)) / (aTo(i) - aFrom(i)), t2 As Single = (sngHigh - aFrom(i)) / (aTo(i) - aFrom(i))
+                    sngIn = Max(sngIn, Min(t1, t2)) : sngOut = Min(sngOut, Max(t1, t2))
+                    If sngIn > sngOut Then Return False
+                End If
+            Next
+            sngAt = sngIn
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' The nearest hit on the segment among the object types asked for (a CONST_TV_OBJECT_TYPE mask, 0 for all): its
+        ''' type, entity id (0 for a landscape), impact point and distance. fnTake, when given, leaves out the entities it refuses.
+        ''' </summary>
+        Friend Function Nearest(ByVal vFrom As TV_3DVECTOR, ByVal vTo As TV_3DVECTOR, ByVal iTypes As Integer, ByRef tResult As TV_COLLISIONRESULT, Optional ByVal fnTake As Func(Of TVEntity, Boolean) = Nothing) As Boolean
+            Dim sngBest As Single = 2, sngAt As Single
+            tResult = New TV_COLLISIONRESULT
+            If iTypes = 0 Then iTypes = CONST_TV_OBJECT_TYPE.TV_OBJECT_MESH Or CONST_TV_OBJECT_TYPE.TV_OBJECT_LANDSCAPE Or CONST_TV_OBJECT_TYPE.TV_OBJECT_ACTOR
+            For Each e As TVEntity In TVEntity.dEntities.Values
+                Dim eType As CONST_TV_OBJECT_TYPE = If(TypeOf e Is TVActor, CONST_TV_OBJECT_TYPE.TV_OBJECT_ACTOR, CONST_TV_OBJECT_TYPE.TV_OBJECT_MESH)
+                If (iTypes And eType) <> 0 AndAlso (fnTake Is Nothing OrElse fnTake(e)) AndAlso e.HitBy(vFrom, vTo, sngAt) AndAlso sngAt < sngBest Then
+                    sngBest = sngAt : tResult.eCollidedObjectType = eType : tResult.iEntityID = e.GetIndex()
+                End If
+            Next
+            If (iTypes And CONST_TV_OBJECT_TYPE.TV_OBJECT_LANDSCAPE) <> 0 Then
+                For Each lLand As TVLandscape In lLandscapes
+                    If lLand.HitBy(vFrom, vTo, sngAt) AndAlso sngAt < sngBest Then
+                        sngBest = sngAt : tResult.eCollidedObjectType = CONST_TV_OBJECT_TYPE.TV_OBJECT_LANDSCAPE : tResult.iEntityID = 0
+                    End If
+                Next
+            End If
+            If sngBest > 1 Then Return False
+            tResult.bHasCollided = True
+            tResult.vCollisionImpact = New TV_3DVECTOR(vFrom.x + (vTo.x - vFrom.x) * sngBest, vFrom.y + (vTo.y - vFrom.y) * sngBest, vFrom.z + (vTo.z - vFrom.z) * sngBest)
+            tResult.fDistance = sngBest * Sqrt((vTo.x - vFrom.x) ^ 2 + (vTo.y - vFrom.y) ^ 2 + (vTo.z - vFrom.z) ^ 2)
+            Return True
+        End Function
+    End Module
+#End Region
+
 #Region "TVEntity"
     ''' <summary>
     ''' What meshes and actors share: transform, tag, enabled state and one id, which is both GetIndex and the entity id
@@ -48,6 +105,8 @@ Namespace MTV3D65
         Protected vScale As New TV_3DVECTOR(1, 1, 1)
         Protected szTag As String = ""
         Protected bEnabled As Boolean = True
+        Protected bCollision As Boolean = True
+        Protected vBoxMin As New TV_3DVECTOR(-0.5, -0.5, -0.5), vBoxMax As New TV_3DVECTOR(0.5, 0.5, 0.5)   ' the shape's box, unscaled
 
         Protected Sub New()
             Register()
@@ -105,6 +164,22 @@ Namespace MTV3D65
         Public Sub Destroy()
             dEntities.Remove(iID)
         End Sub
+        Public Sub SetCollisionEnable(ByVal bEnable As Boolean)
+            bCollision = bEnable
+        End Sub
+
+        ''' <summary>The box that stands for the entity in hit tests: its shape's box, scaled, around its position.</summary>
+        Friend Overridable Sub GetBox(ByRef vMin As TV_3DVECTOR, ByRef vMax As TV_3DVECTOR)
+            vMin = New TV_3DVECTOR(vPos.x + vBoxMin.x * vScale.x, vPos.y + vBoxMin.y * vScale.y, vPos.z + vBoxMin.z * vScale.z)
+            vMax = New TV_3DVECTOR(vPos.x + vBoxMax.x * vScale.x, vPos.y + vBoxMax.y * vScale.y, vPos.z + vBoxMax.z * vScale.z)
+        End Sub
+        ''' <summary>Whether the segment meets the box of this entity, enabled and with its collision on; sngAt as TVHits.SegmentBox.</summary>
+        Friend Function HitBy(ByVal vFrom As TV_3DVECTOR, ByVal vTo As TV_3DVECTOR, ByRef sngAt As Single) As Boolean
+            Dim vMin, vMax As TV_3DVECTOR
+            If Not (bEnabled And bCollision) Then Return False
+            GetBox(vMin, vMax)
+            Return TVHits.SegmentBox(vFrom, vTo, vMin, vMax, sngAt)
+        End Function
 
         ''' <summary>A copy with its own id and registration.</summary>
         Protected Function Copy() As TVEntity
@@ -123,8 +198,6 @@ Namespace MTV3D65
         Public Sub SetAlphaTest(ByVal bEnable As Boolean, Optional ByVal iRef As Integer = 0, Optional ByVal bFlag As Boolean = False)
         End Sub
         Public Sub SetBlendingMode(ByVal eMode As CONST_TV_BLENDINGMODE)
-        End Sub
-        Public Sub SetCollisionEnable(ByVal bEnable As Boolean)
         End Sub
         Public Sub SetCullMode(ByVal eMode As CONST_TV_CULLING)
         End Sub
@@ -164,21 +237,25 @@ Namespace MTV3D65
             SetPosition(vPos.x + m.m31 * sngForward, vPos.y + m.m32 * sngForward, vPos.z + m.m33 * sngForward)
         End Sub
         Public Function Collision(ByVal vFrom As TV_3DVECTOR, ByVal vTo As TV_3DVECTOR, Optional ByVal eTest As CONST_TV_TESTTYPE = 0) As Boolean
-            Return False
+            Return HitBy(vFrom, vTo, 0)
         End Function
         Public Function AdvancedCollision(ByVal vFrom As TV_3DVECTOR, ByVal vTo As TV_3DVECTOR, ByRef tResult As TV_COLLISIONRESULT) As Boolean
-            tResult = New TV_COLLISIONRESULT
-            Return False
+            Return TVHits.Nearest(vFrom, vTo, CONST_TV_OBJECT_TYPE.TV_OBJECT_MESH, tResult, Function(e) e Is Me)
         End Function
+
+        ' The shape's box stands for its geometry in hit tests.
+        Public Sub CreateBox(ByVal x As Single, ByVal y As Single, ByVal z As Single)
+            vBoxMin = New TV_3DVECTOR(-x / 2, -y / 2, -z / 2) : vBoxMax = New TV_3DVECTOR(x / 2, y / 2, z / 2)
+        End Sub
+        Public Sub CreateSphere(ByVal sngRadius As Single, ByVal iSlices As Integer, Optional ByVal iStacks As Integer = 0)
+            CreateBox(2 * sngRadius, 2 * sngRadius, 2 * sngRadius)
+        End Sub
+        Public Sub AddFloor(ByVal iTexture As Integer, ByVal x1 As Single, ByVal z1 As Single, ByVal x2 As Single, ByVal z2 As Single, ByVal y As Single, ByVal sngTileU As Single, ByVal sngTileV As Single, ByVal bFlag As Boolean)
+            vBoxMin = New TV_3DVECTOR(x1, y, z1) : vBoxMax = New TV_3DVECTOR(x2, y, z2)
+        End Sub
 
         ' Geometry and drawing state: nothing is drawn.
         Public Sub LoadTVM(ByVal szFile As String, Optional ByVal bFlag As Boolean = False)
-        End Sub
-        Public Sub CreateBox(ByVal x As Single, ByVal y As Single, ByVal z As Single)
-        End Sub
-        Public Sub CreateSphere(ByVal sngRadius As Single, ByVal iSlices As Integer, Optional ByVal iStacks As Integer = 0)
-        End Sub
-        Public Sub AddFloor(ByVal iTexture As Integer, ByVal x1 As Single, ByVal z1 As Single, ByVal x2 As Single, ByVal z2 As Single, ByVal y As Single, ByVal sngTileU As Single, ByVal sngTileV As Single, ByVal bFlag As Boolean)
         End Sub
         Public Sub CompactMesh()
         End Sub
@@ -251,6 +328,11 @@ Namespace MTV3D65
         Public Sub GetBoundingSphere(ByRef vCenter As TV_3DVECTOR, ByRef sngRadius As Single)
             vCenter = vPos
             sngRadius = 0
+        End Sub
+        ''' <summary>A person-sized box, 1 x 2 x 1, on the actor's position, whatever its scale.</summary>
+        Friend Overrides Sub GetBox(ByRef vMin As TV_3DVECTOR, ByRef vMax As TV_3DVECTOR)
+            vMin = New TV_3DVECTOR(vPos.x - 0.5!, vPos.y - 1, vPos.z - 0.5!)
+            vMax = New TV_3DVECTOR(vPos.x + 0.5!, vPos.y + 1, vPos.z + 0.5!)
         End Sub
 
         ' Animations
@@ -330,7 +412,7 @@ Namespace MTV3D65
 
 #Region "TVCamera"
     Public Class TVCamera
-        Private vPos, vRot As TV_3DVECTOR
+        Friend vPos, vRot As TV_3DVECTOR
 
         Public Sub SetPosition(ByVal x As Single, ByVal y As Single, ByVal z As Single)
             vPos = New TV_3DVECTOR(x, y, z)
@@ -361,6 +443,7 @@ Namespace MTV3D65
             vRot = TVRotation.Facing(vPos, vTarget)
         End Sub
         Public Sub SetViewFrustum(ByVal sngFOV As Single, ByVal sngFar As Single, ByVal sngNear As Single)
+            TVHits.sngFOV = sngFOV : TVHits.sngFar = sngFar
         End Sub
     End Class
 #End Region
@@ -372,19 +455,21 @@ Namespace MTV3D65
 #End Region
 
 #Region "TVCollisionResult"
-    ''' <summary>A pick result; picking never hits here.</summary>
+    ''' <summary>A pick result (nothing hit: type 0, no mesh, impact at the origin).</summary>
     Public Class TVCollisionResult
+        Friend tResult As TV_COLLISIONRESULT
+
         Public Function GetCollisionObjectType() As CONST_TV_OBJECT_TYPE
-            Return 0
+            Return tResult.eCollidedObjectType
         End Function
         Public Function GetCollisionMesh() As TVMesh
-            Return Nothing
+            Return TryCast(TVEntity.Find(tResult.iEntityID), TVMesh)
         End Function
         Public Function GetCollisionImpact() As TV_3DVECTOR
-            Return New TV_3DVECTOR
+            Return tResult.vCollisionImpact
         End Function
         Public Function GetCollisionGroup() As Integer
-            Return 0
+            Return tResult.iGroupIndex
         End Function
     End Class
 #End Region
@@ -421,13 +506,21 @@ Namespace MTV3D65
         Public Function CreateRenderSurfaceEx(Optional ByVal iWidth As Integer = 0, Optional ByVal iHeight As Integer = 0, Optional ByVal eFormat As CONST_TV_RENDERSURFACEFORMAT = 0, Optional ByVal a As Boolean = False, Optional ByVal b As Boolean = False, Optional ByVal c As Integer = 0) As TVRenderSurface
             Return New TVRenderSurface
         End Function
+        ''' <summary>The nearest hit on the ray from the camera through the cursor (x, y in the game window), out to the far plane.</summary>
         Public Function MousePick(ByVal x As Single, ByVal y As Single, Optional ByVal iObjectTypes As Integer = 0, Optional ByVal eTest As CONST_TV_TESTTYPE = 0) As TVCollisionResult
-            Return New TVCollisionResult
+            Dim szWindow As Drawing.Size = If(TVEngine.ctlWindow Is Nothing, New Drawing.Size(640, 480), TVEngine.ctlWindow.ClientSize)
+            Dim sngTan As Single = Tan(TVHits.sngFOV * PI / 360)           ' the field of view is vertical
+            Dim sngRight As Single = (2 * x / szWindow.Width - 1) * sngTan * szWindow.Width / szWindow.Height
+            Dim sngUp As Single = (1 - 2 * y / szWindow.Height) * sngTan
+            Dim m As TV_3DMATRIX = TVRotation.Matrix(cCamera.vRot, cCamera.vPos)
+            Dim vTo As New TV_3DVECTOR(m.m41 + (sngRight * m.m11 + sngUp * m.m21 + m.m31) * TVHits.sngFar, m.m42 + (sngRight * m.m12 + sngUp * m.m22 + m.m32) * TVHits.sngFar, m.m43 + (sngRight * m.m13 + sngUp * m.m23 + m.m33) * TVHits.sngFar)
+            MousePick = New TVCollisionResult
+            TVHits.Nearest(cCamera.vPos, vTo, iObjectTypes, MousePick.tResult)
         End Function
+        ''' <summary>The nearest hit on the segment (see TVHits.Nearest); iNumCollisions is 1 or 0.</summary>
         Public Function AdvancedCollision(ByVal vFrom As TV_3DVECTOR, ByVal vTo As TV_3DVECTOR, ByRef tResult As TV_COLLISIONRESULT, ByVal iObjectTypes As Integer, ByVal iTestType As Integer, Optional ByRef iNumCollisions As Integer = 0) As Boolean
-            tResult = New TV_COLLISIONRESULT
-            iNumCollisions = 0
-            Return False
+            AdvancedCollision = TVHits.Nearest(vFrom, vTo, iObjectTypes, tResult)
+            iNumCollisions = If(AdvancedCollision, 1, 0)
         End Function
         Public Sub DestroyAllMeshes()
             DestroyAll(GetType(TVMesh))
@@ -441,9 +534,11 @@ Namespace MTV3D65
             Next
         End Sub
 
-        ' Scene settings and drawing: nothing is drawn.
         Public Sub DestroyAllLandscapes()
+            TVHits.lLandscapes.Clear()
         End Sub
+
+        ' Scene settings and drawing: nothing is drawn.
         Public Sub DestroyAllMinimeshes()
         End Sub
         Public Sub FinalizeShadows()
@@ -461,6 +556,7 @@ Namespace MTV3D65
         Public Sub SetTextureFilter(ByVal iFilter As Integer)
         End Sub
         Public Sub SetViewFrustum(ByVal sngFOV As Single, ByVal sngFar As Single)
+            TVHits.sngFOV = sngFOV : TVHits.sngFar = sngFar
         End Sub
     End Class
 #End Region
@@ -501,7 +597,18 @@ Namespace MTV3D65
         Public Sub GenerateTerrain(ByVal szHeightmap As String, ByVal iPrec As Integer, ByVal iChunksX As Integer, ByVal iChunksZ As Integer, ByVal x As Single, ByVal y As Single, ByVal z As Single, ByVal bFlag As Boolean)
             iPrecision = iPrec : iWidth = iChunksX : iHeight = iChunksZ
             SetPosition(x, y, z)
+            TVHits.lLandscapes.Add(Me)
         End Sub
+        ''' <summary>The flat rectangle that stands for the terrain: from its position, width x height chunks of 256 units, scaled.</summary>
+        Friend Sub GetBox(ByRef vMin As TV_3DVECTOR, ByRef vMax As TV_3DVECTOR)
+            vMin = vPos
+            vMax = New TV_3DVECTOR(vPos.x + iWidth * 256 * vScale.x, vPos.y, vPos.z + iHeight * 256 * vScale.z)
+        End Sub
+        Friend Function HitBy(ByVal vFrom As TV_3DVECTOR, ByVal vTo As TV_3DVECTOR, ByRef sngAt As Single) As Boolean
+            Dim vMin, vMax As TV_3DVECTOR
+            GetBox(vMin, vMax)
+            Return TVHits.SegmentBox(vFrom, vTo, vMin, vMax, sngAt)
+        End Function
         Public Sub SetPosition(ByVal x As Single, ByVal y As Single, ByVal z As Single)
             vPos = New TV_3DVECTOR(x, y, z)
         End Sub
@@ -544,6 +651,7 @@ Namespace MTV3D65
         Public Sub Render()
         End Sub
         Public Sub DeleteAll()
+            TVHits.lLandscapes.Remove(Me)
         End Sub
     End Class
 #End Region
@@ -583,7 +691,7 @@ Namespace MTV3D65
         Public Sub AddNode(ByVal x As Single, ByVal y As Single, ByVal z As Single, Optional ByVal iWeight As Integer = 0)
             lNodes.Add(New TV_3DVECTOR(x, y, z))
         End Sub
-        ''' <summary>Links the nodes (collision tests never hit here, so bCollisions changes nothing).</summary>
+        ''' <summary>Links the nodes by distance and height alone (bCollisions is not applied).</summary>
         Public Sub CreateNodeGraph(ByVal bCollisions As Boolean)
             lLinks.Clear()
             For i As Integer = 0 To lNodes.Count - 1

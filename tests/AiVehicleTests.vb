@@ -30,19 +30,35 @@ Public Class AiVehicleTests
 #End Region
 
     <Fact>
-    Public Sub Enemy_SearchesAttacksReloadsDiesAndLeavesItsWeapon()
+    Public Sub Enemy_SearchesAttacksAndReloads_ItsShotsHitThePlayer()
         Game.Play(Me, Sub()
-                          Game.Start("01_start.xml")
+                          Game.Start("01_start.xml", "+God mode")
+                          Game.Field("Physics").SetBodyPosition(Game.Field("lPhyPlayer")(1), 4.0F, 1.0F, 20.0F)     ' the barrel is not in the way
                           Assert.True(FramesUntil(Function() ActorValue(0, "Actor_State").ToString() = "AI_Actor_State_ATTACK", 600), "never attacked")
                           Assert.True(ActorValue(0, "bPlayerInFov"))
-                          Assert.True(FramesUntil(Function() ActorValue(0, "Actor_Action").ToString() = "AI_Actor_Action_ATTACK_Reload", 1500), "never reloaded")
+                          Assert.True(FramesUntil(Function() ActorValue(0, "Actor_Action").ToString() = "AI_Actor_Action_ATTACK_Reload", 3000), "never reloaded")
                           Assert.True(ActorValue(0, "intActorAmmo") <= 120 - 32)
-                          ' Collision never reports a hit here: the player's bullet hit goes to the program's own resolver.
+                          Assert.True(Game.Field("sDummyCounter") > 0, "the enemy's shots did not hit")     ' god mode keeps the health at 100
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub LeftClicks_AimedAtTheEnemy_WoundAndKillIt_ItsWeaponIsTaken()
+        Game.Play(Me, Sub()
+                          Game.Start("01_start.xml")
+                          ' Behind the enemy, which stands at (0,1,46) facing away.
+                          Game.Field("Physics").SetBodyPosition(Game.Field("lPhyPlayer")(1), 0.0F, 1.0F, 36.0F)
+                          Game.iMouseX = 0
+                          FramesUntil(Function() Not Game.Member("Player", "bPlayerDrawing"), 300)
+                          Game.AimAt(0, 46)
                           Game.Click(MouseButtons.Left)
-                          Dim oActor As Object = CType(Game.Field("Actors"), Array).GetValue(0)
-                          Do While ActorValue(0, "intActorHealth") > 0
-                              Game.CallSub("Weapon_CheckHit", CShort(1), oActor.GetIndex(), 0, 0, 8, Game.Field("vPos"), Game.Field("vPos"))
-                          Loop
+                          Assert.True(ActorValue(0, "intActorHealth") < 90, "the shot did not wound")
+                          For iShot As Integer = 1 To 10
+                              If ActorValue(0, "intActorHealth") <= 0 Then Exit For
+                              Game.AimAt(ActorValue(0, "vAPos.x"), ActorValue(0, "vAPos.z"))
+                              Game.Click(MouseButtons.Left)
+                              FramesUntil(Function() Not Game.Member("Player", "bPlayerShooting") And Not Game.Member("Player", "bPlayerReloading"), 300)
+                          Next
                           Assert.True(FramesUntil(Function() ActorValue(0, "Actor_Action").ToString() = "AI_Actor_Action_DIE_BeDead", 300), "never died")
                           Dim iMp40 As Integer = Game.CallSub("Weapon_GetWeapon", "mp40")
                           Assert.False(PlayerWeapon(iMp40, "bHasIt"))

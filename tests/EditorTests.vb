@@ -93,6 +93,23 @@ Public Class EditorTests
     End Sub
 
     <Fact>
+    Public Sub RightShiftClick_PicksTheMeshUnderTheCursor()
+        Game.Play(Me, Sub()
+                          Game.Start("01_start.xml", "-Real game mode,+Pick mode")
+                          ' The cursor in the middle of a level view; the player 4 in front of the crate (mesh 106, 2 x 2 x 2, at (6,1,12)).
+                          Game.iMouseX = Game.Window.ClientSize.Width \ 2
+                          Game.LevelView()
+                          Dim sngYaw As Single = Game.Field("vAngle").x
+                          Game.Field("Physics").SetBodyPosition(Game.Field("lPhyPlayer")(1), 6 - 4 * Math.Sin(sngYaw), 1.0F, 12 - 4 * Math.Cos(sngYaw))
+                          Game.Frames(10)
+                          Game.KeyDown(Keys.RShiftKey)
+                          Game.Click(MouseButtons.Left)
+                          Game.KeyUp(Keys.RShiftKey)
+                          Assert.Equal(CInt(Game.CallSub("Helper_GetMeshIndexFromID", 106)), CInt(Game.Member("MeshPick", "iPickedMesh")))
+                      End Sub)
+    End Sub
+
+    <Fact>
     Public Sub PickedMesh_NumpadKeysMoveRotateScaleResetAndHide_LRebuildsLandscapes()
         Game.Play(Me, Sub()
                           Game.Start("01_start.xml", "-Real game mode,+Pick mode")

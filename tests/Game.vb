@@ -137,6 +137,29 @@ Public Module Game
         Raise("OnMouseMove", New MouseEventArgs(MouseButtons.None, 0, iX, iY, 0))
     End Sub
 
+    Public iMouseX As Integer       ' where the tests last put the cursor across
+
+    ''' <summary>Levels the view with the mouse, keeping the cursor at iMouseX: down against the pitch stop (0.9), then up by as much; the cursor ends half way down.</summary>
+    Public Sub LevelView()
+        Dim iY As Integer = Window.ClientSize.Height \ 2
+        MouseMove(iMouseX, iY - 450) : Frames(10)
+        MouseMove(iMouseX, iY + 450) : Frames(10)
+        MouseMove(iMouseX, iY) : Frames(10)
+    End Sub
+
+    ''' <summary>Levels the view, then turns it with the mouse until it faces (x, z).</summary>
+    Public Sub AimAt(ByVal sngX As Single, ByVal sngZ As Single)
+        LevelView()
+        For iTry As Integer = 1 To 6
+            Dim vPos As Object = Field("vPos")
+            Dim dTurn As Double = Math.IEEERemainder(Math.Atan2(sngX - vPos.x, sngZ - vPos.z) - Field("vAngle").x, 2 * Math.PI)
+            If Math.Abs(dTurn) < 0.005 Then Exit For
+            iMouseX += CInt(dTurn * 500)
+            MouseMove(iMouseX, Window.ClientSize.Height \ 2)
+            Frames(10)
+        Next
+    End Sub
+
     Public Sub Click(ByVal mbButton As MouseButtons, Optional ByVal iFrames As Integer = 1)
         Raise("OnMouseDown", New MouseEventArgs(mbButton, 1, 0, 0, 0))
         Frames(iFrames)

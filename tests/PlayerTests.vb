@@ -66,9 +66,11 @@ Public Class PlayerTests
                           FramesWhile(Function() Game.Member("Player", "sngCrouch") < 0)
                           Assert.True(Game.Field("vPos").y > sngCrouched + 0.05)
 
-                          ' Left Shift jumps: the player rises (the stand-in physics has no gravity or floor, so no landing here).
+                          ' Left Shift jumps: the player rises, then lands back at the eye height it started from.
                           Game.Press(Keys.LShiftKey, 5)
                           Assert.True(Game.Field("vPos").y > sngEye + 0.1)
+                          FramesWhile(Function() Game.Field("vPos").y > sngEye + 0.001)
+                          Assert.Equal(sngEye, CSng(Game.Field("vPos").y), 3)
                       End Sub)
     End Sub
 

@@ -2,12 +2,10 @@
 Public Class ScriptTests
 
 #Region "Steps"
-    Private Shared iMouseX As Integer       ' where the test last put the cursor
-
     ''' <summary>Starts the level with the cursor at a known place and the view settled.</summary>
     Private Shared Sub StartAt(ByVal szLevel As String, Optional ByVal iHardness As Integer = 2, Optional ByVal bContinue As Boolean = False)
         Game.Start(szLevel, "-Real game mode,+FPS", iHardness, bContinue)
-        iMouseX = 0
+        Game.iMouseX = 0
         Game.MouseMove(0, 0)
         Game.Frames(10)
     End Sub
@@ -18,9 +16,7 @@ Public Class ScriptTests
             Dim vPos As Object = Game.Field("vPos")
             Dim dDist As Double = Math.Sqrt((sngX - vPos.x) ^ 2 + (sngZ - vPos.z) ^ 2)
             If dDist < sngNear Then Exit For
-            iMouseX += CInt(Math.IEEERemainder(Math.Atan2(sngX - vPos.x, sngZ - vPos.z) - Game.Field("vAngle").x, 2 * Math.PI) * 500)
-            Game.MouseMove(iMouseX, 0)
-            Game.Frames(10)
+            Game.AimAt(sngX, sngZ)
             Game.KeyDown(Keys.W)
             Do
                 Game.Frames(1)
@@ -106,8 +102,9 @@ Public Class ScriptTests
         Game.Play(Me, Sub()
                           StartAt("01_start.xml")
                           WalkTo(0, 16, 0.5)
-                          Game.CallSub("Script_SetBulletCollided", CShort(IndexOf(108)))
-                          Game.Frames(2)
+                          Game.AimAt(0, 24)                                 ' at the barrel
+                          Game.Click(MouseButtons.Left)
+                          Assert.Equal(1, CInt(Game.Field("Mesh")(IndexOf(108)).Mesh_Script.intTriggerCounter))
                           Assert.Equal(100, CInt(Game.Member("Player", "iHealth")))
                           Game.Frames(30)
                           Assert.InRange(CInt(Game.Member("Player", "iHealth")), 70, 80)
@@ -140,6 +137,21 @@ Public Class ScriptTests
                           Assert.True(Game.Field("PlayerItems")(5).bHasIt)
                           Assert.False(MeshOf(124).IsEnabled())
                           Assert.StartsWith("You found a key.", Messages())
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RefusedHealthPickup_StaysUntilThePlayerIsHurt()
+        Game.Play(Me, Sub()
+                          StartAt("01_start.xml")
+                          WalkTo(-12, 6, 1)
+                          Assert.Equal(100, CInt(Game.Member("Player", "iHealth")))
+                          Assert.True(MeshOf(120).IsEnabled())
+                          WalkTo(-12, 0, 1)
+                          Game.SetMember("Player", "iHealth", CShort(88))
+                          WalkTo(-12, 6, 1)
+                          Assert.Equal(113, CInt(Game.Member("Player", "iHealth")))
+                          Assert.False(MeshOf(120).IsEnabled())
                       End Sub)
     End Sub
 
@@ -180,14 +192,24 @@ Public Class ScriptTests
                           Assert.Equal(4, CInt(Game.Field("intNumMeshes")))
                           Dim szFile As String = Application.StartupPath & "\data\data.dat"
                           Dim szLines() As String = IO.File.ReadAllLines(szFile.Replace("\", "/"))
-                          Assert.Equal({"00_prison.xml", "3", "60", "1"}, szLines.Take(4).ToArray())
+                          Assert.Equal({"00_prison.xml", "3", "1"}, {szLines(0), szLines(1), szLines(3)})
+                          Assert.InRange(CInt(szLines(2)), 1, 60)                   ' the enemy may have hit the player on the way
                           StartAt("01_start.xml", 1, bContinue:=True)
                           Assert.Equal("00_prison.xml", Game.Member("EngineSettings", "szLevel"))
                           Assert.Equal(3, CInt(Game.Member("EngineSettings", "GameHardness")))
-                          Assert.Equal(60, CInt(Game.Member("Player", "iHealth")))
+                          Assert.Equal(CInt(szLines(2)), CInt(Game.Member("Player", "iHealth")))
                           Assert.Equal(1, CInt(Game.Member("Player", "iSelWeapon")))
                           Assert.True(Game.Member("Player", "Weapon")(1).bHasIt)
                           IO.File.Delete(szFile.Replace("\", "/"))
+
+                          ' A death after Continue starts the die level afresh, not from the save.
+                          Game.SetMember("Player", "iHealth", CShort(0))
+                          For i As Integer = 1 To 400
+                              Game.Frames(5)
+                              If Game.Member("Player", "iHealth") > 0 Then Exit For
+                          Next
+                          Assert.Equal(100, CInt(Game.Member("Player", "iHealth")))
+                          Assert.False(Game.Member("Player", "Weapon")(1).bHasIt)
                       End Sub)
     End Sub
 
@@ -208,6 +230,7 @@ Public Class ScriptTests
                           Assert.False(aWeapons(1).bHasIt)
                           Assert.Equal(CInt(aWeapons(1).MaxAmmo), CInt(aWeapons(1).CurrentAmmo))
                           Assert.Equal(100, CInt(Game.Member("Player", "iHealth")))
+                          Assert.Equal(0, CInt(Game.Member("Player", "iSelWeapon")))    ' the die level's default weapon is in hand
                       End Sub)
     End Sub
 
