@@ -42,17 +42,27 @@ Public Class AddModel
         cboColorKey.SelectedIndex = 0
     End Sub
 
-    Private Function AddModel_Vector(ByVal txtBox As TextBox) As TV_3DVECTOR
+    ''' <summary>Reads three numbers from the box into vVector; False when it does not hold three numbers.</summary>
+    Private Function AddModel_Vector(ByVal txtBox As TextBox, ByRef vVector As TV_3DVECTOR) As Boolean
         Dim szPart() As String = txtBox.Text.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
-        Return UpgradeSupport.TV3D65TVGlobals_definst.Vector(CSng(szPart(0)), CSng(szPart(1)), CSng(szPart(2)))
+        Dim sngPart(2) As Single
+        If szPart.Length <> 3 Then Return False
+        For iPart As Integer = 0 To 2
+            If Not Single.TryParse(szPart(iPart), sngPart(iPart)) Then Return False
+        Next
+        vVector = UpgradeSupport.TV3D65TVGlobals_definst.Vector(sngPart(0), sngPart(1), sngPart(2))
+        Return True
     End Function
 
+    ' The window stays open until the three boxes hold numbers.
     Private Sub btnOK_Click(ByVal sender As Object, ByVal e As EventArgs) Handles btnOK.Click
+        Dim vOffset, vRotation, vScale As TV_3DVECTOR
+        If Not (AddModel_Vector(txtOffset, vOffset) AndAlso AddModel_Vector(txtRotation, vRotation) AndAlso AddModel_Vector(txtScale, vScale)) Then Exit Sub
         With CreateMeshBuffer
             .FileName = txtFile.Text
-            .Posisition = AddModel_Vector(txtOffset)
-            .Rotation = AddModel_Vector(txtRotation)
-            .Scale = AddModel_Vector(txtScale)
+            .Posisition = vOffset
+            .Rotation = vRotation
+            .Scale = vScale
             .CreatePhysics = chkPhysics.Checked
             .CreateOnLand = chkOnLand.Checked
             .ColorKey1 = CType([Enum].Parse(GetType(CONST_TV_COLORKEY), cboColorKey.Text), CONST_TV_COLORKEY)

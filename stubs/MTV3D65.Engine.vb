@@ -1,6 +1,7 @@
 ''' A plain stand-in for the MTV3D65 engine's device side: engine, input, 2D text and boxes, physics, viewport, render
 ''' surfaces and effects. No 3D rendering: each frame is a bitmap of the game window's client area that 2D text and
-''' filled boxes are drawn into, shown on the window by RenderToScreen. Input is the game window's keyboard and mouse.
+''' filled boxes are drawn into, on a mid-grey where the scene would be, shown on the window by RenderToScreen. Input is
+''' the game window's keyboard and mouse; keys and buttons are let go when the window loses the focus.
 ''' Physics has no gravity and no collision: bodies move by their velocity and carry their mesh or actor along.
 Imports System.Diagnostics
 Imports System.Drawing
@@ -25,7 +26,7 @@ Namespace MTV3D65
                 Dim szClient As Size = If(ctlWindow Is Nothing, New Size(640, 480), ctlWindow.ClientSize)
                 bmpFrame = New Bitmap(System.Math.Max(1, szClient.Width), System.Math.Max(1, szClient.Height))
                 gFrame = Graphics.FromImage(bmpFrame)
-                gFrame.Clear(Color.Black)
+                gFrame.Clear(Color.Gray)
             End If
             Return gFrame
         End Function
@@ -58,7 +59,7 @@ Namespace MTV3D65
             Return sngFPS
         End Function
 
-        ''' <summary>Begins a new frame, cleared to black.</summary>
+        ''' <summary>Begins a new frame, cleared to mid-grey.</summary>
         Public Sub Clear(Optional ByVal bFlag As Boolean = False)
             If gFrame IsNot Nothing Then gFrame.Dispose() : bmpFrame.Dispose() : gFrame = Nothing
             Frame()
@@ -145,7 +146,8 @@ Namespace MTV3D65
 
 #Region "TVInputEngine"
     ''' <summary>
-    ''' The game window's keyboard and mouse, kept from its events.
+    ''' The game window's keyboard and mouse, kept from its events. The window is told only Shift, Ctrl or Alt;
+    ''' the side is read from the X keycode that Mono puts in bits 16-23 of the key message's LParam.
     ''' </summary>
     Public Class TVInputEngine
         Private Shared ctlHooked As Control
@@ -154,12 +156,19 @@ Namespace MTV3D65
         Private Shared bMouseKnown As Boolean
         Private Shared bButtons(2) As Boolean
         Private Shared swPump As Stopwatch = Stopwatch.StartNew()    ' since a window message was last handled
+        Private Shared ReadOnly dicSideKeys As New Dictionary(Of Integer, Keys) From {
+            {50, Keys.LShiftKey}, {62, Keys.RShiftKey}, {37, Keys.LControlKey}, {105, Keys.RControlKey}, {64, Keys.LMenu}, {108, Keys.RMenu}}    ' X keycode: key
 
-        ''' <summary>Notes each window message the program's message loop handles.</summary>
+        ''' <summary>Notes each window message the program's message loop handles, and the side of Shift, Ctrl and Alt in the game window.</summary>
         Private Class PumpWatch
             Implements IMessageFilter
             Public Function PreFilterMessage(ByRef m As Message) As Boolean Implements IMessageFilter.PreFilterMessage
+                Dim kSide As Keys
                 swPump.Restart()
+                Select Case m.Msg
+                    Case &H100, &H104, &H101, &H105     ' WM_KEYDOWN, WM_SYSKEYDOWN, WM_KEYUP, WM_SYSKEYUP
+                        If m.HWnd = ctlHooked.Handle AndAlso dicSideKeys.TryGetValue(CInt((m.LParam.ToInt64() >> 16) And 255), kSide) Then bKeys(kSide) = (m.Msg = &H100 Or m.Msg = &H104)
+                End Select
                 Return False
             End Function
         End Class
@@ -173,6 +182,11 @@ Namespace MTV3D65
             AddHandler ctl.MouseMove, Sub(s, e) MoveTo(e.X, e.Y)
             AddHandler ctl.MouseDown, Sub(s, e) SetButton(e.Button, True)
             AddHandler ctl.MouseUp, Sub(s, e) SetButton(e.Button, False)
+            AddHandler ctl.MouseLeave, Sub(s, e) bMouseKnown = False
+            AddHandler ctl.LostFocus, Sub(s, e)
+                                          Array.Clear(bKeys, 0, bKeys.Length)       ' they may be let go in the other window
+                                          Array.Clear(bButtons, 0, bButtons.Length)
+                                      End Sub
         End Sub
 
         Private Shared Sub MoveTo(ByVal x As Integer, ByVal y As Integer)
@@ -188,15 +202,15 @@ Namespace MTV3D65
             End Select
         End Sub
 
-        ''' <summary>The window keys a key name stands for (a plain Shift, Ctrl or Alt counts as the side the code reads).</summary>
+        ''' <summary>The window keys a key name stands for.</summary>
         Private Shared Function KeysOf(ByVal eKey As CONST_TV_KEY) As Keys()
             Dim szName As String = eKey.ToString().Substring(7)
             Select Case szName
-                Case "LEFTCONTROL" : Return {Keys.LControlKey, Keys.ControlKey}
+                Case "LEFTCONTROL" : Return {Keys.LControlKey}
                 Case "RIGHTCONTROL" : Return {Keys.RControlKey}
-                Case "LEFTSHIFT" : Return {Keys.LShiftKey, Keys.ShiftKey}
+                Case "LEFTSHIFT" : Return {Keys.LShiftKey}
                 Case "RIGHTSHIFT" : Return {Keys.RShiftKey}
-                Case "ALT_RIGHT" : Return {Keys.RMenu, Keys.Menu}
+                Case "ALT_RIGHT" : Return {Keys.RMenu}
                 Case "NUMPADMINUS" : Return {Keys.Subtract}
                 Case "NUMPADPLUS" : Return {Keys.Add}
                 Case "NUMPADPERIOD" : Return {Keys.Decimal}

@@ -93,6 +93,20 @@ Public Class EditorTests
     End Sub
 
     <Fact>
+    Public Sub Q_LetGoInAddModel_OpensItOnce()
+        Game.Play(Me, Sub()
+                          Game.Start("01_start.xml", "-Real game mode,+Pick mode")
+                          Game.KeyDown(Keys.Q)
+                          Game.Frames(1)
+                          Application.OpenForms.OfType(Of ZaltaRel.AddModel)().Single().btnOK.PerformClick()   ' Q is let go there, unheard by the game window
+                          Game.Window.Focus()
+                          Game.Frames(3)
+                          Assert.Empty(Application.OpenForms.OfType(Of ZaltaRel.AddModel)())
+                          Assert.True(Game.Field("bEnableEngine"))
+                      End Sub)
+    End Sub
+
+    <Fact>
     Public Sub PickedMesh_NumpadKeysMoveRotateScaleResetAndHide_LRebuildsLandscapes()
         Game.Play(Me, Sub()
                           Game.Start("01_start.xml", "-Real game mode,+Pick mode")

@@ -125,6 +125,13 @@ Public Module Game
         Raise("OnKeyUp", New KeyEventArgs(kKey))
     End Sub
 
+    ''' <summary>Posts a key-down message to the game window as Mono does for X input: the X keycode in bits 16-23 of LParam.</summary>
+    Public Sub PostKeyDown(ByVal iVirtualKey As Integer, ByVal iXKeycode As Integer)
+        Dim tMsg As Type = GetType(Control).Assembly.GetType("System.Windows.Forms.Msg")
+        Dim miPost As MethodInfo = GetType(Control).Assembly.GetType("System.Windows.Forms.XplatUI").GetMethod("PostMessage", BF, Nothing, {GetType(IntPtr), tMsg, GetType(IntPtr), GetType(IntPtr)}, Nothing)
+        miPost.Invoke(Nothing, {Window.Handle, [Enum].ToObject(tMsg, &H100), New IntPtr(iVirtualKey), New IntPtr(iXKeycode << 16)})
+    End Sub
+
     ''' <summary>Holds a key down for some frames, then lets it go.</summary>
     Public Sub Press(ByVal kKey As Keys, Optional ByVal iFrames As Integer = 1)
         KeyDown(kKey)

@@ -25,7 +25,7 @@ Public Class PlayerTests
         Using bmpFrame As New Bitmap(New MemoryStream(File.ReadAllBytes(szFile)))
             For y As Integer = bmpFrame.Height \ 2 - 30 To bmpFrame.Height \ 2 + 30
                 For x As Integer = 0 To bmpFrame.Width - 1
-                    If bmpFrame.GetPixel(x, y).R > 120 Then iLeft = System.Math.Min(iLeft, x) : iRight = System.Math.Max(iRight, x)
+                    If bmpFrame.GetPixel(x, y).R > 150 Then iLeft = System.Math.Min(iLeft, x) : iRight = System.Math.Max(iRight, x)
                 Next
             Next
         End Using
@@ -69,6 +69,17 @@ Public Class PlayerTests
                           ' Left Shift jumps: the player rises (the stand-in physics has no gravity or floor, so no landing here).
                           Game.Press(Keys.LShiftKey, 5)
                           Assert.True(Game.Field("vPos").y > sngEye + 0.1)
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub RightShiftKeyMessage_ReadsAsRightShiftNotLeft()
+        Game.Play(Me, Sub()
+                          Game.Start("01_start.xml", "-Real game mode")
+                          Game.PostKeyDown(&H10, 62)          ' Shift, X keycode 62: the right one
+                          Game.Frames(2)
+                          Assert.True(Game.Field("bKeyPressedRShift"))
+                          Assert.False(Game.Field("bKeyPressedLShift"))
                       End Sub)
     End Sub
 
