@@ -515,7 +515,7 @@ Namespace MTV3D65
             Dim m As TV_3DMATRIX = TVRotation.Matrix(cCamera.vRot, cCamera.vPos)
             Dim vTo As New TV_3DVECTOR(m.m41 + (sngRight * m.m11 + sngUp * m.m21 + m.m31) * TVHits.sngFar, m.m42 + (sngRight * m.m12 + sngUp * m.m22 + m.m32) * TVHits.sngFar, m.m43 + (sngRight * m.m13 + sngUp * m.m23 + m.m33) * TVHits.sngFar)
             MousePick = New TVCollisionResult
-            TVHits.Nearest(cCamera.vPos, vTo, iObjectTypes, MousePick.tResult)
+            TVHits.Nearest(cCamera.vPos, vTo, iObjectTypes, MousePick.tResult, Function(e) Not e.HitBy(cCamera.vPos, cCamera.vPos, 0))   ' not what holds the camera
         End Function
         ''' <summary>The nearest hit on the segment (see TVHits.Nearest); iNumCollisions is 1 or 0.</summary>
         Public Function AdvancedCollision(ByVal vFrom As TV_3DVECTOR, ByVal vTo As TV_3DVECTOR, ByRef tResult As TV_COLLISIONRESULT, ByVal iObjectTypes As Integer, ByVal iTestType As Integer, Optional ByRef iNumCollisions As Integer = 0) As Boolean

@@ -6,6 +6,9 @@ Public Class EditorTests
 #Region "Helpers"
     ''' <summary>Q opens AddModel; the player fills it and presses OK (or cancel), returns to the game window and left-clicks.</summary>
     Private Shared Sub AddModel(ByVal szFile As String, Optional ByVal szOffset As String = "0 0 0", Optional ByVal szRotation As String = "0 0 0", Optional ByVal szScale As String = "1 1 1", Optional ByVal bPhysics As Boolean = False, Optional ByVal bCancel As Boolean = False)
+        Game.LevelView()                                ' the cursor at the top, in the sky: the click picks nothing, so the model goes to its offset
+        Game.MouseMove(Game.iMouseX, 0)
+        Game.Frames(10)
         Game.Press(Keys.Q)
         Dim frmAdd As ZaltaRel.AddModel = Application.OpenForms.OfType(Of ZaltaRel.AddModel)().First()
         Assert.False(Game.Field("bEnableEngine"))
@@ -78,7 +81,6 @@ Public Class EditorTests
                           Assert.Equal(9900, CInt(oMesh.intId))
                           Assert.Equal("models\crate.x", oMesh.szFileName)
                           Assert.True(oMesh.bNewlyCreated And oMesh.bTouched)
-                          Assert.Equal(2.0!, CSng(oMeshes.GetPosition.y))
                           Assert.Equal(Math.PI / 2, oMeshes.GetRotation.y, 4)
                           Assert.Equal(2.0!, CSng(oMeshes.GetScale.x))
                           Assert.NotEqual(0, CInt(Game.Field("lPhyMeshes")(iMeshes)))

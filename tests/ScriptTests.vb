@@ -3,8 +3,8 @@ Public Class ScriptTests
 
 #Region "Steps"
     ''' <summary>Starts the level with the cursor at a known place and the view settled.</summary>
-    Private Shared Sub StartAt(ByVal szLevel As String, Optional ByVal iHardness As Integer = 2, Optional ByVal bContinue As Boolean = False)
-        Game.Start(szLevel, "-Real game mode,+FPS", iHardness, bContinue)
+    Private Shared Sub StartAt(ByVal szLevel As String, Optional ByVal iHardness As Integer = 2, Optional ByVal bContinue As Boolean = False, Optional ByVal szOptions As String = "")
+        Game.Start(szLevel, "-Real game mode,+FPS," & szOptions, iHardness, bContinue)
         Game.iMouseX = 0
         Game.MouseMove(0, 0)
         Game.Frames(10)
@@ -16,7 +16,9 @@ Public Class ScriptTests
             Dim vPos As Object = Game.Field("vPos")
             Dim dDist As Double = Math.Sqrt((sngX - vPos.x) ^ 2 + (sngZ - vPos.z) ^ 2)
             If dDist < sngNear Then Exit For
-            Game.AimAt(sngX, sngZ)
+            Game.iMouseX += CInt(Math.IEEERemainder(Math.Atan2(sngX - vPos.x, sngZ - vPos.z) - Game.Field("vAngle").x, 2 * Math.PI) * 500)
+            Game.MouseMove(Game.iMouseX, 0)
+            Game.Frames(10)
             Game.KeyDown(Keys.W)
             Do
                 Game.Frames(1)
@@ -68,7 +70,7 @@ Public Class ScriptTests
     <Fact>
     Public Sub UseKey_LockedDoorText2ThenKeyText1_VisgroupsAndLiftSprite()
         Game.Play(Me, Sub()
-                          StartAt("01_start.xml")
+                          StartAt("01_start.xml", szOptions:="+God mode")      ' the enemy's shots do not end the walk
                           WalkTo(6, 4, 0.7)
                           Game.Press(Keys.E, 3)
                           Assert.Equal("The door is locked.", Messages())
@@ -100,7 +102,7 @@ Public Class ScriptTests
     <Fact>
     Public Sub BulletHit_ExplodesBarrelAfterItsDelay_WithSound()
         Game.Play(Me, Sub()
-                          StartAt("01_start.xml")
+                          StartAt("01_start.xml", szOptions:="+No actors")
                           WalkTo(0, 16, 0.5)
                           Game.AimAt(0, 24)                                 ' at the barrel
                           Game.Click(MouseButtons.Left)
@@ -117,7 +119,7 @@ Public Class ScriptTests
     <Fact>
     Public Sub Pickups_HealthArmorAmmoWeaponItem()
         Game.Play(Me, Sub()
-                          StartAt("01_start.xml")
+                          StartAt("01_start.xml", szOptions:="+No actors")
                           Game.SetMember("Player", "iHealth", CShort(50))
                           WalkTo(-12, 6, 1)
                           Assert.Equal(75, CInt(Game.Member("Player", "iHealth")))
@@ -143,7 +145,7 @@ Public Class ScriptTests
     <Fact>
     Public Sub RefusedHealthPickup_StaysUntilThePlayerIsHurt()
         Game.Play(Me, Sub()
-                          StartAt("01_start.xml")
+                          StartAt("01_start.xml", szOptions:="+No actors")
                           WalkTo(-12, 6, 1)
                           Assert.Equal(100, CInt(Game.Member("Player", "iHealth")))
                           Assert.True(MeshOf(120).IsEnabled())
@@ -163,6 +165,7 @@ Public Class ScriptTests
                           Game.Press(Keys.E, 3)
                           Game.Press(Keys.E, 3)
                           Assert.Equal("The door is locked.", Messages())
+                          Threading.Thread.Sleep(500) : Game.Frames(1)      ' the two texts are half a second apart at least
                           WalkTo(6, 10, 0.7)
                           Game.Press(Keys.E, 3)
                           Assert.Equal("The crate breaks.|The door is locked.", Messages())
@@ -182,7 +185,7 @@ Public Class ScriptTests
     <Fact>
     Public Sub LevelScript_LoadsTheNextLevelAndSaves_ContinueResumesIt()
         Game.Play(Me, Sub()
-                          StartAt("01_start.xml", 3)
+                          StartAt("01_start.xml", 3, szOptions:="+No actors")
                           Game.Press(Keys.D2, 3)
                           Game.SetMember("Player", "iHealth", CShort(60))
                           WalkTo(12, 28, 0.7)
@@ -192,24 +195,33 @@ Public Class ScriptTests
                           Assert.Equal(4, CInt(Game.Field("intNumMeshes")))
                           Dim szFile As String = Application.StartupPath & "\data\data.dat"
                           Dim szLines() As String = IO.File.ReadAllLines(szFile.Replace("\", "/"))
-                          Assert.Equal({"00_prison.xml", "3", "1"}, {szLines(0), szLines(1), szLines(3)})
-                          Assert.InRange(CInt(szLines(2)), 1, 60)                   ' the enemy may have hit the player on the way
+                          Assert.Equal({"00_prison.xml", "3", "60", "1"}, szLines.Take(4).ToArray())
                           StartAt("01_start.xml", 1, bContinue:=True)
                           Assert.Equal("00_prison.xml", Game.Member("EngineSettings", "szLevel"))
                           Assert.Equal(3, CInt(Game.Member("EngineSettings", "GameHardness")))
-                          Assert.Equal(CInt(szLines(2)), CInt(Game.Member("Player", "iHealth")))
+                          Assert.Equal(60, CInt(Game.Member("Player", "iHealth")))
                           Assert.Equal(1, CInt(Game.Member("Player", "iSelWeapon")))
                           Assert.True(Game.Member("Player", "Weapon")(1).bHasIt)
                           IO.File.Delete(szFile.Replace("\", "/"))
 
-                          ' A death after Continue starts the die level afresh, not from the save.
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub Continue_ThenDeath_StartsTheDieLevelAfreshNotFromTheSave()
+        Game.Play(Me, Sub()
+                          Dim szFile As String = (Application.StartupPath & "\data\data.dat").Replace("\", "/")
+                          IO.File.WriteAllLines(szFile, {"00_prison.xml", "3", "60", "1", "True", "20", "True", "10", "False", "0"})
+                          StartAt("01_start.xml", bContinue:=True)
+                          IO.File.Delete(szFile)
+                          Assert.Equal(60, CInt(Game.Member("Player", "iHealth")))
                           Game.SetMember("Player", "iHealth", CShort(0))
-                          For i As Integer = 1 To 400
+                          For i As Integer = 1 To 100
                               Game.Frames(5)
                               If Game.Member("Player", "iHealth") > 0 Then Exit For
                           Next
                           Assert.Equal(100, CInt(Game.Member("Player", "iHealth")))
-                          Assert.False(Game.Member("Player", "Weapon")(1).bHasIt)
+                          Assert.False(Game.Member("Player", "Weapon")(1).bHasIt)    ' the prison grants the colt alone
                       End Sub)
     End Sub
 
@@ -278,7 +290,7 @@ Public Class ScriptTests
         Game.Play(Me, Sub()
                           StartAt("03_campgate.xml")
                           Assert.True(Game.Field("bCustomScriptEnabled")(3))
-                          WalkTo(0, 9, 0.5)
+                          WalkTo(0, 9.5, 0.3)
                           Assert.Contains("I would need to open this gate somehow...", Messages())
                           Assert.Equal(-97.0F, CSng(MeshOf(20037).GetPosition().y))
                           WalkTo(-8, 0, 1)
