@@ -670,9 +670,9 @@ Namespace MTV3D65
         End Sub
         Public Sub SetBodyCollidable(ByVal iBody As Integer, ByVal bCollidable As Boolean)
         End Sub
-        ''' <summary>Linear damping: each step takes damping x step of the velocity away.</summary>
+        ''' <summary>Linear damping, held between 0 and 1 as the physics library holds it: each step takes damping x step of the velocity away.</summary>
         Public Sub SetDamping(ByVal iBody As Integer, ByVal sngLinear As Single, ByVal vAngular As TV_3DVECTOR)
-            Body(iBody).sngDamping = sngLinear
+            Body(iBody).sngDamping = System.Math.Max(0, System.Math.Min(1, sngLinear))
         End Sub
         Public Sub Explosion(ByVal vCenter As TV_3DVECTOR, ByVal sngRadius As Single, ByVal sngForce As Single, ByVal bFlag As Boolean)
         End Sub

@@ -117,6 +117,25 @@ Public Class ScriptTests
     End Sub
 
     <Fact>
+    Public Sub CollideTrigger_Ladder_WClimbsIt()
+        Game.Play(Me, Sub()
+                          StartAt("01_start.xml", szOptions:="+No actors")
+                          ' The ladder (mesh 109, 2 x 6 x 1) stands at (12,3,12); the player walks into it from 3 in front.
+                          Game.Field("Physics").SetBodyPosition(Game.Field("lPhyPlayer")(1), 12.0F, 1.0F, 9.0F)
+                          Game.AimAt(12, 12)
+                          Dim sngEye As Single = Game.Field("vPos").y
+                          Game.KeyDown(Keys.W)
+                          For i As Integer = 1 To 300
+                              If Game.Field("vPos").y > sngEye + 0.5 Then Exit For
+                              Game.Frames(5)
+                          Next
+                          Game.KeyUp(Keys.W)
+                          Assert.InRange(CSng(Game.Field("vPos").z), 11.5F, 12.5F)
+                          Assert.True(Game.Field("vPos").y > sngEye + 0.5, "W did not climb the ladder")
+                      End Sub)
+    End Sub
+
+    <Fact>
     Public Sub Pickups_HealthArmorAmmoWeaponItem()
         Game.Play(Me, Sub()
                           StartAt("01_start.xml", szOptions:="+No actors")
