@@ -184,6 +184,7 @@ Namespace MTV3D65
             AddHandler ctl.MouseDown, Sub(s, e) SetButton(e.Button, True)
             AddHandler ctl.MouseUp, Sub(s, e) SetButton(e.Button, False)
             AddHandler ctl.MouseLeave, Sub(s, e) bMouseKnown = False
+            AddHandler ctl.MouseEnter, Sub(s, e) bMouseKnown = False      ' the way in is no turn
             AddHandler ctl.LostFocus, Sub(s, e)
                                           Array.Clear(bKeys, 0, bKeys.Length)       ' they may be let go in the other window
                                           Array.Clear(bButtons, 0, bButtons.Length)
