@@ -186,6 +186,7 @@ Public Class EditorTests
         Game.Play(Me, Sub()
                           Game.Start("01_start.xml", "-Real game mode,+Pick mode")
                           Dim iFree As Integer = Game.Field("intFreeMesh")
+                          Game.LevelView() : Game.MouseMove(0, Game.Window.ClientSize.Height) : Game.Frames(10)   ' looks down at the floor
                           Game.Press(Keys.R)
                           Game.Click(MouseButtons.Middle)
                           Assert.Equal(iFree + 2, CInt(Game.Field("intFreeMesh")))

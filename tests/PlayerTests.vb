@@ -213,9 +213,9 @@ Public Class PlayerTests
                           Assert.Equal(0.0F, CSng(Game.Field("cGravity")))
                           Assert.False(Game.Member("EngineSettings", "bRenderWeapons"))
                           Assert.False(Game.Member("EngineSettings", "bRenderHUD"))
-                          ' Free flight: looking down, W flies down along the view.
+                          ' Free flight: looking up, W flies up along the view.
                           Dim sngY As Single = Game.Field("vPos").y
-                          Game.MouseMove(100, 100) : Game.MouseMove(100, 300) : Game.Frames(3)
+                          Game.MouseMove(100, 300) : Game.MouseMove(100, 100) : Game.Frames(3)
                           Game.Press(Keys.W, 10)
                           Assert.True(System.Math.Abs(Game.Field("vPos").y - sngY) > 0.05)
                           Game.Press(Keys.F12)
