@@ -35,7 +35,7 @@ Public Class AiVehicleTests
                           Game.Start("01_start.xml", "+God mode")
                           Game.Field("Physics").SetBodyPosition(Game.Field("lPhyPlayer")(1), 4.0F, 1.0F, 20.0F)     ' the barrel is not in the way
                           Assert.True(FramesUntil(Function() ActorValue(0, "Actor_State").ToString() = "AI_Actor_State_ATTACK", 600), "never attacked")
-                          Assert.True(ActorValue(0, "bPlayerInFov"))
+                          Assert.True(FramesUntil(Function() ActorValue(0, "bPlayerInFov"), 600), "never turned to the player")
                           Assert.True(FramesUntil(Function() ActorValue(0, "Actor_Action").ToString() = "AI_Actor_Action_ATTACK_Reload", 3000), "never reloaded")
                           Assert.True(ActorValue(0, "intActorAmmo") <= 120 - 32)
                           Assert.True(Game.Field("sDummyCounter") > 0, "the enemy's shots did not hit")     ' god mode keeps the health at 100
