@@ -14,15 +14,6 @@ Public Class AiVehicleTests
         Return oValue
     End Function
 
-    ''' <summary>Runs frames, ten at a time, until the condition holds or iMaxFrames pass.</summary>
-    Private Shared Function FramesUntil(ByVal fnDone As Func(Of Boolean), ByVal iMaxFrames As Integer) As Boolean
-        For i As Integer = 1 To iMaxFrames \ 10
-            If fnDone() Then Return True
-            Game.Frames(10)
-        Next
-        Return fnDone()
-    End Function
-
     Private Shared Function PlayerWeapon(ByVal iWeapon As Integer, ByVal szMember As String) As Object
         Dim oWeapon As Object = CType(Game.Member("Player", "Weapon"), Array).GetValue(iWeapon)
         Return oWeapon.GetType().GetField(szMember).GetValue(oWeapon)

@@ -146,6 +146,21 @@ Public Module Game
 
     Public iMouseX As Integer       ' where the tests last put the cursor across
 
+    ''' <summary>Runs frames, ten at a time, until the condition holds or iMaxFrames pass.</summary>
+    Public Function FramesUntil(ByVal fnDone As Func(Of Boolean), ByVal iMaxFrames As Integer) As Boolean
+        For i As Integer = 1 To iMaxFrames \ 10
+            If fnDone() Then Return True
+            Frames(10)
+        Next
+        Return fnDone()
+    End Function
+
+    ''' <summary>The turn, in radians, that would face the player toward (x, z).</summary>
+    Public Function TurnToward(ByVal sngX As Single, ByVal sngZ As Single) As Double
+        Dim vPos As Object = Field("vPos")
+        Return Math.IEEERemainder(Math.Atan2(sngX - vPos.x, sngZ - vPos.z) - Field("vAngle").x, 2 * Math.PI)
+    End Function
+
     ''' <summary>Levels the view with the mouse, keeping the cursor at iMouseX: down against the pitch stop (0.9), then up by as much; the cursor ends half way down.</summary>
     Public Sub LevelView()
         Dim iY As Integer = Window.ClientSize.Height \ 2
@@ -158,8 +173,7 @@ Public Module Game
     Public Sub AimAt(ByVal sngX As Single, ByVal sngZ As Single)
         LevelView()
         For iTry As Integer = 1 To 6
-            Dim vPos As Object = Field("vPos")
-            Dim dTurn As Double = Math.IEEERemainder(Math.Atan2(sngX - vPos.x, sngZ - vPos.z) - Field("vAngle").x, 2 * Math.PI)
+            Dim dTurn As Double = TurnToward(sngX, sngZ)
             If Math.Abs(dTurn) < 0.005 Then Exit For
             iMouseX += CInt(dTurn * 500)
             MouseMove(iMouseX, Window.ClientSize.Height \ 2)

@@ -16,7 +16,7 @@ Public Class ScriptTests
             Dim vPos As Object = Game.Field("vPos")
             Dim dDist As Double = Math.Sqrt((sngX - vPos.x) ^ 2 + (sngZ - vPos.z) ^ 2)
             If dDist < sngNear Then Exit For
-            Game.iMouseX += CInt(Math.IEEERemainder(Math.Atan2(sngX - vPos.x, sngZ - vPos.z) - Game.Field("vAngle").x, 2 * Math.PI) * 500)
+            Game.iMouseX += CInt(Game.TurnToward(sngX, sngZ) * 500)
             Game.MouseMove(Game.iMouseX, 0)
             Game.Frames(10)
             Game.KeyDown(Keys.W)
@@ -125,10 +125,7 @@ Public Class ScriptTests
                           Game.AimAt(12, 12)
                           Dim sngEye As Single = Game.Field("vPos").y
                           Game.KeyDown(Keys.W)
-                          For i As Integer = 1 To 300
-                              If Game.Field("vPos").y > sngEye + 0.5 Then Exit For
-                              Game.Frames(5)
-                          Next
+                          FramesUntil(Function() Game.Field("vPos").y > sngEye + 0.5, 1500)
                           Game.KeyUp(Keys.W)
                           Assert.InRange(CSng(Game.Field("vPos").z), 11.5F, 12.5F)
                           Assert.True(Game.Field("vPos").y > sngEye + 0.5, "W did not climb the ladder")
@@ -222,7 +219,6 @@ Public Class ScriptTests
                           Assert.Equal(1, CInt(Game.Member("Player", "iSelWeapon")))
                           Assert.True(Game.Member("Player", "Weapon")(1).bHasIt)
                           IO.File.Delete(szFile.Replace("\", "/"))
-
                       End Sub)
     End Sub
 
@@ -235,10 +231,7 @@ Public Class ScriptTests
                           IO.File.Delete(szFile)
                           Assert.Equal(60, CInt(Game.Member("Player", "iHealth")))
                           Game.SetMember("Player", "iHealth", CShort(0))
-                          For i As Integer = 1 To 100
-                              Game.Frames(5)
-                              If Game.Member("Player", "iHealth") > 0 Then Exit For
-                          Next
+                          FramesUntil(Function() Game.Member("Player", "iHealth") > 0, 500)
                           Assert.Equal(100, CInt(Game.Member("Player", "iHealth")))
                           Assert.False(Game.Member("Player", "Weapon")(1).bHasIt)    ' the prison grants the colt alone
                       End Sub)
