@@ -103,7 +103,7 @@ Partial Module MainEngine
                 ' Specular lighting is one switch for all lights, so the last light in the list
                 ' decides whether it is on.
                 If intSpecular > 0 Then Lights.SetSpecularLighting(True) Else Lights.SetSpecularLighting(False)
-                intLightIndex = 0
+                intLightIndex = -1
 
                 Select Case xnSingleLight.attributes.getNamedItem("type").text
                     Case "directional"
@@ -360,7 +360,7 @@ Partial Module MainEngine
                     ' This is set before intNumMiniMeshes is advanced, so the flag lands on the
                     ' slot this mesh is about to occupy. Slots fresh from ReDim default to False.
                     If xnSingleMesh.selectSingleNode("waterreflection").text = "1" Then MiniMesh(intNumMiniMeshes).bWaterReflection = True
-                    MiniMeshes(intNumMiniMeshes) = Scene.CreateMiniMesh(shorNumPositions, "mm" & CStr(intNumMiniMeshes))
+                    MiniMeshes(intNumMiniMeshes) = Scene.CreateMiniMesh(shorNumPositions + 1, "mm" & CStr(intNumMiniMeshes))
 
                     MiniMeshes(intNumMiniMeshes).CreateFromMesh(MiniMeshTemp)
 

@@ -79,8 +79,9 @@ Partial Module MainEngine
                 iMeshID = CShort(xmlNode.attributes.getNamedItem("id").text)
 
                 bRndRot = CBool(xmlNode.attributes.getNamedItem("rndrot").text)
-                ' Keeps the counter above the ids read so far. Example: counter 5 and id 7 give 8.
-                If iMeshID > intNewMeshCounter Then
+                ' Keeps the counter above the ids read so far. Example: counter 5 and id 7 give 8,
+                ' and counter 5 and id 5 give 6.
+                If iMeshID >= intNewMeshCounter Then
                     intNewMeshCounter = iMeshID + 1
                 End If
 

@@ -322,7 +322,7 @@ Partial Module MainEngine
             If .Vehicle_State <> ENUM_AI_Vehicle_State.AI_Vehicle_State_SEARCH Then
                 AI_Vehicle_Func_ChangeState(iVC, ENUM_AI_Vehicle_State.AI_Vehicle_State_SEARCH)
             End If
-            If .Vehicle_State <> ENUM_AI_Vehicle_Action.AI_Vehicle_Action_SEARCH_Search Then
+            If .Vehicle_Action <> ENUM_AI_Vehicle_Action.AI_Vehicle_Action_SEARCH_Search Then
                 AI_Vehicle_Func_ChangeAction(iVC, ENUM_AI_Vehicle_Action.AI_Vehicle_Action_SEARCH_Search)
             End If
 
@@ -391,7 +391,7 @@ Partial Module MainEngine
             Select Case .Vehicle_Action
                 Case ENUM_AI_Vehicle_Action.AI_Vehicle_Action_SEARCH_Search
                     If .AIPath.bHasPath = True Then
-                        If .AIPath.intActualNode <= PathVehicle(iVC).GetNodeCount + 1 Then
+                        If .AIPath.intActualNode < PathVehicle(iVC).GetNodeCount Then
                             .AIPath.vNodePos = PathVehicle(iVC).GetNode(.AIPath.intActualNode)
 
                             Dim sAngle As Short = CShort(AI_Vehicle_Func_GetAngleSign(iVC, .AIPath.vNodePos))
@@ -453,7 +453,7 @@ Partial Module MainEngine
                                     End If
                                 End If
                             End If
-                        ElseIf .AIPath.intActualNode > PathVehicle(iVC).GetNodeCount Then
+                        ElseIf .AIPath.intActualNode >= PathVehicle(iVC).GetNodeCount Then
                             'Reset
                             PathVehicle(iVC) = Nothing
                             .AIPath.intActualNode = 0

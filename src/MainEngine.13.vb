@@ -153,7 +153,7 @@ Partial Module MainEngine
                 ' At yaw 0 the body moves along +z. Speed is vMove * 4 * iWorldScale * sngSpeed.
                 ApplyReverseForce = UpgradeSupport.TV3D65TVGlobals_definst.Vector(System.Math.Sin(vAngle.x) * vMove.x * 4 * iWorldScale * Player.sngSpeed, 0, System.Math.Cos(vAngle.x) * vMove.x * 4 * iWorldScale * Player.sngSpeed)
             Else
-                ApplyReverseForce = UpgradeSupport.TV3D65TVGlobals_definst.Vector(System.Math.Sin(vAngle.x) * vMove.x * 4 * iWorldScale * Player.sngSpeed, System.Math.Cos(vAngle.y + PI / 2) * vMove.x * 4 * iWorldScale * Player.sngSpeed, System.Math.Cos(vAngle.x) * vMove.x * 2 * Player.sngSpeed)
+                ApplyReverseForce = UpgradeSupport.TV3D65TVGlobals_definst.Vector(System.Math.Sin(vAngle.x) * vMove.x * 4 * iWorldScale * Player.sngSpeed, System.Math.Cos(vAngle.y + PI / 2) * vMove.x * 4 * iWorldScale * Player.sngSpeed, System.Math.Cos(vAngle.x) * vMove.x * 4 * iWorldScale * Player.sngSpeed)
             End If
         End If
         If vMove.z <> 0 Then
@@ -286,6 +286,7 @@ Partial Module MainEngine
         If bEngineModePlayerLadder Or Player.sngNoLadderTime < 30 Or Player.bInWater = True Then
             Player.bFallMode = False
             Player.sngFallHitMultiplier = 0
+            PlayerDummy(Player.intCPDummy).SetCollisionEnable(True)
             Exit Sub
         End If
         ' A fall starts above 5 units. The multiplier keeps the largest height / 5 seen, so a

@@ -29,10 +29,12 @@ Partial Module MainEngine
         PlayerDummy(2).SetCollisionEnable(True)
         If structMousePick.GetCollisionObjectType = CONST_TV_OBJECT_TYPE.TV_OBJECT_MESH Then
             If bShift = True And bCtrl = False And bAlt = False Then
-                MeshPick.iPickedMesh = Helper_GetMeshId(structMousePick.GetCollisionMesh.GetIndex)
                 ' Material04 is the normal look, also written as lightmaterial in the export.
-                ' Material04r marks the current pick.
-                Meshes(MeshPick.iPickedMesh).SetMaterial(TV3D65TVGlobals_definst.GetMat("Material04"))
+                ' Material04r marks the current pick. The previous pick gets its normal look back.
+                If MeshPick.iPickedMesh > -1 Then Meshes(MeshPick.iPickedMesh).SetMaterial(TV3D65TVGlobals_definst.GetMat("Material04"))
+                MeshPick.iPickedMesh = Helper_GetMeshId(structMousePick.GetCollisionMesh.GetIndex)
+                ' A mesh that is not in the mesh list, such as the water, leaves nothing picked.
+                If MeshPick.iPickedMesh = -1 Then Exit Sub
                 MeshPick.iPickedBodyType = Mesh(MeshPick.iPickedMesh).iBodyType
 
                 MeshPick.iPickedGroup = structMousePick.GetCollisionGroup
@@ -120,8 +122,8 @@ Partial Module MainEngine
                     ' square root treats the chunks as a square grid. Example: offset 300,
                     ' precision 256, real width 1024, 16 chunks gives 300 * 1 / 1024 * 4 = 1.17,
                     ' stored as 1.
-                    x = (structMousePick.GetCollisionImpact.x - .GetPosition.x) * (256 / .GetPrecision) / .GetLandRealWidth * System.Math.Sqrt(.GetChunkCount)
-                    y = (structMousePick.GetCollisionImpact.z - .GetPosition.z) * (256 / .GetPrecision) / .GetLandRealWidth * System.Math.Sqrt(.GetChunkCount)
+                    x = Int((structMousePick.GetCollisionImpact.x - .GetPosition.x) * (256 / .GetPrecision) / .GetLandRealWidth * System.Math.Sqrt(.GetChunkCount))
+                    y = Int((structMousePick.GetCollisionImpact.z - .GetPosition.z) * (256 / .GetPrecision) / .GetLandRealWidth * System.Math.Sqrt(.GetChunkCount))
                     .SetTerrainHole(x, y, CONST_TV_LANDSCAPE_HOLETYPE.TV_HOLE_ON)
 
                     ' Debug.Print writes only in debug builds.
@@ -396,7 +398,8 @@ Partial Module MainEngine
         Next textureI
     End Function
     ''' <summary>
-    ''' Maps an engine mesh index to its slot in Mesh and Meshes. The first match wins.
+    ''' Maps an engine mesh index to its slot in Mesh and Meshes. The first match wins, and with
+    ''' no match the result is -1.
     ''' </summary>
     Private Function Helper_GetMeshId(ByVal MeshIndex As Integer) As Short
 
@@ -407,6 +410,7 @@ Partial Module MainEngine
                 Return i
             End If
         Next i
+        Return -1
 
     End Function
     ''' <summary>

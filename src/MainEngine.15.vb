@@ -37,6 +37,7 @@ Partial Module MainEngine
 	Dim bKeyPressedNumPlus As Boolean
 	Dim bKeyPressedNumMinus As Boolean
 	Dim bKeyPressedRAlt As Boolean
+	Dim bKeyPressedL As Boolean
 	
 	
 	
@@ -95,7 +96,8 @@ Partial Module MainEngine
         Next i
 
         My.Computer.Clipboard.Clear()
-        My.Computer.Clipboard.SetText(strBuffer)
+        ' SetText refuses empty text, as when every temp mesh is still parked.
+        If strBuffer <> "" Then My.Computer.Clipboard.SetText(strBuffer)
     End Sub
 
 	Private Sub Helper_PlayerPosCopy (ByVal vPosi As TV_3DVECTOR)
@@ -417,10 +419,12 @@ Partial Module MainEngine
         '//////////////////////////////////////////////////////////
         If bEngineModePick = True And EngineSettings.bRealGameMode = False Then
             'MOVE TO YOUR PLACE
-            If Inp.IsKeyPressed(CONST_TV_KEY.TV_KEY_L) Then
-                ' There is no latch here, so holding L creates a landscape every frame. In vehicle
-                ' mode the same key also turns.
+            ' The latch makes one landscape a press. In vehicle mode the same key also turns.
+            If Inp.IsKeyPressed(CONST_TV_KEY.TV_KEY_L) And bKeyPressedL = False Then
                 Create_Landscape()
+                bKeyPressedL = True
+            ElseIf (Inp.IsKeyPressed(CONST_TV_KEY.TV_KEY_L) = False) Then
+                bKeyPressedL = False
             End If
 
             If ((MeshPick.iPickedMesh > -1) And (intNumMeshes > 0)) Then

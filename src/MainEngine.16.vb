@@ -143,7 +143,7 @@ Partial Module MainEngine
             If GameTimer.bEnabled And GameTimer.iShowTimer > 0 Then
                 ' Anchored to the lower-right corner. The right and bottom edges sit 20 pixels in,
                 ' unscaled.
-                .Draw_Texture(GameTimer.lStopwatchTex(GameTimer.iShowTimer), iScreenWidth - 176 * sHeightScale, iScreenHeight - 176 * sWidthScale, iScreenWidth - 20, iScreenHeight - 20, TV3D65TVGlobals_definst.RGBA(1, 1, 1, 0.7))
+                .Draw_Texture(GameTimer.lStopwatchTex(GameTimer.iShowTimer), iScreenWidth - 176 * sWidthScale, iScreenHeight - 176 * sHeightScale, iScreenWidth - 20, iScreenHeight - 20, TV3D65TVGlobals_definst.RGBA(1, 1, 1, 0.7))
             End If
 
             '2D HUD

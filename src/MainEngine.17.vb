@@ -177,7 +177,7 @@ Partial Module MainEngine
         Dim szNum As String
         Dim vTempAngle As TV_3DVECTOR
 
-        Dim intMeshIndex As Short
+        Dim intMeshIndex As Short = -1
 
         If CollObjType = CONST_TV_OBJECT_TYPE.TV_OBJECT_ACTOR Then
             ' Hits on an actor named "weapon" are ignored, and the bullet stays enabled and keeps
@@ -211,7 +211,7 @@ Partial Module MainEngine
         ElseIf CollObjType = CONST_TV_OBJECT_TYPE.TV_OBJECT_MESH Then
             szNum = UpgradeSupport.TV3D65TVGlobals_definst.GetMeshFromEntityID(Entity).GetTag()
 
-            ' An empty tag or "playerdummy" leaves intMeshIndex at its default 0.
+            ' An empty tag or "playerdummy" leaves intMeshIndex at -1, so no mesh is handled.
             If szNum <> "" And szNum <> "playerdummy" Then
                 intMeshIndex = CShort(szNum)
             End If

@@ -58,6 +58,8 @@ Partial Module MainEngine
                                     Dim strCheckMeshTag As String = TV3D65TVGlobals_definst.GetMeshFromEntityID(ACResult.iEntityID).GetTag
                                     If strCheckMeshTag <> "" And strCheckMeshTag <> "playerdummy" Then
                                         intCheckZombie = TV3D65TVGlobals_definst.GetMeshFromEntityID(ACResult.iEntityID).GetTag
+                                    Else
+                                        intCheckZombie = 0
                                     End If
                                     If intCheckZombie > 0 Then
                                         .Enable(False)

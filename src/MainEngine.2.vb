@@ -179,6 +179,7 @@ Partial Module MainEngine
         End If
 
         If Inp.IsKeyPressed(CONST_TV_KEY.TV_KEY_ESCAPE) = True And bKeyPressedEsc = False Then
+            bKeyPressedEsc = True
             If EngineSettings.bStartedByMenu = False Then
                 bDoLoop = False
                 bEndGameLoop = True
@@ -186,7 +187,7 @@ Partial Module MainEngine
                 bExitConfirm = True
                 bPause = True
             End If
-        ElseIf Inp.IsKeyPressed(CONST_TV_KEY.TV_KEY_E) = False Then
+        ElseIf Inp.IsKeyPressed(CONST_TV_KEY.TV_KEY_ESCAPE) = False Then
             bKeyPressedEsc = False
         End If
 

@@ -37,10 +37,8 @@ Partial Module MainEngine
                         Physics.DestroyBody((lPhyActors(intActorNo)))
                     Else
                         If .intDistance < 1.6 * iWorldScale Then
-                            ' Picking up a weapon the player lacks gives half of MaxAmmo but
-                            ' leaves bHandedOverGun unset. While the player stays within 1.6 *
-                            ' iWorldScale, the next update also adds the ammo bonus: MaxAmmo 30
-                            ' gives 15, then 30.
+                            ' Picking up a weapon the player lacks gives half of MaxAmmo and sets
+                            ' bHandedOverGun, so the body gives no ammo bonus after it.
                             If Not Player.Weapon(Weapon_GetWeapon(Actor(intActorNo).Weapon.name)).bHasIt Then
 
                                 'Get Actors Weapon
@@ -49,6 +47,7 @@ Partial Module MainEngine
                                 Weapon_Change(Actor(intActorNo).Weapon.name)
                                 Call Sound_Play(Sounds.sGetWeapon, .vAPos)
                                 Actor(intActorNo).Weapon.bHasIt = False
+                                .bHandedOverGun = True
                             Else
                                 ' bHandedOverGun limits the ammo bonus to one per body.
                                 If Not (.bHandedOverGun) Then

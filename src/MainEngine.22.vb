@@ -647,8 +647,9 @@ Partial Module MainEngine
 
                     'set the opacity
                     Materials.SetOpacity(TV3D65TVGlobals_definst.GetMat("button_material1"), InternalScripts(6).sngInternal_Sng(2))
-                    Meshes(Helper_GetMeshIndexFromID(800)).SetMaterial(TV3D65TVGlobals_definst.GetMat("button_material1"))
-                    Meshes(Helper_GetMeshIndexFromID(900)).SetMaterial(TV3D65TVGlobals_definst.GetMat("button_material1"))
+                    ' A planted target's button mesh is destroyed, so only the others are lit.
+                    If InternalScripts(6).bInternal_Bool(1) = False Then Meshes(Helper_GetMeshIndexFromID(800)).SetMaterial(TV3D65TVGlobals_definst.GetMat("button_material1"))
+                    If InternalScripts(6).bInternal_Bool(2) = False Then Meshes(Helper_GetMeshIndexFromID(900)).SetMaterial(TV3D65TVGlobals_definst.GetMat("button_material1"))
 
                     'check if the player presses E at the location
                     'helipad 1
@@ -793,7 +794,7 @@ Partial Module MainEngine
                     GameTimer.sngTimer -= 0.001 * sngTick
                     If System.Math.Round(GameTimer.sngTimer) <> GameTimer.iShowTimer Then
                         'play tick sound
-                        Sound_Play(InternalScripts(6).sInternal_Sound(1), Meshes(Helper_GetMeshIndexFromID(801)).GetPosition)
+                        Sound_Play(InternalScripts(6).sInternal_Sound(1), vPlayerTargetPos)
                     End If
                     'get current second(timer is in milliseconds)
                     GameTimer.iShowTimer = System.Math.Round(GameTimer.sngTimer)

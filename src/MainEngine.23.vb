@@ -41,16 +41,19 @@ Partial Module MainEngine
                         .Mesh_Script.vOldRot = Meshes(da).GetRotation
                     End If
                     Dim intCheckLimit As Short
+                    Dim bRunEnded As Boolean = False
                     intCheckLimit = da
                     If .Mesh_Script.bPlaying = True And Script_CheckLimit(intCheckLimit) Then
                         .Mesh_Script.bPlaying = False
+                        bRunEnded = True
                     End If
                     Dim intCheckLimit2 As Short
                     Dim db As Short
                     intCheckLimit2 = da
                     ' Script_CheckLimit also resets sngDelayTimer when the limit is reached, so
-                    ' the next run waits the full sngDelay again.
-                    If Script_CheckLimit(intCheckLimit2) And .Mesh_Script.bPlaying = False Then
+                    ' the next run waits the full sngDelay again. A run is counted only in the
+                    ' frame it ends, not in the idle frames after it.
+                    If bRunEnded And Script_CheckLimit(intCheckLimit2) And .Mesh_Script.bPlaying = False Then
                         'reset script
                         .Mesh_Script.sngTimerAll = 0
                         .Mesh_Script.intRepeatCounter += 1
@@ -608,12 +611,13 @@ Partial Module MainEngine
             Select Case .Mesh_Script.Script_Target(iScript_Action)
                 Case ENUM_Script_Target.TaPlayer
 
-                    ' A health pickup is refused only when health is exactly 100.
+                    ' A health pickup is refused at full health, 100, and fills no higher than that.
                     If Player.iHealth = 100 Then
                         Return 1
                     Else
                         Sound_Play(Sounds.sGetHealth, Meshes(intMeshID).GetPosition)
                         Player.iHealth += .Mesh_Script.intSpeed
+                        If Player.iHealth > 100 Then Player.iHealth = 100
                         ' A health pickup is used up: its physics body is destroyed and its mesh
                         ' hidden, so it cannot trigger again.
                         Physics.DestroyBody(lPhyMeshes(intMeshID))

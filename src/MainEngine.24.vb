@@ -659,7 +659,7 @@ Partial Module MainEngine
 				For t = i To 9
 					GUITxtArray(t).szText = GUITxtArray(t + 1).szText
 				Next t
-				GUITxtArray(i).szText = ""
+				GUITxtArray(10).szText = ""
 			End If
 		Next i
 	End Sub

@@ -298,7 +298,7 @@ Partial Module MainEngine
       Screen2D.Draw_FilledBox(0, 0, iScreenWidth, iScreenHeight, TV3D65TVGlobals_definst.RGBA(0.3F, 0, 0, 0.5F))
       Screen2D.Draw_Texture(lDieTex, 0, 0, iScreenWidth, iScreenHeight, TV3D65TVGlobals_definst.RGBA(1, 1, 1, sngBlackOutDeadAlpha))
       ' Cleared after the death screen has used it. Create_Level sets it again for a level with a
-      ' die_level node.
+      ' die_level node, and clears it for one without.
       strCustDieTex = ""
     Else
 
@@ -375,6 +375,7 @@ Partial Module MainEngine
     Else
 
       strDieLevel = ""
+      strCustDieTex = ""
 
     End If
 
@@ -401,8 +402,10 @@ Partial Module MainEngine
 
     Else
 
-      ' -1 is the "no custom load image" value tested in Render_LoadProgress.
+      ' -1 is the "no custom load image" value tested in Render_LoadProgress. The custom load
+      ' audio of a previous level is dropped too.
       lCustomLoadTex = -1
+      Sounds.sCustLoad = New soundtype
 
     End If
 

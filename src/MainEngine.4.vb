@@ -141,6 +141,7 @@ Partial Module MainEngine
                 Player.Weapon(i).bHasIt = F.ReadLine
                 Player.Weapon(i).CurrentAmmo = CInt(F.ReadLine)
             Next i
+            F.Close()
             ' The save is read once; later levels and deaths go on from the game in play.
             EngineSettings.bContinueGame = False
 

@@ -138,10 +138,10 @@ Partial Module MainEngine
                 Actor(intNumActors).szFileName = szModelName
 
                 For Each pTextures In pTexture
+                    layer = pTextures.attributes.getNamedItem("layer").text
                     If layer <> "-900" Then
                     lTexture = Textures.LoadTexture(pTextures.selectSingleNode("filename").text)
                     End If
-                    layer = pTextures.attributes.getNamedItem("layer").text
                     SingleMesh = False
 
                     ' Layer -999 stores the texture as the actor's blood texture instead of
@@ -471,7 +471,7 @@ Partial Module MainEngine
                         If szType = "dead_enemy" Then
 
                             'only reset type for calling AI_Actor_Update_States_DIE
-                            Actor(intNumActors).szAiType = CStr(szType)
+                            Actor(intNumActors + iCount2).szAiType = CStr(szType)
 
                             AI_Actor_Update_States_DIE(intNumActors + iCount2)
                         End If

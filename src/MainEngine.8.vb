@@ -366,12 +366,13 @@ Partial Module MainEngine
                     ' unchanged.
                     If sTemp = "1" Then Landscape(intNumLands).bWaterReflection = True
 
-                    ' This runs whether or not a body was created above, using whatever
-                    ' lPhyLandscapes holds for this landscape.
+                    ' The material group goes only to a body created above for this landscape.
                     sTemp = LandscapeNode.selectSingleNode("physics/physicmaterial").text
                     phyID = Physics.GetMaterialGroupByName(sTemp)
-                    Physics.SetBodyMaterialGroup(lPhyLandscapes(intNumLands), phyID)
-                    phyID = Physics.GetBodyMaterialGroup(lPhyLandscapes(intNumLands))
+                    If LandscapeNode.selectSingleNode("physics").attributes.getNamedItem("applies").text = "1" Then
+                        Physics.SetBodyMaterialGroup(lPhyLandscapes(intNumLands), phyID)
+                        phyID = Physics.GetBodyMaterialGroup(lPhyLandscapes(intNumLands))
+                    End If
 
 
                     intNumLands = intNumLands + 1

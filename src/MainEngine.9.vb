@@ -67,12 +67,12 @@ Private Sub Create_Vehicles()
         For Each xele In xelelist ' begin
 
             ' Only entries whose load attribute is exactly "1" are built and counted. Any other
-            ' value skips the whole entry.
-            If xele.attributes.getNamedItem("load").text = "1" Then
+            ' value, or no load attribute, skips the whole entry.
+            If xele.attributes.getNamedItem("load")?.text = "1" Then
                 'basics
                 Vehicles(intNumVehicles).intVehicleID = xele.attributes.getNamedItem("id").text
-                'attachments
-                If xele.selectSingleNode("attachments").attributes.getNamedItem("hasit").text = 1 Then
+                'attachments (an entry with no attachments element has none)
+                If xele.selectSingleNode("attachments")?.attributes.getNamedItem("hasit").text = 1 Then
                     ' This flag decides the rest of the build. With it set, the chassis is an
                     ' actor (Vehicle_ChassisA), which can rotate bones. Without it, the chassis is
                     ' a static mesh (Vehicle_ChassisS). Only one of the two is created per

@@ -275,8 +275,8 @@ Partial Module MainEngine
 
 
         ' The counter is raised before use, so slot 0 is never filled. VideoPlayer has indices 0
-        ' to 10, so ten calls fill it.
-        iCurrVideo = iCurrVideo + 1
+        ' to 10: after slot 10 the counter goes back to 1, whose video was released when it ended.
+        iCurrVideo = iCurrVideo Mod UBound(VideoPlayer) + 1
 
         Dim size As System.Drawing.Size = New System.Drawing.Size()
         size.Width = EngineSettings.iResW
@@ -404,7 +404,8 @@ Partial Module MainEngine
 
             'Decimal set like local
         ElseIf strDecimal = "," Then
-            SngNt = szValue
+            strNewVal = Replace(szValue, ".", ",")
+            SngNt = strNewVal
         End If
         CConv = SngNt
     End Function

@@ -550,26 +550,27 @@ Partial Module MainEngine
     End Sub
 
     Private Sub Sound_UnloadLevelSounds()
-        ' Any failing release is skipped and the remaining sounds are still released.
+        ' Any failing release is skipped and the remaining sounds are still released. An ambient
+        ' recorded in lAllSounds is left to the last loop, so no handle is released twice.
         On Error Resume Next
         If EngineSettings.bSoundEnable = True Then
             Dim sCount As Short
             Dim result As Object
 
             For sCount = 0 To intNumMeshes - 1
-                If Mesh(sCount).sAmbient.lSound <> 0 Then
+                If Mesh(sCount).sAmbient.lSound <> 0 And Array.IndexOf(lAllSounds, Mesh(sCount).sAmbient.lSound) = -1 Then
                     result = fmodex.FMOD_Sound_Release(Mesh(sCount).sAmbient.lSound)
                 End If
             Next
 
             For sCount = 0 To intNumSprites - 1
-                If Sprites(sCount).sAmbient.lSound <> 0 Then
+                If Sprites(sCount).sAmbient.lSound <> 0 And Array.IndexOf(lAllSounds, Sprites(sCount).sAmbient.lSound) = -1 Then
                     result = fmodex.FMOD_Sound_Release(Sprites(sCount).sAmbient.lSound)
                 End If
             Next
 
             For sCount = 0 To intNumScripts - 1
-                If Scripts(sCount).sAmbient.lSound <> 0 Then
+                If Scripts(sCount).sAmbient.lSound <> 0 And Array.IndexOf(lAllSounds, Scripts(sCount).sAmbient.lSound) = -1 Then
                     result = fmodex.FMOD_Sound_Release(Scripts(sCount).sAmbient.lSound)
                 End If
             Next
@@ -636,7 +637,7 @@ Partial Module MainEngine
     ''' When sound is disabled, this returns an empty soundtype whose lSound is 0, which callers
     ''' test with lSound &lt;&gt; 0. A zero min or max distance keeps the file's own value. bLoud
     ''' forces the default volume to 1. If all 200 lAllSounds slots are taken, the handle is not
-    ''' recorded and Sound_UnloadLevelSounds will not release it.
+    ''' recorded and Sound_UnloadLevelSounds releases it only as a mesh, sprite or script ambient.
     ''' </summary>
     Private Function Sound_Create(ByRef szFile As String, Optional ByRef sMinDist As Single = 0, Optional ByRef sMaxDist As Single = 0, Optional ByRef bLoop As Boolean = False, Optional ByRef b2DSound As Boolean = False, Optional ByRef lSoundPriority As Integer = 128, Optional ByVal bLoud As Boolean = False) As soundtype
         Dim sngFrequency, sngPan As Single

@@ -173,6 +173,12 @@ Public Class AiVehicleTests
                           Dim vLeft = Game.Field("vPos")
                           Game.Press(Keys.W, 20)
                           Assert.True(Game.Field("vPos").z <> vLeft.z Or Game.Field("vPos").x <> vLeft.x, "the player did not walk on")
+                          Dim szLevel As String = Game.LevelVariant("02_vehicle.xml", "<attachments hasit=""1""><attachment id=""0"" axis=""y"" limit1=""-999"" limit2=""0"" speed=""1"">turret</attachment><attachment id=""1"" axis=""x"" limit1=""-10"" limit2=""20"" speed=""1"">gun</attachment></attachments>", "")
+                          Game.Start(szLevel)                                           ' a vehicle with no attachments element has a static chassis
+                          IO.File.Delete(IO.Path.Combine(Application.StartupPath, "levels", szLevel))
+                          oVehicle = CType(Game.Field("Vehicles"), Array).GetValue(0)
+                          Assert.False(oVehicle.bHasAttachment)
+                          Assert.NotNull(oVehicle.Vehicle_ChassisS)
                       End Sub)
     End Sub
 End Class

@@ -91,6 +91,26 @@ Public Class EditorTests
                           Game.Window.Focus()
                           AddModel("models\crate.x")
                           Assert.Equal(20063, CInt(Game.Field("Mesh")(CInt(Game.Member("MeshPick", "iPickedMesh"))).intId))
+                          Dim szLevel As String = Game.LevelVariant("00_prison.xml", "<mesh id=""1"" ", "<mesh id=""9900"" ")   ' a level id equal to the first new id
+                          Game.Start(szLevel, "-Real game mode,+Pick mode")
+                          IO.File.Delete(IO.Path.Combine(Application.StartupPath, "levels", szLevel))
+                          Game.Window.Focus()
+                          AddModel("models\crate.x")
+                          Assert.Equal(9901, CInt(Game.Field("Mesh")(CInt(Game.Member("MeshPick", "iPickedMesh"))).intId))
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ShotAtAnAddedModel_HitsNoLevelMesh()
+        Game.Play(Me, Sub()
+                          Game.Start("01_start.xml", "-Real game mode,+Pick mode,+No actors")
+                          AddModel("models\crate.x", "0 1.3 -5")                   ' an added mesh has no tag
+                          Game.Press(Keys.F11)
+                          FramesUntil(Function() Not Game.Member("Player", "bPlayerDrawing"), 300)
+                          Game.AimAt(0, -10)
+                          Game.Click(MouseButtons.Left)
+                          Game.Frames(10)
+                          Assert.Equal(0, CInt(Game.Field("Mesh")(0).MMaterial.sSound.lChannel))     ' mesh 0, the floor, plays no dirt sound
                       End Sub)
     End Sub
 
@@ -108,6 +128,13 @@ Public Class EditorTests
                           Game.Click(MouseButtons.Left)
                           Game.KeyUp(Keys.RShiftKey)
                           Assert.Equal(CInt(Game.CallSub("Helper_GetMeshIndexFromID", 106)), CInt(Game.Member("MeshPick", "iPickedMesh")))
+                          ' The water (y -10, under the land) is no mesh of the level's list: looking down at it picks nothing.
+                          Game.Field("Physics").SetBodyPosition(Game.Field("lPhyPlayer")(1), 0.0F, -8.0F, 80.0F)
+                          Game.MouseMove(Game.iMouseX, Game.Window.ClientSize.Height) : Game.Frames(3)
+                          Game.KeyDown(Keys.RShiftKey)
+                          Game.Click(MouseButtons.Left)
+                          Game.KeyUp(Keys.RShiftKey)
+                          Assert.Equal(-1, CInt(Game.Member("MeshPick", "iPickedMesh")))
                       End Sub)
     End Sub
 
@@ -154,8 +181,11 @@ Public Class EditorTests
                           Game.Press(Keys.Delete)
                           Assert.False(oMesh.IsEnabled)
                           Dim oLand As Object = Game.Field("Landscapes")(0)
-                          Game.Press(Keys.L)
-                          Assert.NotSame(oLand, Game.Field("Landscapes")(0))
+                          Game.KeyDown(Keys.L) : Game.Frames(1)
+                          Dim oNewLand As Object = Game.Field("Landscapes")(0)
+                          Game.Frames(5) : Game.KeyUp(Keys.L) : Game.Frames(1)
+                          Assert.NotSame(oLand, oNewLand)
+                          Assert.Same(oNewLand, Game.Field("Landscapes")(0))        ' held, L rebuilds once
                           Assert.True(Game.Field("intNumLands") > 0)
                       End Sub)
     End Sub
@@ -195,6 +225,11 @@ Public Class EditorTests
                           Dim szNodes() As String = Clipboard.GetText().Split(New String() {vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
                           Assert.Equal(iFree + 1, szNodes.Length)
                           Assert.All(szNodes, Sub(szNode) Assert.Matches("^<node><x>[-0-9.,]+</x><y>[-0-9.,]+</y><z>[-0-9.,]+</z></node>$", szNode))
+                          Game.Start("00_prison.xml", "-Real game mode,+Pick mode")     ' no AI nodes, so every marker is parked
+                          Game.Window.Focus()
+                          Clipboard.SetText("before")
+                          Game.Press(Keys.P)                                        ' nothing to copy: the clipboard is only cleared
+                          Assert.Equal("", Clipboard.GetText())
                       End Sub)
     End Sub
 

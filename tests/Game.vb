@@ -59,6 +59,15 @@ Public Module Game
     Public Function CallSub(ByVal szName As String, ByVal ParamArray oArgs() As Object) As Object
         Return tEngine.GetMethod(szName, BF).Invoke(Nothing, oArgs)
     End Function
+
+    ''' <summary>Writes levels\zz_szLevel, a copy of the level with szOld replaced by szNew, and returns its name; the caller deletes it.</summary>
+    Public Function LevelVariant(ByVal szLevel As String, ByVal szOld As String, ByVal szNew As String) As String
+        Dim szDir As String = IO.Path.Combine(Application.StartupPath, "levels")
+        Dim szText As String = IO.File.ReadAllText(IO.Path.Combine(szDir, szLevel))
+        Assert.Contains(szOld, szText)
+        IO.File.WriteAllText(IO.Path.Combine(szDir, "zz_" & szLevel), szText.Replace(szOld, szNew))
+        Return "zz_" & szLevel
+    End Function
 #End Region
 
 #Region "Start and frames"

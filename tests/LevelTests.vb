@@ -29,6 +29,18 @@ Public Class LevelTests
                               Assert.Equal(CountIn(szFile, "//level/leveldata/scripts/script"), CInt(Game.Field("intNumScripts")))
                               Assert.Equal(CountIn(szFile, "//level/leveldata/sprites/sprite"), CInt(Game.Field("intNumSprites")))
                           Next
+                          Game.SetField("szCHANGELEVEL", "00_prison.xml")             ' no load image: the boss level's load audio is dropped
+                          Game.Frames(2)
+                          Assert.Equal(0, CInt(Game.Member("Sounds", "sCustLoad").lSound))
+                      End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub LevelNumbers_ReadWithAPointOrAComma_InACommaLocale()
+        Game.Play(Me, Sub()
+                          Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+                          Assert.Equal(1.5F, CSng(Game.CallSub("CConv", "1.5")))
+                          Assert.Equal(1.5F, CSng(Game.CallSub("CConv", "1,5")))
                       End Sub)
     End Sub
 

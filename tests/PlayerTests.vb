@@ -218,6 +218,12 @@ Public Class PlayerTests
                           Game.MouseMove(100, 300) : Game.MouseMove(100, 100) : Game.Frames(3)
                           Game.Press(Keys.W, 10)
                           Assert.True(System.Math.Abs(Game.Field("vPos").y - sngY) > 0.05)
+                          Dim vFrom = Game.Field("vPos")
+                          Game.AimAt(vFrom.x + 10, vFrom.z + 10)                        ' level, 45 degrees right: as far across as ahead
+                          vFrom = Game.Field("vPos")
+                          Game.Press(Keys.W, 10)
+                          Dim vTo = Game.Field("vPos")
+                          Assert.InRange(CDbl((vTo.x - vFrom.x) / (vTo.z - vFrom.z)), 0.8, 1.25)
                           Game.Press(Keys.F12)
                           Assert.False(Game.Field("bEngineModeViewer"))
                           Assert.True(Game.Member("EngineSettings", "bRenderHUD"))

@@ -96,6 +96,8 @@ Public Class ScriptTests
                           Next
                           Assert.True(Game.Field("Mesh")(IndexOf(114)).Mesh_Script.ScriptSprite.bSpriteActive)
                           Assert.Equal(4.0F, CSng(MeshOf(114).GetPosition().y))
+                          Game.Frames(20)
+                          Assert.Equal(1, CInt(Game.Field("Mesh")(IndexOf(114)).Mesh_Script.intRepeatCounter))    ' one of its two runs, not one a frame after
                       End Sub)
     End Sub
 
@@ -168,7 +170,7 @@ Public Class ScriptTests
                           WalkTo(-12, 0, 1)
                           Game.SetMember("Player", "iHealth", CShort(88))
                           WalkTo(-12, 6, 1)
-                          Assert.Equal(113, CInt(Game.Member("Player", "iHealth")))
+                          Assert.Equal(100, CInt(Game.Member("Player", "iHealth")))       ' 88 + 25 fills to 100, no higher
                           Assert.False(MeshOf(120).IsEnabled())
                       End Sub)
     End Sub
@@ -218,6 +220,11 @@ Public Class ScriptTests
                           Assert.Equal(60, CInt(Game.Member("Player", "iHealth")))
                           Assert.Equal(1, CInt(Game.Member("Player", "iSelWeapon")))
                           Assert.True(Game.Member("Player", "Weapon")(1).bHasIt)
+                          Game.Window.Focus()
+                          Game.Field("Physics").SetBodyPosition(Game.Field("lPhyPlayer")(1), 0.0F, 1.0F, 10.0F)
+                          Game.Press(Keys.E, 3)                                         ' the prison's way back saves again
+                          Game.Frames(5)
+                          Assert.Equal("01_start.xml", IO.File.ReadAllLines(szFile.Replace("\", "/"))(0))
                           IO.File.Delete(szFile.Replace("\", "/"))
                       End Sub)
     End Sub

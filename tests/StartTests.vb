@@ -52,6 +52,13 @@ Public Class StartTests
                           Assert.Null(Game.Field("VideoPlayer")(2))
                           Assert.False(Game.Window.VideoPicture.Visible)
                           Assert.True(Game.Field("bEnableEngine"))
+                          For iVideo As Integer = 3 To 11                               ' the eleventh video takes slot 1 again
+                              Game.SetField("szCHANGELEVEL", "04_boss.xml")
+                              Game.Frames(2)
+                              Game.Pump(Function() Not Game.Window.VideoTimer.Enabled)
+                          Next
+                          Assert.Equal(1, CInt(Game.Field("iCurrVideo")))
+                          Assert.True(Game.Field("bEnableEngine"))
                       End Sub)
     End Sub
 
