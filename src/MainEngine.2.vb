@@ -209,8 +209,6 @@ Partial Module MainEngine
     ''' </summary>
     Private Sub Render_Rendersurface()
         ' Renders rendersurfaces
-        Dim bDelMesh As Boolean
-
         If bLevelHasWater = True Then
             If EngineSettings.bWaterShader = True Then
                 WaterMesh.Enable(False)
@@ -218,14 +216,12 @@ Partial Module MainEngine
 
                 ' Non-optimized reflection
                 Render_Atmosphere()
-                bDelMesh = True
-                Render_Meshes(bDelMesh)
+                Render_Meshes(True)
                 WaterRSurface1.EndRender()
 
                 WaterRSurface2.StartRender()
                 Render_Atmosphere()
-                bDelMesh = True
-                Render_Meshes(bDelMesh)
+                Render_Meshes(True)
                 WaterRSurface2.EndRender()
 
                 WaterMesh.Enable(True)
@@ -238,16 +234,8 @@ Partial Module MainEngine
         If EngineSettings.bDOF = True Then
             DOFSurface1.StartRender()
             Render_Atmosphere()
-            Dim bDelLand As Boolean
-            bDelLand = False
-
-            Render_Landscapes(bDelLand)
-            bDelLand = False
-
-            Dim bDelActors As Boolean
-            bDelActors = True
-
-            Render_Actors(bDelLand, bDelActors)
+            Render_Landscapes(False)
+            Render_Actors(False, True)
             Render_Meshes(False)
 
             DOFSurface1.EndRender()
@@ -260,16 +248,8 @@ Partial Module MainEngine
         If EngineSettings.bGlow = True Then
             GlowRSurface1.StartRender()
             Render_Atmosphere()
-            Dim bDelLand As Boolean
-            bDelLand = False
-
-            Render_Landscapes(bDelLand)
-            bDelLand = False
-
-            Dim bDelActors As Boolean
-            bDelActors = True
-
-            Render_Actors(bDelLand, bDelActors)
+            Render_Landscapes(False)
+            Render_Actors(False, True)
             Render_Meshes(False)
             GlowRSurface1.EndRender()
             GFXEffects.UpdateGlow()

@@ -236,7 +236,7 @@ Partial Module MainEngine
         Scene.SetViewFrustum(60, 2000)
         Scene.SetShadeMode(EngineSettings.iShademode)
         Scene.SetShadowParameters(UpgradeSupport.TV3D65TVGlobals_definst.RGBA(0.1, 0.1, 0.1, 0.4), False)
-        Scene.SetAutoTransColor(CInt(-327764), False)
+        Scene.SetAutoTransColor(-327764, False)
 
         Screen2D.Settings_SetAlphaBlending(True, CONST_TV_BLENDINGMODE.TV_BLEND_ALPHA)
         Screen2D.Settings_SetAlphaTest(False, 0)
@@ -387,9 +387,6 @@ Partial Module MainEngine
             bQuitLoop = False
             Engine_GameLoop()
         End If
-
-        Exit Sub
-
     End Sub
 
     Private Function CConv(ByRef szValue As String) As Single
@@ -435,9 +432,6 @@ Partial Module MainEngine
             Next
 
         End If
-
-        Exit Sub
-
     End Sub
 
     Private Sub Vehicle_RotateAttachment(ByRef VehicleId As Short, ByRef AttID As Short, ByRef Rotation As Short)
@@ -519,9 +513,6 @@ Partial Module MainEngine
                 End If
             Next i
         End If
-
-        Exit Sub
-
     End Sub
 
     Private Sub Vehicle_Acc(ByRef VehicleId As Short)
@@ -541,8 +532,6 @@ Partial Module MainEngine
 
         Physics.SetVehicleWheelTorque(Vehicles(VehicleId).lPhyVehicle, Vehicles(VehicleId).lPhyWheels(1), sngAccFWDTemp, -1000)
         Physics.SetVehicleWheelTorque(Vehicles(VehicleId).lPhyVehicle, Vehicles(VehicleId).lPhyWheels(3), sngAccFWDTemp, -1000)
-
-        Exit Sub
     End Sub
 
     Private Sub Vehicle_DeAcc(ByRef VehicleId As Short)
