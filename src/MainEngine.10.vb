@@ -406,7 +406,7 @@ Partial Module MainEngine
 
                     MiniMeshes(intNumMiniMeshes).SetMaterial(TV3D65TVGlobals_definst.GetMat(xnSingleMesh.selectSingleNode("lightmaterial").text))
                     MiniMeshes(intNumMiniMeshes).SetAlphaTest(True, shorMiniMeshTransparency, True)
-                    MiniMeshes(intNumMiniMeshes).SetCullMode(CInt(CShort(xnSingleMesh.selectSingleNode("cullmode").text)))
+                    MiniMeshes(intNumMiniMeshes).SetCullMode(CShort(xnSingleMesh.selectSingleNode("cullmode").text))
 
                     ' This is advanced only for loaded meshes, so skipped nodes leave no gaps
                     ' among the filled slots.

@@ -13,22 +13,21 @@ Partial Module MainEngine
         Dim xmlAttrNode As MSXML2.IXMLDOMNode 'Optional attribute or child node.
 
         Dim lS As Short 'Counter for For-Loops.
-        Dim lTmp As Integer 'Temp long for something.
         Dim iTexID As Integer
 
-        Dim iTmp As Short
+        Dim iPhysicsType As Short
         Dim sngMass As Single
         Dim sngLimitUp, sngLimitDown As Single
         Dim dblScaleXZ, dblScaleY As Double
-        Dim iTmp4 As Short
+        Dim iNumCopies As Short
         Dim sngLiqDensity, sngLinFriction, sngAngFriction As Single
         Dim sngLinThreshold, sngAngThreshold, sngFreezeStep As Single
 
-        Dim iTmp6, iTmp7, iTmp8, iTmp11 As Short
+        Dim iBuoyancy, iTmp7, iYOffset, iLandHeight As Short
 
         Dim lCount As Object
         Dim iTmp9 As Short
-        Dim iTmp10 As Short
+        Dim iModelCenter As Short
 
         Dim iMeshID As Short
         Dim bPhysicsMesh As Boolean
@@ -37,14 +36,14 @@ Partial Module MainEngine
         Dim bAlpha As Boolean
         Dim bAlphaTest As Boolean
         Dim bNoBulletColl As Boolean
-        Dim bTmp7 As Boolean
+        Dim bBodyMovable As Boolean
         Dim iScriptID As Short
         Dim lAlphaTest As Short
         Dim bPrerender As Boolean
         Dim sMMaterial As String
         Dim sPhysMaterial As String
         Dim sMeshFile As String
-        Dim iQuadID As Integer
+        Dim iLayer As Integer
 
         xmlNodes = LevelLoader.selectNodes("//level/leveldata/meshes/mesh")
         intNumMeshes = 0
@@ -90,9 +89,9 @@ Partial Module MainEngine
                 ' Number of copies beyond the base mesh. With no position it is -1: the
                 ' per-instance loops run zero times and intNumMeshes does not advance past this
                 ' node.
-                iTmp4 = CShort(xmlNodes.length - 1)
+                iNumCopies = CShort(xmlNodes.length - 1)
 
-                iTmp11 = CShort(xmlNode.attributes.getNamedItem("landheight").text)
+                iLandHeight = CShort(xmlNode.attributes.getNamedItem("landheight").text)
 
                 xmlAttrNode = xmlNode.attributes.getNamedItem("merge")
                 If Not xmlAttrNode Is Nothing Then
@@ -127,7 +126,7 @@ Partial Module MainEngine
                 End If
 
                 ' Vertical offset added to every position of this node.
-                iTmp8 = CShort(xmlNode.attributes.getNamedItem("y").text)
+                iYOffset = CShort(xmlNode.attributes.getNamedItem("y").text)
 
                 dblScaleY = CDbl(xmlNode.attributes.getNamedItem("scaley").text)
                 dblScaleXZ = CDbl(xmlNode.attributes.getNamedItem("scalexz").text)
@@ -195,8 +194,7 @@ Partial Module MainEngine
                 ' override it.
                 xmlNodes = xmlNode.selectNodes("lightmaterials_group/lightmaterial_group")
                 For Each xmlNode2 As MSXML2.IXMLDOMNode In xmlNodes
-                    lTmp = CInt(xmlNode2.attributes.getNamedItem("group").text)
-                    Meshes(intNumMeshes).SetMaterial(UpgradeSupport.TV3D65TVGlobals_definst.GetMat(xmlNode2.text), lTmp)
+                    Meshes(intNumMeshes).SetMaterial(UpgradeSupport.TV3D65TVGlobals_definst.GetMat(xmlNode2.text), CInt(xmlNode2.attributes.getNamedItem("group").text))
                 Next xmlNode2
 
                 Meshes(intNumMeshes).SetLightingMode(CType(2, CONST_TV_LIGHTINGMODE))
@@ -214,16 +212,16 @@ Partial Module MainEngine
                 For Each xmlNode2 As MSXML2.IXMLDOMNode In xmlNodes
                     ' Layer -1 loads a plain texture. Any other value loads a bump texture into
                     ' that layer.
-                    iQuadID = xmlNode2.attributes.getNamedItem("layer").text
-                    If iQuadID <> -1 Then
+                    iLayer = xmlNode2.attributes.getNamedItem("layer").text
+                    If iLayer <> -1 Then
                         iTexID = Textures.LoadBumpTexture((xmlNode2.selectSingleNode("filename").text))
                     Else : iTexID = Textures.LoadTexture((xmlNode2.selectSingleNode("filename").text))
                     End If
-                    If iQuadID <> -1 Then
+                    If iLayer <> -1 Then
                         ' Group -1 applies the texture to the whole mesh.
                         If xmlNode2.attributes.getNamedItem("group").text <> -1 Then
-                            Meshes(intNumMeshes).SetTextureEx(iQuadID, iTexID, CInt(xmlNode2.attributes.getNamedItem("group").text))
-                        Else : Meshes(intNumMeshes).SetTextureEx(iQuadID, iTexID)
+                            Meshes(intNumMeshes).SetTextureEx(iLayer, iTexID, CInt(xmlNode2.attributes.getNamedItem("group").text))
+                        Else : Meshes(intNumMeshes).SetTextureEx(iLayer, iTexID)
                         End If
                     Else
                         If xmlNode2.attributes.getNamedItem("group").text <> -1 Then
@@ -232,7 +230,7 @@ Partial Module MainEngine
                         End If
                     End If
                     ' Layers 131 to 133 switch the mesh to lighting mode 4.
-                    If iQuadID = 131 Or iQuadID = 132 Or iQuadID = 133 Then
+                    If iLayer = 131 Or iLayer = 132 Or iLayer = 133 Then
                         Meshes(intNumMeshes).SetLightingMode(CType(4, CONST_TV_LIGHTINGMODE))
                     End If
                 Next xmlNode2
@@ -303,20 +301,20 @@ Partial Module MainEngine
                 ' Each mesh node fills one base slot at intNumMeshes and one copy slot per extra
                 ' position right after it. Example: three mesh nodes give arrays 0..2; a node with
                 ' four positions adds three slots, making them 0..5.
-                If iTmp4 > 0 Then
-                    ReDim Preserve lPhyMeshes(UBound(lPhyMeshes) + iTmp4)
-                    ReDim Preserve lPhyMeshesHinge(UBound(lPhyMeshes) + iTmp4)
-                    ReDim Preserve Meshes(UBound(Meshes) + iTmp4)
-                    ReDim Preserve Mesh(UBound(Mesh) + iTmp4)
+                If iNumCopies > 0 Then
+                    ReDim Preserve lPhyMeshes(UBound(lPhyMeshes) + iNumCopies)
+                    ReDim Preserve lPhyMeshesHinge(UBound(lPhyMeshes) + iNumCopies)
+                    ReDim Preserve Meshes(UBound(Meshes) + iNumCopies)
+                    ReDim Preserve Mesh(UBound(Mesh) + iNumCopies)
 
-                    For lS = 1 To iTmp4
+                    For lS = 1 To iNumCopies
                         ' Copies are made only after materials, textures, cull mode, boundings and
                         ' normals are set on the base mesh. The visgroup arrays are assigned by
                         ' reference, so all instances of one node share the same array objects.
-                        Meshes(CShort(intNumMeshes + lS)) = Meshes(intNumMeshes).Duplicate(-1, True)
-                        Mesh(CShort(intNumMeshes + lS)).intMeshIndex = Meshes(CShort(intNumMeshes + lS)).GetIndex
-                        Mesh(CShort(intNumMeshes + lS)).szVisGroup = Mesh(intNumMeshes).szVisGroup
-                        Mesh(CShort(intNumMeshes + lS)).bVisGroupToggleColl = Mesh(intNumMeshes).bVisGroupToggleColl
+                        Meshes(intNumMeshes + lS) = Meshes(intNumMeshes).Duplicate(-1, True)
+                        Mesh(intNumMeshes + lS).intMeshIndex = Meshes(intNumMeshes + lS).GetIndex
+                        Mesh(intNumMeshes + lS).szVisGroup = Mesh(intNumMeshes).szVisGroup
+                        Mesh(intNumMeshes + lS).bVisGroupToggleColl = Mesh(intNumMeshes).bVisGroupToggleColl
                     Next lS
                 End If
 
@@ -326,15 +324,15 @@ Partial Module MainEngine
                     ' With a landscape index, the height comes from that landscape at x,z plus the
                     ' node's y offset, and the position's own y is ignored. Example: ground 12.5
                     ' and y 2 give 14.5.
-                    If iTmp11 > -1 Then
+                    If iLandHeight > -1 Then
                         Meshes(intNumMeshes + lCount).SetPosition( _
                             CConv(xmlNode2.selectSingleNode("x").text), _
-                            Landscapes(iTmp11).GetHeight(CConv(xmlNode2.selectSingleNode("x").text), CConv(xmlNode2.selectSingleNode("z").text)) + iTmp8, _
+                            Landscapes(iLandHeight).GetHeight(CConv(xmlNode2.selectSingleNode("x").text), CConv(xmlNode2.selectSingleNode("z").text)) + iYOffset, _
                             CConv(xmlNode2.selectSingleNode("z").text))
                     Else
                         Meshes(intNumMeshes + lCount).SetPosition( _
                             CConv(xmlNode2.selectSingleNode("x").text), _
-                            CConv(xmlNode2.selectSingleNode("y").text) + iTmp8, _
+                            CConv(xmlNode2.selectSingleNode("y").text) + iYOffset, _
                             CConv(xmlNode2.selectSingleNode("z").text))
                     End If
                     ' Only the yaw is randomised, 0 to 360 degrees. Rotation nodes below overwrite
@@ -368,8 +366,8 @@ Partial Module MainEngine
 
                 ' A single scale node is spread to every instance of this node.
                 If lCount = 1 Then
-                    For lS = CShort(1) To iTmp7 - 1
-                        Meshes(CShort(intNumMeshes + lS)).SetScale(Meshes(intNumMeshes).GetScale.x, Meshes(intNumMeshes).GetScale.y, Meshes(intNumMeshes).GetScale.z)
+                    For lS = 1 To iTmp7 - 1
+                        Meshes(intNumMeshes + lS).SetScale(Meshes(intNumMeshes).GetScale.x, Meshes(intNumMeshes).GetScale.y, Meshes(intNumMeshes).GetScale.z)
                     Next lS
                 End If
 
@@ -394,7 +392,7 @@ Partial Module MainEngine
                 sngLimitUp = CSng(xmlNode.selectSingleNode("physics/door").attributes.getNamedItem("l1").text)
                 sngLimitDown = CSng(xmlNode.selectSingleNode("physics/door").attributes.getNamedItem("l2").text)
 
-                iTmp6 = CShort(xmlNode.selectSingleNode("physics/buoyancy").text)
+                iBuoyancy = CShort(xmlNode.selectSingleNode("physics/buoyancy").text)
                 sngLiqDensity = CSng(xmlNode.selectSingleNode("physics/buoyancy").attributes.getNamedItem("liqdest").text)
                 sngLinFriction = CSng(xmlNode.selectSingleNode("physics/buoyancy").attributes.getNamedItem("lfrict").text)
                 sngAngFriction = CSng(xmlNode.selectSingleNode("physics/buoyancy").attributes.getNamedItem("africt").text)
@@ -404,13 +402,13 @@ Partial Module MainEngine
                 sngAngThreshold = CSng(xmlNode.selectSingleNode("physics/autofreeze").attributes.getNamedItem("athr").text)
                 sngFreezeStep = CSng(xmlNode.selectSingleNode("physics/autofreeze").attributes.getNamedItem("step").text)
 
-                iTmp10 = CShort(xmlNode.selectSingleNode("physics/modelcenter").text)
+                iModelCenter = CShort(xmlNode.selectSingleNode("physics/modelcenter").text)
                 Dim vCenter As TV_3DVECTOR
                 vCenter.x = CSng(xmlNode.selectSingleNode("physics/modelcenter").attributes.getNamedItem("x").text)
                 vCenter.y = CSng(xmlNode.selectSingleNode("physics/modelcenter").attributes.getNamedItem("y").text)
                 vCenter.z = CSng(xmlNode.selectSingleNode("physics/modelcenter").attributes.getNamedItem("z").text)
 
-                iTmp = CShort(xmlNode.selectSingleNode("physics/type").text)
+                iPhysicsType = CShort(xmlNode.selectSingleNode("physics/type").text)
 
                 xmlAttrNode = xmlNode.selectSingleNode("physics/nobulletcoll")
                 If Not xmlAttrNode Is Nothing Then
@@ -423,55 +421,55 @@ Partial Module MainEngine
                     bNoBulletColl = False
                 End If
 
-                bTmp7 = CBool(xmlNode.selectSingleNode("physics/moveable").text)
+                bBodyMovable = CBool(xmlNode.selectSingleNode("physics/moveable").text)
 
                 ' Without applies="1" no bodies or joints are created, and the lPhyMeshes slots
                 ' keep their default.
                 If xmlNode.selectSingleNode("physics").attributes.getNamedItem("applies").text = "1" Then
-                    For lS = 0 To iTmp4
+                    For lS = 0 To iNumCopies
                         If sRefl = "1" Then
-                            Mesh(CShort(intNumMeshes + lS)).bWaterReflection = True
+                            Mesh(intNumMeshes + lS).bWaterReflection = True
                         End If
 
                         ' A static body is type 2. Otherwise the body is dynamic, type 1, with the
                         ' given mass and the shape from physics/type.
                         If bPhysicsMesh = True Then
-                            lPhyMeshes(CShort(intNumMeshes + lS)) = Physics.CreateStaticMeshBody(Meshes(CShort(intNumMeshes + lS)), True, False)
-                            Mesh(CShort(intNumMeshes + lS)).iBodyType = 2
+                            lPhyMeshes(intNumMeshes + lS) = Physics.CreateStaticMeshBody(Meshes(intNumMeshes + lS), True, False)
+                            Mesh(intNumMeshes + lS).iBodyType = 2
                         Else
-                            Mesh(CShort(intNumMeshes + lS)).iBodyType = 1
+                            Mesh(intNumMeshes + lS).iBodyType = 1
                             If iTmp9 = 0 Then
-                                lPhyMeshes(CShort(intNumMeshes + lS)) = Physics.CreateMeshBody(sngMass, Meshes(CShort(intNumMeshes + lS)), iTmp)
+                                lPhyMeshes(intNumMeshes + lS) = Physics.CreateMeshBody(sngMass, Meshes(intNumMeshes + lS), iPhysicsType)
                             Else
-                                Dim Scale As TV_3DVECTOR = Meshes(CShort(intNumMeshes + lS)).GetScale
-                                lPhyMeshes(CShort(intNumMeshes + lS)) = Physics.CreateMeshBody(sngMass, Meshes(CShort(intNumMeshes + lS)), iTmp, False)
-                                lPhyMeshesHinge(CShort(intNumMeshes + lS)) = Physics.CreateHingeJoint(lPhyMeshes(CShort(intNumMeshes + lS)), -1, Math.VAdd(Meshes(CShort(intNumMeshes + lS)).GetPosition, vCenter), UpgradeSupport.TV3D65TVGlobals_definst.Vector(0.0!, 1.0!, 0.0!))
-                                Physics.SetHingeJointLimits(lPhyMeshesHinge(CShort(intNumMeshes + lS)), True, Math.Deg2Rad(sngLimitUp), Math.Deg2Rad(sngLimitDown))
+                                Dim Scale As TV_3DVECTOR = Meshes(intNumMeshes + lS).GetScale
+                                lPhyMeshes(intNumMeshes + lS) = Physics.CreateMeshBody(sngMass, Meshes(intNumMeshes + lS), iPhysicsType, False)
+                                lPhyMeshesHinge(intNumMeshes + lS) = Physics.CreateHingeJoint(lPhyMeshes(intNumMeshes + lS), -1, Math.VAdd(Meshes(intNumMeshes + lS).GetPosition, vCenter), UpgradeSupport.TV3D65TVGlobals_definst.Vector(0.0!, 1.0!, 0.0!))
+                                Physics.SetHingeJointLimits(lPhyMeshesHinge(intNumMeshes + lS), True, Math.Deg2Rad(sngLimitUp), Math.Deg2Rad(sngLimitDown))
                             End If
                         End If
 
                         ' "-1" selects the default material group. Any other text is looked up by
                         ' name.
                         If sPhysMaterial = "-1" Then
-                            Physics.SetBodyMaterialGroup(lPhyMeshes(CShort(intNumMeshes + lS)), Physics.GetDefaultMaterialGroup)
+                            Physics.SetBodyMaterialGroup(lPhyMeshes(intNumMeshes + lS), Physics.GetDefaultMaterialGroup)
                         Else
-                            Physics.SetBodyMaterialGroup(lPhyMeshes(CShort(intNumMeshes + lS)), Physics.GetMaterialGroupByName(sPhysMaterial))
+                            Physics.SetBodyMaterialGroup(lPhyMeshes(intNumMeshes + lS), Physics.GetMaterialGroupByName(sPhysMaterial))
                         End If
 
-                        Physics.SetBodyMovable(lPhyMeshes(CShort(intNumMeshes + lS)), bTmp7)
+                        Physics.SetBodyMovable(lPhyMeshes(intNumMeshes + lS), bBodyMovable)
                         If iTmp7 = 1 Then
                             ' The step is rounded to Integer with banker's rounding, so 2.5
                             ' becomes 2.
-                            Physics.SetAutoFreeze(lPhyMeshes(CShort(intNumMeshes + lS)), True, sngLinThreshold, sngAngThreshold, CInt(sngFreezeStep))
+                            Physics.SetAutoFreeze(lPhyMeshes(intNumMeshes + lS), True, sngLinThreshold, sngAngThreshold, CInt(sngFreezeStep))
                         End If
-                        If iTmp10 = 1 Then
-                            Physics.SetBodyCenterOfMass(lPhyMeshes(CShort(intNumMeshes + lS)), vCenter)
+                        If iModelCenter = 1 Then
+                            Physics.SetBodyCenterOfMass(lPhyMeshes(intNumMeshes + lS), vCenter)
                         End If
                         ' Buoyancy needs both water in the level and the flag set to 1.
-                        If bLevelHasWater = True And iTmp6 = 1 Then
-                            Physics.SetBodyBuoyancy(lPhyMeshes(CShort(intNumMeshes + lS)), True, sngLiqDensity, sngLinFriction, sngAngFriction, WaterPlane)
+                        If bLevelHasWater = True And iBuoyancy = 1 Then
+                            Physics.SetBodyBuoyancy(lPhyMeshes(intNumMeshes + lS), True, sngLiqDensity, sngLinFriction, sngAngFriction, WaterPlane)
                         End If
-                        Physics.EnableDebugInfo(lPhyMeshes(CShort(intNumMeshes + lS)), True)
+                        Physics.EnableDebugInfo(lPhyMeshes(intNumMeshes + lS), True)
                     Next lS
                 End If
 
@@ -482,24 +480,24 @@ Partial Module MainEngine
                     End If
                 End If
 
-                For lS = 0 To iTmp4
+                For lS = 0 To iNumCopies
                     ' bNoBulletColl also turns off engine collision for the instance.
                     If bNoBulletColl = True Then
-                        Mesh(CShort(intNumMeshes + lS)).bNoBulletColl = True
-                        Meshes(CShort(intNumMeshes + lS)).SetCollisionEnable(False)
+                        Mesh(intNumMeshes + lS).bNoBulletColl = True
+                        Meshes(intNumMeshes + lS).SetCollisionEnable(False)
                     Else
-                        Mesh(CShort(intNumMeshes + lS)).bNoBulletColl = False
+                        Mesh(intNumMeshes + lS).bNoBulletColl = False
                     End If
 
-                    Mesh(CShort(intNumMeshes + lS)).intScriptID = iScriptID
-                    Mesh(CShort(intNumMeshes + lS)).intId = iMeshID
-                    Mesh(CShort(intNumMeshes + lS)).szFileName = sMeshFile
+                    Mesh(intNumMeshes + lS).intScriptID = iScriptID
+                    Mesh(intNumMeshes + lS).intId = iMeshID
+                    Mesh(intNumMeshes + lS).szFileName = sMeshFile
 
                     ' -1 means no script. Each instance gets its own Duplicate of the script's
                     ' sprite mesh, tagged "-11" and hidden.
                     If iScriptID > -1 Then
-                        Mesh(CShort(intNumMeshes + lS)).Mesh_Script = Scripts(Script_Get_ScriptID(iScriptID))
-                        With Mesh(CShort(intNumMeshes + lS))
+                        Mesh(intNumMeshes + lS).Mesh_Script = Scripts(Script_Get_ScriptID(iScriptID))
+                        With Mesh(intNumMeshes + lS)
                             If .Mesh_Script.intSpriteID > 0 Then
                                 .Mesh_Script.ScriptSprite = Sprites(Sprite_Get_SpriteID(.Mesh_Script.intSpriteID))
                                 .Mesh_Script.ScriptSprite.SpriteMesh = Sprites(Sprite_Get_SpriteID(.Mesh_Script.intSpriteID)).SpriteMesh.Duplicate
@@ -514,20 +512,20 @@ Partial Module MainEngine
 
                     ' The tag is the slot index as text, e.g. "17", so the Meshes and Mesh slot
                     ' can be read back from the engine mesh.
-                    Meshes(CShort(intNumMeshes + lS)).SetTag(CStr(CInt(CShort(intNumMeshes + lS))))
+                    Meshes(intNumMeshes + lS).SetTag(CStr(intNumMeshes + lS))
                     ' The old position starts at the placed position.
-                    Mesh(CShort(intNumMeshes + lS)).Mesh_Script.voldpos = Meshes(CShort(intNumMeshes + lS)).GetPosition
+                    Mesh(intNumMeshes + lS).Mesh_Script.voldpos = Meshes(intNumMeshes + lS).GetPosition
 
                     ' Without a material name, only sngForceDamp is set, to 1.
                     If Not sMMaterial = "" Then
-                        Mesh(CShort(intNumMeshes + lS)).MMaterial = Engine_GetMMaterial(sMMaterial)
-                    Else : Mesh(CShort(intNumMeshes + lS)).MMaterial.sngForceDamp = 1.0!
+                        Mesh(intNumMeshes + lS).MMaterial = Engine_GetMMaterial(sMMaterial)
+                    Else : Mesh(intNumMeshes + lS).MMaterial.sngForceDamp = 1.0!
                     End If
                 Next lS
 
                 ' Skips the base slot and its copies. Example: at 10 with four positions the
                 ' counter moves to 14.
-                intNumMeshes = CShort(intNumMeshes + 1 + iTmp4)
+                intNumMeshes = CShort(intNumMeshes + 1 + iNumCopies)
             End If
         Next xmlNode
 

@@ -182,22 +182,22 @@ Partial Module MainEngine
 
     GFXEffects.FadeIn(400)
 
-    Dim counter As Boolean
-    counter = False
+    Dim bLoadSoundDone As Boolean
+    bLoadSoundDone = False
     ' Waits until the level's custom loading audio has finished, pumping window messages
     ' meanwhile. It pauses 300 ms once it ends. Without custom audio, or with sound disabled, it
     ' exits at once.
-    Do While counter <> True
+    Do While bLoadSoundDone <> True
       If Sounds.sCustLoad.lSound <> 0 And EngineSettings.bSoundEnable = True And bStartSoundPlaying = True Then
         If Sound_IsPlaying(Sounds.sCustLoad) = False Then
           bStartSoundPlaying = False
-          counter = True
+          bLoadSoundDone = True
           Thread.Sleep(300)
         Else
           Application.DoEvents()
         End If
       Else
-        counter = True
+        bLoadSoundDone = True
       End If
     Loop
 
@@ -234,7 +234,7 @@ Partial Module MainEngine
 
     Dim strToDraw As String
 
-    Dim sngFWidth As Single
+    Dim sngTmpHeight As Single
     Dim sngTmpWidth As Single
 
     strToDraw = ""
@@ -266,7 +266,7 @@ Partial Module MainEngine
       tmpLines = Nothing
 
       lFontStartUp = ScreenText.TextureFont_Load("textures\loadfont.dat")
-      ScreenText.TextureFont_GetTextSize(strToDraw, lFontStartUp, sngTmpWidth, sngFWidth)
+      ScreenText.TextureFont_GetTextSize(strToDraw, lFontStartUp, sngTmpWidth, sngTmpHeight)
     End If
 
     If bEngineModeViewer = False Then
@@ -367,7 +367,7 @@ Partial Module MainEngine
 
       strDieLevel = tmpDieNode.text
 
-      ' The death image path is taken relative to levels\, while load_image text at 393 is passed
+      ' The death image path is taken relative to levels\, while the load_image text below is passed
       ' as written.
       strCustDieTex = "levels\" & tmpDieNode.attributes.getNamedItem("image").text
       lDieTex = Textures.LoadTexture(strCustDieTex)

@@ -46,7 +46,7 @@ Partial Module MainEngine
 
         Dim ListPlayer As MSXML2.IXMLDOMNodeList
         Dim NodePlayer As Object
-        Dim NodeWeapon As MSXML2.IXMLDOMNodeList
+        Dim ListWeapons As MSXML2.IXMLDOMNodeList
         Dim strArm As String
         Dim F As StreamReader
         Dim i As Short
@@ -84,7 +84,7 @@ Partial Module MainEngine
 
             Player.bDead = False
             'Prepare Weapons
-            NodeWeapon = NodePlayer.selectNodes("weapons/weapon")
+            ListWeapons = NodePlayer.selectNodes("weapons/weapon")
 
             ' Level weapons are granted only for a fresh new game; a continued game takes
             ' ownership and ammo from the save file below.
@@ -96,7 +96,7 @@ Partial Module MainEngine
                 Player.iSelWeapon = -1
                 c = 0
 
-                For Each G In NodeWeapon
+                For Each G In ListWeapons
 
 
                     Player.Weapon(Weapon_GetWeapon(G.text)).bHasIt = True
@@ -252,15 +252,15 @@ Partial Module MainEngine
         Dim i As Short
 
 
-        Dim lWeapons As New MSXML2.DOMDocument
+        Dim xmlDoc As New MSXML2.DOMDocument
 
-        lWeapons.async = False
-        lWeapons.load(My.Application.Info.DirectoryPath & "\data\playerweapons.xml")
+        xmlDoc.async = False
+        xmlDoc.load(My.Application.Info.DirectoryPath & "\data\playerweapons.xml")
 
         Dim ListWeapons As MSXML2.IXMLDOMNodeList
         Dim NodeWeapon As MSXML2.IXMLDOMNode
 
-        ListWeapons = lWeapons.selectNodes("//weapons/weapon")
+        ListWeapons = xmlDoc.selectNodes("//weapons/weapon")
 
         ' intNumWeapons doubles as the array index in the loop and ends as the weapon count.
         intNumWeapons = 0

@@ -33,8 +33,8 @@ Partial Module MainEngine
         Dim pScaling As IXMLDOMNode
         Dim pRotation As IXMLDOMNode
         Dim pRotations As IXMLDOMNodeList
-        Dim pTexture As IXMLDOMNodeList
-        Dim pTextures As IXMLDOMNode
+        Dim pTextures As IXMLDOMNodeList
+        Dim pTexture As IXMLDOMNode
         Dim cNode As IXMLDOMNode
         Dim szModelName As String
         Dim szType As String
@@ -42,14 +42,14 @@ Partial Module MainEngine
         Dim szClass As String
         Dim layer As Integer
         Dim group As Integer
-        Dim SingleMesh As Boolean
+        Dim bRandomTexture As Boolean
         Dim lTexture As Integer
         Dim iCount As Object
         Dim iCount2 As Short
         Dim iVertCnt As Short
         Dim bHasNode As Boolean
-        Dim bIsAmbient As Boolean
-        Dim bNodes As IXMLDOMNodeList
+        Dim bStaticBody As Boolean
+        Dim pOwnNodes As IXMLDOMNodeList
         Dim stationary As Boolean
         Dim pVisGroups As IXMLDOMNodeList
         Dim pVisGroup As IXMLDOMNode
@@ -59,10 +59,10 @@ Partial Module MainEngine
         Dim bBodyMovable As Boolean
         Dim szPhyMaterial As String
         Dim intBuoyancy As Short
-        Dim sngLinDest As Single
+        Dim sngLiqDensity As Single
         Dim sngFrictLin As Single
         Dim sngFrictAng As Single
-        Dim intDraggy As Short
+        Dim intAutoFreeze As Short
         Dim sngThLin As Single
         Dim sngThAng As Single
         Dim sngStepFreeze As Single
@@ -71,7 +71,7 @@ Partial Module MainEngine
         Dim iPhysicsType As Short
         Dim iCullMode As Short
         Dim sngMass As Single
-        Dim pCvalue As IXMLDOMNode
+        Dim pWeaponIndex As IXMLDOMNode
 
         pActors = LevelLoader.selectNodes("//level/leveldata/actors/actor")
         Dim iAllActors As Short
@@ -88,7 +88,6 @@ Partial Module MainEngine
         End If
         intNumActors = 0
 
-        Dim szLine As String = Nothing
         Dim col As New ArrayList()
         Dim filelist() As Integer
 
@@ -133,16 +132,16 @@ Partial Module MainEngine
 
                         Actors(intNumActors).SetMaterial(TV3D65TVGlobals_definst.GetMat(pActor.selectSingleNode("lightmaterial").text))
 
-                        pTexture = pActor.selectNodes("textures/texture")
+                        pTextures = pActor.selectNodes("textures/texture")
 
                 Actor(intNumActors).szFileName = szModelName
 
-                For Each pTextures In pTexture
-                    layer = pTextures.attributes.getNamedItem("layer").text
+                For Each pTexture In pTextures
+                    layer = pTexture.attributes.getNamedItem("layer").text
                     If layer <> "-900" Then
-                    lTexture = Textures.LoadTexture(pTextures.selectSingleNode("filename").text)
+                    lTexture = Textures.LoadTexture(pTexture.selectSingleNode("filename").text)
                     End If
-                    SingleMesh = False
+                    bRandomTexture = False
 
                     ' Layer -999 stores the texture as the actor's blood texture instead of
                     ' applying it. Layer -900 names a folder whose .bmp files all load, and one is
@@ -153,19 +152,16 @@ Partial Module MainEngine
                         'actor blood texture
                         Actor(intNumActors).BloodTexture.lTexture = lTexture
                         Actor(intNumActors).BloodTexture.lLayer = 999
-                        Actor(intNumActors).BloodTexture.lGroup = pTextures.attributes.getNamedItem("group").text
+                        Actor(intNumActors).BloodTexture.lGroup = pTexture.attributes.getNamedItem("group").text
 
                     ElseIf layer = "-900" Then
 
                         col.Clear()
-                        szLine = ""
-                        For Each fil As String In System.IO.Directory.GetFiles(pTextures.selectSingleNode("filename").text, "*.bmp")
-                            szLine = fil
-
-                            col.Add(szLine)
+                        For Each fil As String In System.IO.Directory.GetFiles(pTexture.selectSingleNode("filename").text, "*.bmp")
+                            col.Add(fil)
                         Next
 
-                        SingleMesh = True
+                        bRandomTexture = True
 
                         ReDim filelist(col.Count - 1)
 
@@ -175,19 +171,19 @@ Partial Module MainEngine
 
                         Next iCount2
 
-                        group = pTextures.attributes.getNamedItem("group").text
+                        group = pTexture.attributes.getNamedItem("group").text
 
                     ElseIf layer <> -1 Then
                         ' A group of -1 applies the texture to the whole actor rather than to a
                         ' single group.
-                        If pTextures.attributes.getNamedItem("group").text <> -1 Then
-                            Actors(intNumActors).SetTextureEx(layer, lTexture, pTextures.attributes.getNamedItem("group").text)
+                        If pTexture.attributes.getNamedItem("group").text <> -1 Then
+                            Actors(intNumActors).SetTextureEx(layer, lTexture, pTexture.attributes.getNamedItem("group").text)
                         Else
                             Actors(intNumActors).SetTextureEx(layer, lTexture)
                         End If
                     Else
-                        If pTextures.attributes.getNamedItem("group").text <> -1 Then
-                            Actors(intNumActors).SetTexture(lTexture, pTextures.attributes.getNamedItem("group").text)
+                        If pTexture.attributes.getNamedItem("group").text <> -1 Then
+                            Actors(intNumActors).SetTexture(lTexture, pTexture.attributes.getNamedItem("group").text)
                         Else
                             Actors(intNumActors).SetTexture(lTexture)
                         End If
@@ -316,7 +312,7 @@ Partial Module MainEngine
 
                         'faction texture
 
-                        If SingleMesh Then
+                        If bRandomTexture Then
                             ' Each copy picks its own texture from the folder list, chosen with
                             ' bounds 0 and the last index, so copies of one node can look
                             ' different.
@@ -325,11 +321,11 @@ Partial Module MainEngine
 
 
                         'own nodes
-                        bNodes = pActor.selectNodes("own_nodes/node")
+                        pOwnNodes = pActor.selectNodes("own_nodes/node")
 
                         ' An AI node object exists only when the actor lists its own nodes or is
                         ' stationary. Without one, bHasOwnNodes is not set by this code.
-                        If bNodes.length > 0 Or stationary Then
+                        If pOwnNodes.length > 0 Or stationary Then
                             bHasNode = True
 
                             Actor(intNumActors + iCount2).AIObjOwn = New TVAI
@@ -341,7 +337,7 @@ Partial Module MainEngine
                         ' iWorldScale is 10. A stationary actor ignores them and gets one node at
                         ' its own position with the same lift.
                         If stationary = False Then
-                            For Each cNode In bNodes
+                            For Each cNode In pOwnNodes
 
                                 Actor(intNumActors + iCount2).AIObjOwn.AddNode(CConv(cNode.selectSingleNode("x").text), CConv(cNode.selectSingleNode("y").text) + 0.6 * iWorldScale, CConv(cNode.selectSingleNode("z").text), 1)
 
@@ -369,17 +365,17 @@ Partial Module MainEngine
                         End If
 
 
-                        bIsAmbient = True
+                        bStaticBody = True
 
                         'get physics data
-                        bIsAmbient = CBool(pActor.selectSingleNode("physics/staticbody").text)
+                        bStaticBody = CBool(pActor.selectSingleNode("physics/staticbody").text)
                         sngMass = CSng(pActor.selectSingleNode("physics/mass").text)
                         szPhyMaterial = pActor.selectSingleNode("physics/physicmaterial").text
                         intBuoyancy = CShort(pActor.selectSingleNode("physics/buoyancy").text)
-                        sngLinDest = CSng(pActor.selectSingleNode("physics/buoyancy").attributes.getNamedItem("liqdest").text)
+                        sngLiqDensity = CSng(pActor.selectSingleNode("physics/buoyancy").attributes.getNamedItem("liqdest").text)
                         sngFrictLin = CSng(pActor.selectSingleNode("physics/buoyancy").attributes.getNamedItem("lfrict").text)
                         sngFrictAng = CSng(pActor.selectSingleNode("physics/buoyancy").attributes.getNamedItem("africt").text)
-                        intDraggy = CShort(pActor.selectSingleNode("physics/autofreeze").text)
+                        intAutoFreeze = CShort(pActor.selectSingleNode("physics/autofreeze").text)
                         sngThLin = CSng(pActor.selectSingleNode("physics/autofreeze").attributes.getNamedItem("lthr").text)
                         sngThAng = CSng(pActor.selectSingleNode("physics/autofreeze").attributes.getNamedItem("athr").text)
                         sngStepFreeze = CSng(pActor.selectSingleNode("physics/autofreeze").attributes.getNamedItem("step").text)
@@ -394,7 +390,7 @@ Partial Module MainEngine
                         If szType = "enemy" Then
                             ' A static body ignores mass. A dynamic body uses the mass and the
                             ' physics type from the file.
-                            If bIsAmbient Then
+                            If bStaticBody Then
                                 lPhyActors(intNumActors + iCount2) = Physics.CreateStaticMeshBody(ActorMeshes(intNumActors + iCount2))
                             Else
                                 lPhyActors(intNumActors + iCount2) = Physics.CreateMeshBody(sngMass, ActorMeshes(intNumActors + iCount2), iPhysicsType)
@@ -411,12 +407,12 @@ Partial Module MainEngine
 
                         Physics.SetBodyMaterialGroup(lPhyActors(intNumActors + iCount2), Physics.GetMaterialGroupByName(szPhyMaterial))
                         Physics.SetBodyMovable(lPhyActors(intNumActors + iCount2), bBodyMovable)
-                        'physics draggy
-                        If intDraggy = 1 Then Physics.SetAutoFreeze(lPhyActors(intNumActors + iCount2), True, sngThLin, sngThAng, CInt(sngStepFreeze))
+                        'physics autofreeze
+                        If intAutoFreeze = 1 Then Physics.SetAutoFreeze(lPhyActors(intNumActors + iCount2), True, sngThLin, sngThAng, CInt(sngStepFreeze))
                         'physics MCenter
                         If iModelCenter = 1 Then Physics.SetBodyCenterOfMass(lPhyActors(intNumActors + iCount2), vecMCenter)
                         'physics buoyancy
-                        If bLevelHasWater And intBuoyancy = 1 Then Physics.SetBodyBuoyancy(lPhyActors(intNumActors + iCount2), True, sngLinDest, sngFrictLin, sngFrictAng, WaterPlane)
+                        If bLevelHasWater And intBuoyancy = 1 Then Physics.SetBodyBuoyancy(lPhyActors(intNumActors + iCount2), True, sngLiqDensity, sngFrictLin, sngFrictAng, WaterPlane)
 
                         ActorMeshes(intNumActors + iCount2).SetCollisionEnable(False)
 
@@ -438,11 +434,11 @@ Partial Module MainEngine
                                 Actor(intNumActors + iCount2).intActorHealth = CShort(pActor.selectSingleNode("aisettings/ai_health").text) * 1.2
                         End Select
 
-                        pCvalue = pActor.selectSingleNode("aisettings/ai_weapon_index")
+                        pWeaponIndex = pActor.selectSingleNode("aisettings/ai_weapon_index")
 
                         ' A missing weapon index node falls back to 33.
-                        If Not pCvalue Is Nothing Then
-                            Actor(intNumActors + iCount2).iWeaponIndex = CInt(pCvalue.text)
+                        If Not pWeaponIndex Is Nothing Then
+                            Actor(intNumActors + iCount2).iWeaponIndex = CInt(pWeaponIndex.text)
                         Else
                             Actor(intNumActors + iCount2).iWeaponIndex = 33
                         End If
@@ -471,13 +467,13 @@ Partial Module MainEngine
                         If szType = "dead_enemy" Then
 
                             'only reset type for calling AI_Actor_Update_States_DIE
-                            Actor(intNumActors + iCount2).szAiType = CStr(szType)
+                            Actor(intNumActors + iCount2).szAiType = szType
 
                             AI_Actor_Update_States_DIE(intNumActors + iCount2)
                         End If
 
                         'physics calc requires true values
-                        If CStr(pActor.selectSingleNode("aisettings/ai_type").text) = "enemy" Then
+                        If pActor.selectSingleNode("aisettings/ai_type").text = "enemy" Then
                             ' An enemy's name is its slot index, so the name leads back to its
                             ' entry in Actor and lPhyActors. All other actors share one name and
                             ' take no AI updates.

@@ -138,8 +138,8 @@ Partial Module MainEngine
         Dim ActionList As MSXML2.IXMLDOMNodeList
         Dim ActionNode As MSXML2.IXMLDOMNode
         Dim TargetList As MSXML2.IXMLDOMNodeList
+        Dim SpecialNode As MSXML2.IXMLDOMNode
         Dim TargetNode As MSXML2.IXMLDOMNode
-        Dim TargetNode2 As MSXML2.IXMLDOMNode
         Dim PointList As MSXML2.IXMLDOMNodeList
         Dim PointNode As MSXML2.IXMLDOMNode
         Dim TextureList As MSXML2.IXMLDOMNodeList
@@ -170,7 +170,7 @@ Partial Module MainEngine
                 For Each ActionNode In ActionList
 
                     ' Action text must be numeric; anything else throws when converted to Short.
-                    .Script_Action(Count) = CShort(CStr(ActionNode.text))
+                    .Script_Action(Count) = CShort(ActionNode.text)
                     .Script_ActionMoveType(Count) = ActionNode.attributes.getNamedItem("movetype").text
                     Count = Count + 1
                 Next
@@ -182,15 +182,15 @@ Partial Module MainEngine
                 ReDim .intTargetValue(TargetList.length - 1)
                 ReDim .szSpecial(TargetList.length - 1)
                 Count = 0
-                For Each TargetNode2 In TargetList
-                    .Script_Target(Count) = TargetNode2.attributes.getNamedItem("type").text
-                    .intTargetValue(Count) = TargetNode2.text
+                For Each TargetNode In TargetList
+                    .Script_Target(Count) = TargetNode.attributes.getNamedItem("type").text
+                    .intTargetValue(Count) = TargetNode.text
 
                     ' The special attribute is optional. When it is absent, szSpecial for this
                     ' target is left unset.
-                    TargetNode = TargetNode2.attributes.getNamedItem("special")
-                    If Not TargetNode Is Nothing Then
-                        .szSpecial(Count) = TargetNode.text
+                    SpecialNode = TargetNode.attributes.getNamedItem("special")
+                    If Not SpecialNode Is Nothing Then
+                        .szSpecial(Count) = SpecialNode.text
                     End If
 
                     ' Actions and targets are paired by position, so a script needs at least as
@@ -293,14 +293,14 @@ Partial Module MainEngine
         LandscapeList = LevelLoader.selectNodes("//level/leveldata/landscapes/landscape")
 
         Dim n As Integer
-        Dim m As Integer
-        Dim Height As Integer
+        Dim HeightMap As Integer
+        Dim Expand As Integer
         Dim Detail As Integer
         Dim LandscapeNode As MSXML2.IXMLDOMNode
 
         intNumLands = 0
         Dim sTemp As String
-        Dim nonso As MSXML2.IXMLDOMNode
+        Dim PagingNode As MSXML2.IXMLDOMNode
         Dim PassableList As MSXML2.IXMLDOMNodeList
         Dim PassableNode As MSXML2.IXMLDOMNode
         Dim x As Integer
@@ -323,23 +323,23 @@ Partial Module MainEngine
                 ' stay empty.
                 If LandscapeNode.attributes.getNamedItem("load").text = "1" Then
                     Landscapes(intNumLands) = Scene.CreateLandscape(intNumLands)
-                    m = Textures.LoadTexture(LandscapeNode.selectSingleNode("landtextures/heightmap").text)
+                    HeightMap = Textures.LoadTexture(LandscapeNode.selectSingleNode("landtextures/heightmap").text)
                     Detail = Textures.LoadTexture(LandscapeNode.selectSingleNode("landtextures/detail").text)
-                    Height = Textures.LoadTexture(LandscapeNode.selectSingleNode("landtextures/expand").text)
+                    Expand = Textures.LoadTexture(LandscapeNode.selectSingleNode("landtextures/expand").text)
                     Landscapes(intNumLands).SetAffineLevel(CONST_TV_LANDSCAPE_AFFINE.TV_AFFINE_LOW)
                     ' Terrain height comes from the heightmap file given by name. Width, height
                     ' and position come straight from the node text.
                     Landscapes(intNumLands).GenerateTerrain(LandscapeNode.selectSingleNode("landtextures/heightmap").text, CShort(LandscapeNode.selectSingleNode("precision").text), LandscapeNode.selectSingleNode("dimensions/width").text, LandscapeNode.selectSingleNode("dimensions/height").text, CConv(LandscapeNode.selectSingleNode("position/x").text), CConv(LandscapeNode.selectSingleNode("position/y").text), CConv(LandscapeNode.selectSingleNode("position/z").text), True)
                     ' The expand texture is stretched over the rectangle from minx/minz to
                     ' maxx/maxz.
-                    Landscapes(intNumLands).ExpandTexture(Height, CInt(LandscapeNode.selectSingleNode("terrain/minx").text), LandscapeNode.selectSingleNode("terrain/minz").text, CInt(LandscapeNode.selectSingleNode("terrain/maxx").text), LandscapeNode.selectSingleNode("terrain/maxz").text, True)
+                    Landscapes(intNumLands).ExpandTexture(Expand, CInt(LandscapeNode.selectSingleNode("terrain/minx").text), LandscapeNode.selectSingleNode("terrain/minz").text, CInt(LandscapeNode.selectSingleNode("terrain/maxx").text), LandscapeNode.selectSingleNode("terrain/maxz").text, True)
                     Landscapes(intNumLands).SetDetailTexture(Detail)
                     Landscapes(intNumLands).SetDetailTextureScale(LandscapeNode.selectSingleNode("landtextures/detail").attributes.getNamedItem("tu").text, LandscapeNode.selectSingleNode("landtextures/detail").attributes.getNamedItem("tv").text)
                     Landscapes(intNumLands).SetLightingMode(CONST_TV_LIGHTINGMODE.TV_LIGHTING_MANAGED)
                     Landscapes(intNumLands).SetMaterial(TV3D65TVGlobals_definst.GetMat(LandscapeNode.selectSingleNode("lightmaterial").text))
                     Landscapes(intNumLands).SetScale(CConv(LandscapeNode.selectSingleNode("scale/x").text), CConv(LandscapeNode.selectSingleNode("scale/y").text), CConv(LandscapeNode.selectSingleNode("scale/z").text))
 
-                    nonso = LandscapeNode.attributes.getNamedItem("paging")
+                    PagingNode = LandscapeNode.attributes.getNamedItem("paging")
 
                     With Landscapes(intNumLands)
                         PassableList = LandscapeNode.selectNodes("holes/hole")
