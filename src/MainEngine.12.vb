@@ -353,11 +353,11 @@ Partial Module MainEngine
             End Select
 
 
-            Dim Path As Integer 'Not true enemy type - all ai level same and include all
-            PathVehicle(iVC) = AIObjVehicle.FindNodePath(.vVPos, .AIPath.vTargetPos, Path)
+            Dim lNodes As Integer 'Not true enemy type - all ai level same and include all
+            PathVehicle(iVC) = AIObjVehicle.FindNodePath(.vVPos, .AIPath.vTargetPos, lNodes)
 
-            ' Path is 1 only when a node path was found.
-            If Path = 1 Then
+            ' lNodes is 1 only when a node path was found.
+            If lNodes = 1 Then
                 .AIPath.bHasPath = True
                 'Dont follow your self
                 .AIPath.intActualNode = 2
@@ -412,7 +412,7 @@ Partial Module MainEngine
                                 Physics.SetBodyAngularVelocity(.lPhyChassis, New TV_3DVECTOR(0, rotSign * sngTick * 0.1, 0), False)
                             Else
                                 'Move on
-                                Dim sngXYZ As TV_3DVECTOR
+                                Dim vDriveVel As TV_3DVECTOR
 
                                 Dim vmatChassis As TV_3DMATRIX
                                 If .bHasAttachment = False Then
@@ -424,10 +424,10 @@ Partial Module MainEngine
 
                                 ' The third row of the chassis matrix is the forward axis; scaled
                                 ' by 0.6 it becomes the driving velocity.
-                                sngXYZ = Math.VAdd(Math.VScale(New TV_3DVECTOR(vmatChassis.m31, vmatChassis.m32, vmatChassis.m33), 0.6), New TV_3DVECTOR(0, 0, 0))
+                                vDriveVel = Math.VAdd(Math.VScale(New TV_3DVECTOR(vmatChassis.m31, vmatChassis.m32, vmatChassis.m33), 0.6), New TV_3DVECTOR(0, 0, 0))
 
-                                If sngXYZ.x <> 0 Or sngXYZ.z <> 0 Then
-                                    Physics.SetBodyLinearVelocity(.lPhyChassis, sngXYZ, False)
+                                If vDriveVel.x <> 0 Or vDriveVel.z <> 0 Then
+                                    Physics.SetBodyLinearVelocity(.lPhyChassis, vDriveVel, False)
                                     Vehicle_RotateAttachment(iVC, 1, 1)
                                     Vehicle_RotateAttachment(iVC, 2, 1)
                                     Sound_Update(.VehiclePreset.sAccSound, .vVPos)

@@ -275,7 +275,7 @@ Partial Module MainEngine
             End If
         Next
         PlayerDummy(Player.intCPDummy).SetCollisionEnable(False)
-        Scene.AdvancedCollision(vPos, Math.VAdd(vPos, UpgradeSupport.TV3D65TVGlobals_definst.Vector3(0, -100, 0)), vecResult, 3, MTV3D65.CONST_TV_TESTTYPE.TV_TESTTYPE_ACCURATETESTING)
+        Scene.AdvancedCollision(vPos, Math.VAdd(vPos, UpgradeSupport.TV3D65TVGlobals_definst.Vector3(0, -100, 0)), vecResult, MTV3D65.CONST_TV_OBJECT_TYPE.TV_OBJECT_MESH Or MTV3D65.CONST_TV_OBJECT_TYPE.TV_OBJECT_LANDSCAPE, MTV3D65.CONST_TV_TESTTYPE.TV_TESTTYPE_ACCURATETESTING)
         For intCount = 0 To intNumMeshes - 1
             If Mesh(intCount).bNoBulletColl Then
                 Meshes(intCount).SetCollisionEnable(False)
@@ -387,14 +387,14 @@ Partial Module MainEngine
         Dim intCount As Short
         Dim vecResult As MTV3D65.TV_COLLISIONRESULT
         Dim sngColMeshModel As Single
-        Dim i As MTV3D65.TV_3DVECTOR
+        Dim vVel As MTV3D65.TV_3DVECTOR
         For intCount = 0 To intNumMeshes - 1
             If Mesh(intCount).bNoBulletColl Then
                 Meshes(intCount).SetCollisionEnable(True)
             End If
         Next
         PlayerDummy(Player.intCPDummy).SetCollisionEnable(False)
-        Scene.AdvancedCollision(vPos, Math.VAdd(vPos, UpgradeSupport.TV3D65TVGlobals_definst.Vector3(0, -100, 0)), vecResult, 3, MTV3D65.CONST_TV_TESTTYPE.TV_TESTTYPE_ACCURATETESTING)
+        Scene.AdvancedCollision(vPos, Math.VAdd(vPos, UpgradeSupport.TV3D65TVGlobals_definst.Vector3(0, -100, 0)), vecResult, MTV3D65.CONST_TV_OBJECT_TYPE.TV_OBJECT_MESH Or MTV3D65.CONST_TV_OBJECT_TYPE.TV_OBJECT_LANDSCAPE, MTV3D65.CONST_TV_TESTTYPE.TV_TESTTYPE_ACCURATETESTING)
         For intCount = 0 To intNumMeshes - 1
             If Mesh(intCount).bNoBulletColl Then
                 Meshes(intCount).SetCollisionEnable(False)
@@ -406,8 +406,8 @@ Partial Module MainEngine
             ' Because vPos is at eye height, 1.9 includes stand height. A jump also needs the
             ' player standing and a vertical speed that rounds to 0 as a Short.
             If sngColMeshModel < 1.9 Then
-                i = Physics.GetBodyLinearVelocity(lPhyPlayer(Player.intCPDummy), True)
-                If Player.sngCrouch >= 0 And System.Math.Abs(CShort(i.y)) = 0 Then
+                vVel = Physics.GetBodyLinearVelocity(lPhyPlayer(Player.intCPDummy), True)
+                If Player.sngCrouch >= 0 And System.Math.Abs(CShort(vVel.y)) = 0 Then
 
                     Sound_Play(Sounds.sJump, vPos)
                     ' Jump velocity is 4.2 * iWorldScale up and 1.4 * vMove.x * iWorldScale along
@@ -429,21 +429,21 @@ Partial Module MainEngine
                 Player.sngCrouch = -Player.sngHeightCrouch
                 Player.sngSpeed = 0.5
                 ' The dummy swap happens only at the limits: 2 when fully down, 1 when fully up.
-                Update_PlayerChangeDummy(CShort(2))
+                Update_PlayerChangeDummy(2)
             ElseIf bDown = False And Player.sngCrouch < 0 Then
                 Player.sngCrouch = Player.sngCrouch + sngTick * 0.001 * iWorldScale
                 Player.sngSpeed = 1.4 * sngSpeedUp
             ElseIf bDown = False And Player.sngCrouch >= 0 Then
                 Player.sngCrouch = 0
                 Player.sngSpeed = 1.4 * sngSpeedUp
-                Update_PlayerChangeDummy(CShort(1))
+                Update_PlayerChangeDummy(1)
             End If
         End If
     End Sub
 
     Private Sub Update_PlayerChangeDummy(ByRef intDummyNum As Short)
         Dim intNSD As Short, intOSD As Short
-        Dim i(2) As MTV3D65.TV_3DVECTOR
+        Dim vBodyPos(2) As MTV3D65.TV_3DVECTOR
         ' Does nothing if that dummy is already current, so repeated calls at the crouch limits do
         ' not move the bodies again.
         If intDummyNum <> Player.intCPDummy Then
@@ -454,22 +454,22 @@ Partial Module MainEngine
                 intNSD = 2
                 intOSD = 1
             End If
-            ' Only dummies 1 and 2 are handled, and index 0 of i is unused.
+            ' Only dummies 1 and 2 are handled, and index 0 of vBodyPos is unused.
             Player.intCPDummy = intNSD
             Physics.FreezeBody(lPhyPlayer(intOSD))
             Physics.FreezeBody(lPhyPlayer(intNSD))
-            i(intOSD) = Physics.GetBodyPosition(lPhyPlayer(intOSD))
-            i(intNSD) = Physics.GetBodyPosition(lPhyPlayer(intNSD))
+            vBodyPos(intOSD) = Physics.GetBodyPosition(lPhyPlayer(intOSD))
+            vBodyPos(intNSD) = Physics.GetBodyPosition(lPhyPlayer(intNSD))
             If intNSD = 1 Then
                 ' The new body takes the old body's place, raised by 1 * iWorldScale when standing
                 ' up or 0.5 when crouching. The old body goes to the new one's spot and stays
                 ' frozen.
-                i(intOSD).y = i(intOSD).y + 1 * iWorldScale
+                vBodyPos(intOSD).y = vBodyPos(intOSD).y + 1 * iWorldScale
             ElseIf intNSD = 2 Then
-                i(intOSD).y = i(intOSD).y + 0.5 * iWorldScale
+                vBodyPos(intOSD).y = vBodyPos(intOSD).y + 0.5 * iWorldScale
             End If
-            Physics.SetBodyPosition(lPhyPlayer(intNSD), i(intOSD).x, i(intOSD).y, i(intOSD).z)
-            Physics.SetBodyPosition(lPhyPlayer(intOSD), i(intNSD).x, i(intNSD).y, i(intNSD).z)
+            Physics.SetBodyPosition(lPhyPlayer(intNSD), vBodyPos(intOSD).x, vBodyPos(intOSD).y, vBodyPos(intOSD).z)
+            Physics.SetBodyPosition(lPhyPlayer(intOSD), vBodyPos(intNSD).x, vBodyPos(intNSD).y, vBodyPos(intNSD).z)
             Physics.UnfreezeBody(lPhyPlayer(intNSD))
         End If
     End Sub
@@ -487,11 +487,11 @@ Partial Module MainEngine
     Private Function InsidePolygon(ByRef polygon() As MTV3D65.TV_3DVECTOR, ByRef point As MTV3D65.TV_3DVECTOR) As Boolean
         Dim intC As Short
         Dim intJ As Short
-        Dim inCount As Short, intNMesh As Short
-        ' An empty array gives intNMesh 0, so the loop is skipped and the result is False.
-        intNMesh = UBound(polygon) + 1
-        intJ = intNMesh - 1
-        For inCount = 0 To intNMesh - 1
+        Dim inCount As Short, intNPoints As Short
+        ' An empty array gives intNPoints 0, so the loop is skipped and the result is False.
+        intNPoints = UBound(polygon) + 1
+        intJ = intNPoints - 1
+        For inCount = 0 To intNPoints - 1
             ' Even-odd ray test in the x/z plane, with y ignored. The half-open z range counts a
             ' vertex lying on the ray once, not twice.
             If (((polygon(inCount).z <= point.z) And (point.z < polygon(intJ).z)) Or ((polygon(intJ).z <= point.z) And (point.z < polygon(inCount).z))) Then

@@ -16,7 +16,7 @@ Partial Module MainEngine
         Dim MouseX As Single, MouseY As Single
 
         Dim bInst As Boolean
-        Dim iLightRange As Long
+        Dim lSpotLight As Long
 
         structMousePick = New TVCollisionResult()
         Inp.GetMousePosition(MouseX, MouseY)
@@ -108,7 +108,7 @@ Partial Module MainEngine
             ElseIf bAlt = True And bShift = False And bCtrl = False Then
                 ' White spotlight 3 units above the hit, pointing straight down, range 20, both
                 ' cone angles pi/2 (90 degrees).
-                iLightRange = Lights.CreateSpotLight(TV3D65TVGlobals_definst.Vector(structMousePick.GetCollisionImpact.x, structMousePick.GetCollisionImpact.y + 3, structMousePick.GetCollisionImpact.z), TV3D65TVGlobals_definst.Vector(0, -1, 0), 1, 1, 1, 20, System.Math.PI / 2, System.Math.PI / 2)
+                lSpotLight = Lights.CreateSpotLight(TV3D65TVGlobals_definst.Vector(structMousePick.GetCollisionImpact.x, structMousePick.GetCollisionImpact.y + 3, structMousePick.GetCollisionImpact.z), TV3D65TVGlobals_definst.Vector(0, -1, 0), 1, 1, 1, 20, System.Math.PI / 2, System.Math.PI / 2)
             End If
 
         ElseIf structMousePick.GetCollisionObjectType = CONST_TV_OBJECT_TYPE.TV_OBJECT_LANDSCAPE Then
@@ -231,31 +231,31 @@ Partial Module MainEngine
         ReDim MeshPick.PickObject(0).vRot(0)
         ReDim MeshPick.PickObject(0).vScale(0)
         Dim i As Single
-        Dim texti As Integer
+        Dim iPickObj As Integer
         Dim tmpV As TV_3DVECTOR
         For i = 0 To intNumMeshes - 1
             ' Only enabled meshes that were touched are collected. Entries with the same intId
             ' share one PickObject and gain one vPos, vRot and vScale element each.
             If Meshes(i).IsEnabled = True And Mesh(i).bTouched = True Then
-                texti = -1
-                texti = Helper_GetPickObjectIndex(Mesh(i).intId)
+                iPickObj = -1
+                iPickObj = Helper_GetPickObjectIndex(Mesh(i).intId)
 
-                If texti > -1 Then
+                If iPickObj > -1 Then
                     Dim tmpI As Integer
-                    ReDim Preserve MeshPick.PickObject(texti).vPos(UBound(MeshPick.PickObject(texti).vPos) + 1)
-                    ReDim Preserve MeshPick.PickObject(texti).vRot(UBound(MeshPick.PickObject(texti).vRot) + 1)
-                    ReDim Preserve MeshPick.PickObject(texti).vScale(UBound(MeshPick.PickObject(texti).vScale) + 1)
+                    ReDim Preserve MeshPick.PickObject(iPickObj).vPos(UBound(MeshPick.PickObject(iPickObj).vPos) + 1)
+                    ReDim Preserve MeshPick.PickObject(iPickObj).vRot(UBound(MeshPick.PickObject(iPickObj).vRot) + 1)
+                    ReDim Preserve MeshPick.PickObject(iPickObj).vScale(UBound(MeshPick.PickObject(iPickObj).vScale) + 1)
                     ' vPos, vRot and vScale grow together, so one index addresses all three for
                     ' this instance.
-                    tmpI = UBound(MeshPick.PickObject(texti).vPos)
+                    tmpI = UBound(MeshPick.PickObject(iPickObj).vPos)
                     tmpV = Meshes(i).GetPosition
-                    MeshPick.PickObject(texti).vPos(tmpI) = tmpV
+                    MeshPick.PickObject(iPickObj).vPos(tmpI) = tmpV
 
                     tmpV = Meshes(i).GetRotation
-                    MeshPick.PickObject(texti).vRot(tmpI) = tmpV
+                    MeshPick.PickObject(iPickObj).vRot(tmpI) = tmpV
 
                     tmpV = Meshes(i).GetScale
-                    MeshPick.PickObject(texti).vScale(tmpI) = tmpV
+                    MeshPick.PickObject(iPickObj).vScale(tmpI) = tmpV
 
                 Else
 
@@ -386,16 +386,16 @@ Partial Module MainEngine
     ''' <summary>
     ''' True when any used slot has this value as intId. Otherwise the default False is returned.
     ''' </summary>
-    Private Function Helper_CheckDuplicateMesh(ByVal MeshIndex As Integer) As Boolean
-        Dim textureI As Integer
+    Private Function Helper_CheckDuplicateMesh(ByVal MeshID As Integer) As Boolean
+        Dim i As Integer
 
-        For textureI = 0 To intNumMeshes - 1
-            If Mesh(textureI).intId = MeshIndex Then
+        For i = 0 To intNumMeshes - 1
+            If Mesh(i).intId = MeshID Then
                 Helper_CheckDuplicateMesh = True
                 Exit For
 
             End If
-        Next textureI
+        Next i
     End Function
     ''' <summary>
     ''' Maps an engine mesh index to its slot in Mesh and Meshes. The first match wins, and with
@@ -431,13 +431,13 @@ Partial Module MainEngine
     ''' Marks every slot with this intId, not just one, so copies and source export together.
     ''' </summary>
     Private Sub Helper_TouchMeshes(ByVal MeshID As Integer)
-        Dim texti As Integer
+        Dim i As Integer
 
-        For texti = 0 To intNumMeshes - 1
-            If Mesh(texti).intId = MeshID Then
-                Mesh(texti).bTouched = True
+        For i = 0 To intNumMeshes - 1
+            If Mesh(i).intId = MeshID Then
+                Mesh(i).bTouched = True
             End If
-        Next texti
+        Next i
     End Sub
     ''' <summary>
     ''' Places the next temp mesh at the cursor hit using a triangle-precise pick. The held weapon

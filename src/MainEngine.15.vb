@@ -128,11 +128,9 @@ Partial Module MainEngine
 	
 	Private Sub Helper_Screenshot()
 		'10052006 Screenshot
-		Dim strPath As String
 		' The name has one-second resolution. Shots taken in the same second get the same file
 		' name, which is written to the working directory.
-		strPath = Now.ToString("yyMMddHHmmss")
-		Engine.Screenshot("Screenshot" & strPath & ".png", CONST_TV_IMAGEFORMAT.TV_IMAGE_PNG)
+		Engine.Screenshot("Screenshot" & Now.ToString("yyMMddHHmmss") & ".png", CONST_TV_IMAGEFORMAT.TV_IMAGE_PNG)
 	End Sub
 	
 	Private Sub Engine_SwitchViewer()
@@ -339,10 +337,10 @@ Partial Module MainEngine
             If Inp.IsKeyPressed(CONST_TV_KEY.TV_KEY_J) Then
                 ' The altitude and rotation steps are applied per frame and are not scaled by
                 ' sngTick, so their speed follows the frame rate.
-                lVehRot = lVehRot + 0.02243994752564136
+                lVehRot = lVehRot + PI / 140
             End If
             If Inp.IsKeyPressed(CONST_TV_KEY.TV_KEY_L) Then
-                lVehRot = lVehRot - 0.02243994752564136
+                lVehRot = lVehRot - PI / 140
             End If
 
 
@@ -393,18 +391,16 @@ Partial Module MainEngine
                 If System.Math.Abs(.sngTurn) > 0.35 Then
                     .sngTurn = 0.35 * System.Math.Sign(.sngTurn)
                 End If
-                With Vehicles(intSVehicle)
-                    If .bHasWheels = True Then
-                        ' Steering goes to wheels 0 and 2 only, and the speed is read back from
-                        ' wheel 2.
-                        Physics.SetVehicleWheelSteering(.lPhyVehicle, .lPhyWheels(0), .sngTurn)
-                        Physics.SetVehicleWheelSteering(.lPhyVehicle, .lPhyWheels(2), .sngTurn)
-                        Physics.GetVehicleWheelSpeed(.lPhyVehicle, .lPhyWheels(2), .sngLon, .sngLat)
-                        .sngWheelSpeed = .sngLon + System.Math.Abs(.sngLat)
-                        ' Int floors the value. For example, lon -10 and lat 2 give -8 * -3 = 24.
-                        .sngWheelSpeed = Int(.sngWheelSpeed * -3)
-                    End If
-                End With
+                If .bHasWheels = True Then
+                    ' Steering goes to wheels 0 and 2 only, and the speed is read back from
+                    ' wheel 2.
+                    Physics.SetVehicleWheelSteering(.lPhyVehicle, .lPhyWheels(0), .sngTurn)
+                    Physics.SetVehicleWheelSteering(.lPhyVehicle, .lPhyWheels(2), .sngTurn)
+                    Physics.GetVehicleWheelSpeed(.lPhyVehicle, .lPhyWheels(2), .sngLon, .sngLat)
+                    .sngWheelSpeed = .sngLon + System.Math.Abs(.sngLat)
+                    ' Int floors the value. For example, lon -10 and lat 2 give -8 * -3 = 24.
+                    .sngWheelSpeed = Int(.sngWheelSpeed * -3)
+                End If
             End With
 
             'Leave Vehicle

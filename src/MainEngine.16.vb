@@ -38,7 +38,7 @@ Partial Module MainEngine
 
 #End Region
 
-#Region "3D"
+#Region "2D"
 
     Private Sub Render_2D_PickMode()
         Dim tempVect1 As TV_3DVECTOR
@@ -244,15 +244,15 @@ Partial Module MainEngine
     Private Sub Create_Actor_AINodesForLevel()
         ' A new TVAI is created on each call, so any node graph from an earlier level is replaced.
         AIObjActor = New TVAI()
-        Dim fX, fY As Single
-        Dim iNB, iNC As Short
+        Dim fX, fZ As Single
+        Dim iStepsX, iStepsZ As Short
         Dim iXMin, iXMax, iZMin, iZMax As Short
         Dim bCreateState, bSave As Boolean
         Dim szFile As String
         Dim elem As IXMLDOMNode
         Dim node As IXMLDOMNode
         Dim additionalNodes As IXMLDOMNodeList
-        Dim actor_num As Short
+        Dim intDefaultWeight As Short
 
         For Each elem In LevelLoader.selectNodes("//level/head/aigraph") 'Nodes loading
             bCreateState = CBool(elem.attributes.getNamedItem("recreate").text)
@@ -274,21 +274,21 @@ Partial Module MainEngine
                 ' The grid is generated only when both xmin and xmax are nonzero; otherwise only
                 ' the additional nodes are added.
                 If iXMin <> 0 And iXMax <> 0 Then
-                    iNB = CShort((iXMax - iXMin) / CDbl(elem.selectSingleNode("parameters/step").text))
-                    iNC = CShort((iZMax - iZMin) / CDbl(elem.selectSingleNode("parameters/step").text))
+                    iStepsX = CShort((iXMax - iXMin) / CDbl(elem.selectSingleNode("parameters/step").text))
+                    iStepsZ = CShort((iZMax - iZMin) / CDbl(elem.selectSingleNode("parameters/step").text))
                     ' Step must be nonzero. E.g. xmin -100, xmax 100, step 50 gives X = -100, -50,
                     ' 0, 50, 100, and with the same Z range 25 nodes.
                     For fX = iXMin To iXMax Step CInt(elem.selectSingleNode("parameters/step").text)
-                        For fY = iZMin To iZMax Step CInt(elem.selectSingleNode("parameters/step").text)
-                            actor_num = 1
+                        For fZ = iZMin To iZMax Step CInt(elem.selectSingleNode("parameters/step").text)
+                            intDefaultWeight = 1
                             ' Nodes sit 0.6 world-scale units above the first landscape, e.g. 6
                             ' units with iWorldScale 10. Landscapes(0) must exist.
-                            AIObjActor.AddNode(fX, Landscapes(0).GetHeight(fX, fY) + 0.6 * iWorldScale, fY, actor_num)
+                            AIObjActor.AddNode(fX, Landscapes(0).GetHeight(fX, fZ) + 0.6 * iWorldScale, fZ, intDefaultWeight)
 
                             ' Every grid node also places a marker mesh and uses up a TempMesh
                             ' slot, whatever the debug flag. TempMesh must have room from
                             ' intFreeMesh on.
-                            TempMesh(intFreeMesh).SetPosition(fX, Landscapes(0).GetHeight(fX, fY) + 0.6 * iWorldScale, fY)
+                            TempMesh(intFreeMesh).SetPosition(fX, Landscapes(0).GetHeight(fX, fZ) + 0.6 * iWorldScale, fZ)
                             intFreeMesh = intFreeMesh + 1
                         Next
                     Next

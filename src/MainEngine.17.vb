@@ -172,7 +172,7 @@ Partial Module MainEngine
     ''' and play the dirt sound.
     ''' </summary>
     Private Sub Weapon_CheckHit(ByRef BulletId As Short, ByRef Entity As Integer, ByRef GroupId As Integer, ByRef BoneId As Integer, ByRef CollObjType As Integer, ByRef vImpact As TV_3DVECTOR, ByRef vNormal As TV_3DVECTOR)
-        Dim PlyrType As Short
+        Dim intActorNo As Short
         Dim fForce As Single
         Dim szNum As String
         Dim vTempAngle As TV_3DVECTOR
@@ -193,8 +193,8 @@ Partial Module MainEngine
 
                 ' Any other actor name must be a numeric Actor index, because CShort throws on
                 ' anything else.
-                PlyrType = CShort(szNum)
-                With Actor(PlyrType)
+                intActorNo = CShort(szNum)
+                With Actor(intActorNo)
                     ' Skips actors flagged dead or with health exactly 0.
                     If .AIDoing.bDead = False And .intActorHealth <> 0 Then
                         Sound_Play(Sounds.sBulletHit, .vAPos)
@@ -395,9 +395,9 @@ Partial Module MainEngine
             Weapon_PlayAnimation()
             'Reposition
             PlayerWeapons(Player.iSelWeapon).SetPosition(vPos.x, vPos.y + 0.0357 * iWorldScale, vPos.z)
-            ' The 1.5707963 offset turns the Y rotation 90 degrees from vAngle.x. vAngle.y is
+            ' The PI / 2 offset turns the Y rotation 90 degrees from vAngle.x. vAngle.y is
             ' applied at 80%.
-            PlayerWeapons(Player.iSelWeapon).SetRotation(0, vAngle.x + 1.570796326794895, vAngle.y * 0.8F)
+            PlayerWeapons(Player.iSelWeapon).SetRotation(0, vAngle.x + PI / 2, vAngle.y * 0.8F)
             If Player.Weapon(Player.iSelWeapon).MuzzGroup > -1 Then
 
                 ' A muzzle group enabled by a shot stays visible only until this next update.

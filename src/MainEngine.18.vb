@@ -13,9 +13,9 @@ Partial Module MainEngine
 #Region "AI_Actor"
     Private Sub AI_Actor_Update_Bullets(ByRef intActorNo As Short)
         If Actor(intActorNo).Bullet Is Nothing = True Then Exit Sub
-        Dim sCol As Boolean = False
+        Dim bColl As Boolean = False
         Dim ACResult As TV_COLLISIONRESULT
-        Dim intCheckZombie As Short
+        Dim intMeshIndex As Short
         ' Slots 1 to 200 are scanned; slot 0 is not updated here.
         For i As Short = 1 To 200
             With Actor(intActorNo).Bullet(i)
@@ -34,13 +34,13 @@ Partial Module MainEngine
                     ' moves far in one tick still hits what lies between. The shooter's collision
                     ' is off only for this test, so its own bullet cannot hit it.
                     Actors(intActorNo).SetCollisionEnable(False)
-                    sCol = Scene.AdvancedCollision(vP2, .GetPosition, ACResult, 11, 3)
+                    bColl = Scene.AdvancedCollision(vP2, .GetPosition, ACResult, CONST_TV_OBJECT_TYPE.TV_OBJECT_MESH Or CONST_TV_OBJECT_TYPE.TV_OBJECT_LANDSCAPE Or CONST_TV_OBJECT_TYPE.TV_OBJECT_ACTOR, 3)
                     Actors(intActorNo).SetCollisionEnable(True)
-                    If sCol = True Then
-                        ' Types 8 and 2 only stop the bullet. For type 1 the entity ID decides.
-                        If ACResult.eCollidedObjectType = 8 Then
+                    If bColl = True Then
+                        ' An actor or a landscape only stops the bullet. For a mesh the entity ID decides.
+                        If ACResult.eCollidedObjectType = CONST_TV_OBJECT_TYPE.TV_OBJECT_ACTOR Then
                             .Enable(False)
-                        ElseIf ACResult.eCollidedObjectType = 1 Then
+                        ElseIf ACResult.eCollidedObjectType = CONST_TV_OBJECT_TYPE.TV_OBJECT_MESH Then
                             Select Case ACResult.iEntityID
                                 Case lPlayerEntityID(Player.intCPDummy)
                                     ' Damage is the shooter's weapon NormalShot. The bullet is
@@ -57,15 +57,15 @@ Partial Module MainEngine
                                     ' the bullet.
                                     Dim strCheckMeshTag As String = TV3D65TVGlobals_definst.GetMeshFromEntityID(ACResult.iEntityID).GetTag
                                     If strCheckMeshTag <> "" And strCheckMeshTag <> "playerdummy" Then
-                                        intCheckZombie = TV3D65TVGlobals_definst.GetMeshFromEntityID(ACResult.iEntityID).GetTag
+                                        intMeshIndex = TV3D65TVGlobals_definst.GetMeshFromEntityID(ACResult.iEntityID).GetTag
                                     Else
-                                        intCheckZombie = 0
+                                        intMeshIndex = 0
                                     End If
-                                    If intCheckZombie > 0 Then
+                                    If intMeshIndex > 0 Then
                                         .Enable(False)
                                     End If
                             End Select
-                        ElseIf ACResult.eCollidedObjectType = 2 Then
+                        ElseIf ACResult.eCollidedObjectType = CONST_TV_OBJECT_TYPE.TV_OBJECT_LANDSCAPE Then
                             .Enable(False)
                         End If
                     End If
@@ -549,7 +549,6 @@ Partial Module MainEngine
             Actors(intNoCollForActor).SetCollisionEnable(True)
             Physics.SetBodyCollidable(lPhyActors(intNoCollForActor), True)
         End If
-        Return AI_Actor_Func_WallInTheWay
     End Function
 #End Region
 
