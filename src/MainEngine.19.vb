@@ -42,7 +42,7 @@ Partial Module MainEngine
         ' ATTACK:
         If Actor(intActorNo).sngNotFoundTimer < 600 _
         And Actor(intActorNo).bPlayerVisible = True _
-        And Actor(intActorNo).Params.Actor_PlyrDist < 3 _
+        And Actor(intActorNo).Params.Actor_PlyrDist < ENUM_Player_Distance.Far _
         And Actor(intActorNo).Actor_State <> ENUM_AI_Actor_State.AI_Actor_State_ATTACK Then
 
 
@@ -65,7 +65,7 @@ Partial Module MainEngine
 
         ' SEARCH:
         If Actor(intActorNo).sngNotFoundTimer < 1200 _
-        And Actor(intActorNo).Params.Actor_PlyrDist >= 3 _
+        And Actor(intActorNo).Params.Actor_PlyrDist >= ENUM_Player_Distance.Far _
         And Actor(intActorNo).Actor_State <> ENUM_AI_Actor_State.AI_Actor_State_SEARCH _
         And Actor(intActorNo).Actor_Action <> ENUM_AI_Actor_Action.AI_Actor_Action_ATTACK_Reload Then
 
@@ -224,23 +224,23 @@ Partial Module MainEngine
                     ElseIf sngAngle > 10 Then
                         AI_Actor_Func_SetAnimation_ByName(intActorNo, "walk2handed")
                         Dim vRot As TV_3DVECTOR = Actors(intActorNo).GetRotation
-                        Dim sngRotateValt As Single
+                        Dim sngRotateStep As Single
                         ' The turn step is capped at sngTick * 0.4 degrees per call, and the
                         ' remaining angle is used when it is smaller so the turn does not
                         ' overshoot. For example, with sngTick 20 the cap is 8 degrees: a 25
                         ' degree gap turns 8, a 5 degree gap turns 5.
                         If sngAngle <= sngTick * 0.4 Then
-                            sngRotateValt = sngAngle
+                            sngRotateStep = sngAngle
                         Else
-                            sngRotateValt = sngTick * 0.4
+                            sngRotateStep = sngTick * 0.4
                         End If
                         ' A sign of 1 lowers the Y rotation and -1 raises it. Any other value
                         ' leaves the rotation unchanged this frame. Deg2Rad is needed because the
                         ' step is in degrees while the rotation is set in radians.
                         If AI_Actor_Func_GetAngleSign(intActorNo) = 1 Then
-                            Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngRotateValt) * 1, 0)
+                            Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngRotateStep) * 1, 0)
                         ElseIf AI_Actor_Func_GetAngleSign(intActorNo) = -1 Then
-                            Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngRotateValt) * 1, 0)
+                            Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngRotateStep) * 1, 0)
                         End If
                     End If
                 End If
@@ -362,27 +362,27 @@ Partial Module MainEngine
         Else ' script part: this part will be executed continuously when the Sector is loaded'
             Dim bNearTarget As Boolean
             ' This script aims at actor 300 rather than at the player position vPos.
-            Dim vPlayerPos As TV_3DVECTOR = Actors(Script_Get_ActorID("300")).GetPosition
+            Dim vActor300Pos As TV_3DVECTOR = Actors(Script_Get_ActorID("300")).GetPosition
             If Actor(intActorNo).bPlayerVisible And Actor(intActorNo).bPlayerInFov And Not Actor(intActorNo).AIDoing.bDead Then
-                Dim sngAngle As Single = AI_Actor_Func_GetAngle_ByPos(intActorNo, vPlayerPos)
+                Dim sngAngle As Single = AI_Actor_Func_GetAngle_ByPos(intActorNo, vActor300Pos)
                 If sngAngle <= 10 Then
-                    AI_Actor_Func_TurnTo(vPlayerPos, intActorNo)
+                    AI_Actor_Func_TurnTo(vActor300Pos, intActorNo)
                     AI_Actor_Func_SetAnimation_ByName(intActorNo, "look_idle")
                     AI_Actor_Func_ChangeAction(intActorNo, ENUM_AI_Actor_Action.AI_Actor_Action_ATTACK_Pause)
                     Actor(intActorNo).bNewPosStarted = False
                 ElseIf sngAngle > 10 Then
                     AI_Actor_Func_SetAnimation_ByName(intActorNo, "walk2handed")
                     Dim vRot As TV_3DVECTOR = Actors(intActorNo).GetRotation
-                    Dim sngRotateValt As Single
+                    Dim sngRotateStep As Single
                     If sngAngle <= sngTick * 0.4 Then
-                        sngRotateValt = sngAngle
+                        sngRotateStep = sngAngle
                     Else
-                        sngRotateValt = sngTick * 0.4
+                        sngRotateStep = sngTick * 0.4
                     End If
-                    If AI_Actor_Func_GetAngleSign_ByPos(intActorNo, vPlayerPos) = 1 Then
-                        Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngRotateValt) * 1, 0)
-                    ElseIf AI_Actor_Func_GetAngleSign_ByPos(intActorNo, vPlayerPos) = -1 Then
-                        Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngRotateValt) * 1, 0)
+                    If AI_Actor_Func_GetAngleSign_ByPos(intActorNo, vActor300Pos) = 1 Then
+                        Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngRotateStep) * 1, 0)
+                    ElseIf AI_Actor_Func_GetAngleSign_ByPos(intActorNo, vActor300Pos) = -1 Then
+                        Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngRotateStep) * 1, 0)
                     End If
                 End If
             End If
@@ -397,10 +397,10 @@ Partial Module MainEngine
                     Dim vTarget As TV_3DVECTOR = TV3D65TVGlobals_definst.Vector3(-16.44, -5.12, 9.88)
                     ' bNearTarget is declared inside the sub, so it starts False on every call and
                     ' reflects only this frame.
-                    If AI_Func_Dist2D(vPlayerPos, vTarget) < 1.4 Then
+                    If AI_Func_Dist2D(vActor300Pos, vTarget) < 1.4 Then
                         bNearTarget = True
                     End If
-                    If AI_Func_Dist2D(vPlayerPos, Actors(intActorNo).GetPosition) < 3 And bNearTarget Then
+                    If AI_Func_Dist2D(vActor300Pos, Actors(intActorNo).GetPosition) < 3 And bNearTarget Then
                         AI_Actor_Func_SetAnimation(intActorNo, ENUM_AI_Actor_Animation.AI_Actor_Animation_Shoot)
                         Sound_Play(Actor(intActorNo).AIPreset.sAlertSound(1), Actor(intActorNo).vAPos)
                         Sound_Play(Actor(intActorNo).Weapon.sShoot, Actors(intActorNo).GetPosition)
@@ -443,16 +443,16 @@ Partial Module MainEngine
                 ElseIf sngAngle > 10 Then
                     AI_Actor_Func_SetAnimation_ByName(intActorNo, "walk2handed")
                     Dim vRot As TV_3DVECTOR = Actors(intActorNo).GetRotation
-                    Dim sngRotateValt As Single
+                    Dim sngRotateStep As Single
                     If sngAngle <= sngTick * 0.4 Then
-                        sngRotateValt = sngAngle
+                        sngRotateStep = sngAngle
                     Else
-                        sngRotateValt = sngTick * 0.4
+                        sngRotateStep = sngTick * 0.4
                     End If
                     If AI_Actor_Func_GetAngleSign(intActorNo) = 1 Then
-                        Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngRotateValt) * 1, 0)
+                        Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngRotateStep) * 1, 0)
                     ElseIf AI_Actor_Func_GetAngleSign(intActorNo) = -1 Then
-                        Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngRotateValt) * 1, 0)
+                        Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngRotateStep) * 1, 0)
                     End If
                 End If
             End If

@@ -24,7 +24,7 @@ Partial Module MainEngine
             Exit Sub
         End If
 
-        Dim sngDist As Single, sngRotation As Single, vRot As MTV3D65.TV_3DVECTOR
+        Dim sngRotateStep As Single, sngRotation As Single, vRot As MTV3D65.TV_3DVECTOR
 
         Select Case Actor(intActorNo).Actor_Internal_State
             Case 1
@@ -96,17 +96,17 @@ Partial Module MainEngine
                         ' passes the remaining angle. For example, with sngTick 50 the cap is 20,
                         ' so an angle of 15 is closed in one step.
                         If sngRotation <= sngTick * 0.4 Then
-                            sngDist = sngRotation
+                            sngRotateStep = sngRotation
                         Else
-                            sngDist = sngTick * 0.4
+                            sngRotateStep = sngTick * 0.4
                         End If
 
                         ' Sign 1 turns by lowering y and sign -1 by raising it. Any other sign
                         ' leaves the rotation unchanged this frame.
                         If AI_Actor_Func_GetAngleSign(intActorNo) = 1 Then
-                            Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngDist) * 1, 0)
+                            Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngRotateStep) * 1, 0)
                         ElseIf AI_Actor_Func_GetAngleSign(intActorNo) = -1 Then
-                            Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngDist) * 1, 0)
+                            Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngRotateStep) * 1, 0)
                         End If
                     End If
                 End If
@@ -134,7 +134,7 @@ Partial Module MainEngine
             Exit Sub
         End If
 
-        Dim sngDist As Single, sngRotation As Single, vRot As MTV3D65.TV_3DVECTOR
+        Dim sngRotateStep As Single, sngRotation As Single, vRot As MTV3D65.TV_3DVECTOR
 
         With Actor(intActorNo)
             If .bPlayerVisible = True And .intDistance < 10 Then
@@ -150,15 +150,15 @@ Partial Module MainEngine
                     vRot = Actors(intActorNo).GetRotation
 
                     If sngRotation <= sngTick * 0.4 Then
-                        sngDist = sngRotation
+                        sngRotateStep = sngRotation
                     Else
-                        sngDist = sngTick * 0.4
+                        sngRotateStep = sngTick * 0.4
                     End If
 
                     If AI_Actor_Func_GetAngleSign(intActorNo) = 1 Then
-                        Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngDist) * 1, 0)
+                        Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngRotateStep) * 1, 0)
                     ElseIf AI_Actor_Func_GetAngleSign(intActorNo) = -1 Then
-                        Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngDist) * 1, 0)
+                        Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngRotateStep) * 1, 0)
                     End If
                 End If
             End If
@@ -348,18 +348,18 @@ Partial Module MainEngine
                         AI_Actor_Func_TurnTo(vPos, intActorNo)
                         .bNewPosStarted = False
                     ElseIf sngRotation > 10 Then
-                        Dim sngDist As Single, vRot As MTV3D65.TV_3DVECTOR
+                        Dim sngRotateStep As Single, vRot As MTV3D65.TV_3DVECTOR
 
                         vRot = Actors(intActorNo).GetRotation
 
-                        If sngRotation <= sngTick * 0.4 Then : sngDist = sngRotation
-                        Else : sngDist = sngTick * 0.4
+                        If sngRotation <= sngTick * 0.4 Then : sngRotateStep = sngRotation
+                        Else : sngRotateStep = sngTick * 0.4
                         End If
 
                         If AI_Actor_Func_GetAngleSign(intActorNo) = 1 Then
-                            Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngDist) * 1, 0)
+                            Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngRotateStep) * 1, 0)
                         ElseIf AI_Actor_Func_GetAngleSign(intActorNo) = -1 Then
-                            Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngDist) * 1, 0)
+                            Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngRotateStep) * 1, 0)
                         End If
                     End If
                 End If
@@ -469,16 +469,16 @@ Partial Module MainEngine
                         AI_Actor_Func_SetAnimation(intActorNo, ENUM_AI_Actor_Animation.AI_Actor_Animation_Walk)
                         Dim vRot As MTV3D65.TV_3DVECTOR = Actors(intActorNo).GetRotation()
 
-                        Dim sngDist As Single
+                        Dim sngRotateStep As Single
 
-                        If sngRotation <= sngTick * 0.4 Then : sngDist = sngRotation
-                        Else : sngDist = sngTick * 0.4
+                        If sngRotation <= sngTick * 0.4 Then : sngRotateStep = sngRotation
+                        Else : sngRotateStep = sngTick * 0.4
                         End If
 
                         If AI_Actor_Func_GetAngleSign(intActorNo) = 1 Then
-                            Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngDist) * 1, 0)
+                            Actors(intActorNo).SetRotation(0, vRot.y - Math.Deg2Rad(sngRotateStep) * 1, 0)
                         ElseIf AI_Actor_Func_GetAngleSign(intActorNo) = -1 Then
-                            Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngDist) * 1, 0)
+                            Actors(intActorNo).SetRotation(0, vRot.y + Math.Deg2Rad(sngRotateStep) * 1, 0)
                         End If
                     End If
                 Case ENUM_AI_Actor_Action.AI_Actor_Action_ATTACK_Pause

@@ -28,7 +28,7 @@ Partial Module MainEngine
 
                     ' bUpdateAI picks between laying the body out and offering its weapon or ammo.
                     If Not .bUpdateAI Then
-                        Actors(intActorNo).SetAnimationLoop((False))
+                        Actors(intActorNo).SetAnimationLoop(False)
                         AI_Actor_Func_SetAnimation(intActorNo, ENUM_AI_Actor_Animation.AI_Actor_Animation_BeDeadBack) 'THIS SHOULD BE DIFFERENT
 
                         .AIDoing.bAnimationPlaying = True
@@ -71,7 +71,7 @@ Partial Module MainEngine
                     ' its physics body. Later calls wait for the animation to end, then switch to
                     ' BeDead.
                     If Not (.AIDoing.bAnimationPlaying) Then
-                        Actors(intActorNo).SetAnimationLoop((False))
+                        Actors(intActorNo).SetAnimationLoop(False)
                         AI_Actor_Func_SetAnimation(intActorNo, CType(AI_Actor_Func_Rnd3(9, 10), ENUM_AI_Actor_Animation)) 'THIS SHOULD BE DIFFERENT
 
                         .AIDoing.bAnimationPlaying = True
@@ -101,21 +101,21 @@ Partial Module MainEngine
     ''' neither, it returns False.
     ''' </summary>
     Private Function AI_Actor_Func_IsAniFinished(ByRef intActorNo As Short, Optional ByRef bAllowEqual As Boolean = False) As Boolean
-        Dim VideoTimer As MTV3D65.TVActor
-        VideoTimer = Actors(intActorNo)
+        Dim AnimActor As MTV3D65.TVActor
+        AnimActor = Actors(intActorNo)
         With Actor(intActorNo)
-            If .sngCurrAnimKeyFrm > VideoTimer.GetKeyFrame() Then
+            If .sngCurrAnimKeyFrm > AnimActor.GetKeyFrame() Then
                 AI_Actor_Func_IsAniFinished = True
             End If
             If bAllowEqual Then
-                If .sngCurrAnimKeyFrm = VideoTimer.GetKeyFrame() Then
+                If .sngCurrAnimKeyFrm = AnimActor.GetKeyFrame() Then
                     AI_Actor_Func_IsAniFinished = True
                 End If
             End If
-            .sngCurrAnimKeyFrm = VideoTimer.GetKeyFrame()
-            .lCurrAnim = VideoTimer.GetCurrentAnimation()
+            .sngCurrAnimKeyFrm = AnimActor.GetKeyFrame()
+            .lCurrAnim = AnimActor.GetCurrentAnimation()
         End With
-        VideoTimer = Nothing
+        AnimActor = Nothing
     End Function
 
 #End Region
@@ -294,19 +294,19 @@ Partial Module MainEngine
     ''' </summary>
     Private Sub AI_Actor_ATTACK_FindMates(ByRef intActorNo As Short)
         Dim intLoop As Short
-        Dim matMate As MTV3D65.TVMesh
-        matMate = ActorMeshes(intActorNo)
+        Dim ActorMesh As MTV3D65.TVMesh
+        ActorMesh = ActorMeshes(intActorNo)
         For intLoop = 0 To intNumActors - 1
             If intLoop <> intActorNo Then
-                If (AI_Func_Dist2D(matMate.GetPosition(), Actors(intLoop).GetPosition()) < 40 * iWorldScale) Then
-                    If Not (AI_Actor_Func_WallInTheWay(matMate.GetPosition(), Actors(intLoop).GetPosition(), intActorNo)) Then
-                        Call AI_Actor_SEARCH_Path(ENUM_Search_Type.Mate, intLoop, matMate.GetPosition(), intActorNo)
+                If (AI_Func_Dist2D(ActorMesh.GetPosition(), Actors(intLoop).GetPosition()) < 40 * iWorldScale) Then
+                    If Not (AI_Actor_Func_WallInTheWay(ActorMesh.GetPosition(), Actors(intLoop).GetPosition(), intActorNo)) Then
+                        Call AI_Actor_SEARCH_Path(ENUM_Search_Type.Mate, intLoop, ActorMesh.GetPosition(), intActorNo)
                         Actor(intLoop).sngNotFoundTimer = 0
                     End If
                 End If
             End If
         Next intLoop
-        matMate = Nothing
+        ActorMesh = Nothing
     End Sub
 #End Region
 #End Region
@@ -444,7 +444,7 @@ Partial Module MainEngine
     Private Function Script_Get_MeshID(ByRef intMeshID As Short, ByRef iScript_Action As Short) As Short
         Dim intLoop As Short
         For intLoop = 0 To intNumMeshes - 1
-            If Mesh(intLoop).intId = Mesh(intMeshID).Mesh_Script.intTargetValue(iScript_Action) Then
+            If Mesh(intLoop).intId = Mesh(intMeshID).Mesh_Script.szTargetValue(iScript_Action) Then
                 Script_Get_MeshID = intLoop
             End If
         Next intLoop

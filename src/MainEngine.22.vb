@@ -9,7 +9,7 @@ Partial Module MainEngine
     ''' </summary>
     Private Sub Script_Update_Custom_02(ByVal bInit As Boolean) '<SUB> ROCKET1_SABOTAGE
         Dim M As Short
-        Dim vScale As TV_3DVECTOR
+        Dim vMeshPos As TV_3DVECTOR
         Dim vPlayerTargetPos As TV_3DVECTOR
 
         If bInit = True Then
@@ -59,10 +59,10 @@ Partial Module MainEngine
             End With
 
             'turn the mesh invencible
-            vScale = Meshes(Helper_GetMeshIndexFromID(2315)).GetPosition
+            vMeshPos = Meshes(Helper_GetMeshIndexFromID(2315)).GetPosition
             ' This lifts mesh 2315 by 100, and state 3 lowers it by exactly 100. Both offsets must
             ' stay equal, or the mesh will end up at a different height.
-            Meshes(Helper_GetMeshIndexFromID(2315)).SetPosition(vScale.x, vScale.y + 100, vScale.z)
+            Meshes(Helper_GetMeshIndexFromID(2315)).SetPosition(vMeshPos.x, vMeshPos.y + 100, vMeshPos.z)
 
             'animate the texture
             Textures.SetTextureMode(CONST_TV_TEXTUREMODE.TV_TEXTUREMODE_16BITS)
@@ -145,8 +145,7 @@ Partial Module MainEngine
                     End If
 
                     Dim vCenterPos As TV_3DVECTOR = TV3D65TVGlobals_definst.Vector3(452.8!, -90.4!, 499.6!)
-                    Dim temp As Single = AI_Actor_Func_Dist3D(vPos, vCenterPos)
-                    If temp < 2 Then
+                    If AI_Actor_Func_Dist3D(vPos, vCenterPos) < 2 Then
                         If GUI_IsOnList("I shouldn't leave this rocket intact. I should try something to destroy it.") = False Then GUI_AddText("I shouldn't leave this rocket intact. I should try something to destroy it.")
                     End If
 
@@ -171,8 +170,7 @@ Partial Module MainEngine
 
                     'if we are close to the waypoint show the PICK ME message
                     Dim vCenterPos As TV_3DVECTOR = TV3D65TVGlobals_definst.Vector3(452.8!, -90.4!, 499.6!)
-                    Dim temp As Single = AI_Actor_Func_Dist3D(vPos, vCenterPos)
-                    If temp < 2 Then
+                    If AI_Actor_Func_Dist3D(vPos, vCenterPos) < 2 Then
                         If GUI_IsOnList("Need to make sure that the TNT really does explode before escaping!") = False Then GUI_AddText("Need to make sure that the TNT really does explode before escaping!")
                     End If
 
@@ -224,9 +222,9 @@ Partial Module MainEngine
                         Sound_Play(InternalScripts(2).sInternal_Sound(2), vPos)
                         InternalScripts(2).bInternal_Bool(1) = True
 
-                        vScale = Meshes(Helper_GetMeshIndexFromID(2315)).GetPosition
+                        vMeshPos = Meshes(Helper_GetMeshIndexFromID(2315)).GetPosition
                         ' This restores the height that was lifted at init.
-                        Meshes(Helper_GetMeshIndexFromID(2315)).SetPosition(vScale.x, vScale.y - 100, vScale.z)
+                        Meshes(Helper_GetMeshIndexFromID(2315)).SetPosition(vMeshPos.x, vMeshPos.y - 100, vMeshPos.z)
                     End If
 
             End Select
@@ -582,10 +580,10 @@ Partial Module MainEngine
             End With
 
             'turn the mesh invencible
-            Dim vScale As TV_3DVECTOR = Meshes(Helper_GetMeshIndexFromID(2315)).GetPosition
+            Dim vMeshPos As TV_3DVECTOR = Meshes(Helper_GetMeshIndexFromID(2315)).GetPosition
             ' This is the same +100 lift as in script 2. This script never lowers the mesh again;
             ' in state 3 its index is passed to Script_Play_Level.
-            Meshes(Helper_GetMeshIndexFromID(2315)).SetPosition(vScale.x, vScale.y + 100, vScale.z)
+            Meshes(Helper_GetMeshIndexFromID(2315)).SetPosition(vMeshPos.x, vMeshPos.y + 100, vMeshPos.z)
 
             'animate the texture
             Textures.SetTextureMode(CONST_TV_TEXTUREMODE.TV_TEXTUREMODE_16BITS)
@@ -609,10 +607,8 @@ Partial Module MainEngine
                 Case 1 '<--- waiting for the player to plant TNT
 
                     'if we are close to the waypoint show the PICK ME message
-                    Dim temp As Single
                     Dim vCenterPos As TV_3DVECTOR = TV3D65TVGlobals_definst.Vector3(534.7!, -123.8!, 378.5!)
-                    temp = AI_Actor_Func_Dist3D(vPos, vCenterPos)
-                    If temp < 2 Then
+                    If AI_Actor_Func_Dist3D(vPos, vCenterPos) < 2 Then
                         If GUI_IsOnList("Need to explode all the planes before escaping!") = False Then GUI_AddText("Need to explode all the planes before escaping!")
                     End If
 
@@ -801,8 +797,7 @@ Partial Module MainEngine
 
                     'if we are close to the waypoint show the PICK ME message
                     Dim vCenterPos As TV_3DVECTOR = TV3D65TVGlobals_definst.Vector3(534.7!, -123.8!, 378.5!)
-                    Dim temp As Single = AI_Actor_Func_Dist3D(vPos, vCenterPos)
-                    If temp < 2 Then
+                    If AI_Actor_Func_Dist3D(vPos, vCenterPos) < 2 Then
                         If GUI_IsOnList("Need to explode all the planes before escaping!") = False Then GUI_AddText("Need to explode all the planes before escaping!")
                     End If
 
@@ -892,8 +887,7 @@ Partial Module MainEngine
 
                     'level completed
                     Dim vCenterPos As TV_3DVECTOR = TV3D65TVGlobals_definst.Vector3(534.7!, -123.8!, 378.5!)
-                    Dim temp As Single = AI_Actor_Func_Dist3D(vPos, vCenterPos)
-                    If temp < 2 Then
+                    If AI_Actor_Func_Dist3D(vPos, vCenterPos) < 2 Then
                         ' Standing within 2 units of the same spot that shows the warning calls
                         ' Script_Play_Level with the index of mesh 2315.
                         Script_Play_Level(Helper_GetMeshIndexFromID(2315), 0)

@@ -40,26 +40,22 @@ Partial Module MainEngine
                         .Mesh_Script.voldpos = Physics.GetBodyPosition(lPhyMeshes(da))
                         .Mesh_Script.vOldRot = Meshes(da).GetRotation
                     End If
-                    Dim intCheckLimit As Short
                     Dim bRunEnded As Boolean = False
-                    intCheckLimit = da
-                    If .Mesh_Script.bPlaying = True And Script_CheckLimit(intCheckLimit) Then
+                    If .Mesh_Script.bPlaying = True And Script_CheckLimit(da) Then
                         .Mesh_Script.bPlaying = False
                         bRunEnded = True
                     End If
-                    Dim intCheckLimit2 As Short
                     Dim db As Short
-                    intCheckLimit2 = da
                     ' Script_CheckLimit also resets sngDelayTimer when the limit is reached, so
                     ' the next run waits the full sngDelay again. A run is counted only in the
                     ' frame it ends, not in the idle frames after it.
-                    If bRunEnded And Script_CheckLimit(intCheckLimit2) And .Mesh_Script.bPlaying = False Then
+                    If bRunEnded And Script_CheckLimit(da) And .Mesh_Script.bPlaying = False Then
                         'reset script
                         .Mesh_Script.sngTimerAll = 0
                         .Mesh_Script.intRepeatCounter += 1
                         If Not .Mesh_Script.sAmbient.lSound = 0 Then
                             If .Mesh_Script.Script_SoundStart = ENUM_Script_SoundStart.SSAtScriptEnd Then
-                                Dim bPlay As Boolean
+                                Dim bSkipSound As Boolean
                                 ' The end sound is skipped if another mesh with the same intId is
                                 ' already marked bNoPlay. This keeps meshes that share an id from
                                 ' all playing it.
@@ -67,12 +63,12 @@ Partial Module MainEngine
                                     With Mesh(db)
                                         If db <> da Then
                                             If .intId = Mesh(da).intId Then
-                                                If .Mesh_Script.bNoPlay = True Then bPlay = True
+                                                If .Mesh_Script.bNoPlay = True Then bSkipSound = True
                                             End If
                                         End If
                                     End With
                                 Next
-                                If bPlay = False Then Sound_Play(.Mesh_Script.sAmbient, Math.VAdd(Physics.GetBodyPosition(lPhyMeshes(da)), .Mesh_Script.sAmbient.vSOffset))
+                                If bSkipSound = False Then Sound_Play(.Mesh_Script.sAmbient, Math.VAdd(Physics.GetBodyPosition(lPhyMeshes(da)), .Mesh_Script.sAmbient.vSOffset))
                             End If
                         End If
                         Script_SpriteActivate(da)
@@ -288,7 +284,7 @@ Partial Module MainEngine
 
 
     Private Sub Script_Play(ByRef intMeshID As Short)
-        Dim bSoundExists As Boolean = False
+        Dim bPickupRefused As Boolean = False
         With Mesh(intMeshID)
             .Mesh_Script.sngDelayTimer = .Mesh_Script.sngDelayTimer + (sngTick * 0.1)
             ' Actions run only once the delay has passed. sngTimerAll starts counting only after
@@ -298,7 +294,7 @@ Partial Module MainEngine
                 Dim da As Integer, dc As Short
                 da = 0
                 ' da counts in step with the loop. It is the index into the parallel arrays
-                ' Script_Target and intTargetValue.
+                ' Script_Target and szTargetValue.
                 For Each action As ENUM_Script_Action In .Mesh_Script.Script_Action
                     Select Case action
                         Case ENUM_Script_Action.ANull
@@ -332,12 +328,12 @@ Partial Module MainEngine
                             Script_Play_AlertEnemy(intMeshID, da)
                         Case ENUM_Script_Action.APlayerAmmo
                             ' Only the result of the last pickup action in the list remains in
-                            ' bSoundExists.
-                            bSoundExists = Script_Play_PlayerAmmo(intMeshID, da)
+                            ' bPickupRefused.
+                            bPickupRefused = Script_Play_PlayerAmmo(intMeshID, da)
                         Case ENUM_Script_Action.APlayerHealth
-                            bSoundExists = Script_Play_PlayerHealth(intMeshID, da)
+                            bPickupRefused = Script_Play_PlayerHealth(intMeshID, da)
                         Case ENUM_Script_Action.APlayerArmor
-                            bSoundExists = Script_Play_PlayerArmor(intMeshID, da)
+                            bPickupRefused = Script_Play_PlayerArmor(intMeshID, da)
                         Case ENUM_Script_Action.APlayerWeapon
                             Script_Play_PlayerWeapon(intMeshID, da)
                         Case ENUM_Script_Action.APlayerItem
@@ -363,22 +359,22 @@ Partial Module MainEngine
                 Next
                 If Not .Mesh_Script.sAmbient.lSound = 0 Then
                     If .Mesh_Script.Script_SoundStart = ENUM_Script_SoundStart.SSAtScriptStart Then
-                        Dim bPlay As Boolean
+                        Dim bSkipSound As Boolean
                         For dc = 0 To intNumMeshes - 1
                             With Mesh(dc)
                                 If dc <> intMeshID Then
                                     If .intId = Mesh(intMeshID).intId Then
-                                        If .Mesh_Script.bNoPlay = True Then bPlay = True
+                                        If .Mesh_Script.bNoPlay = True Then bSkipSound = True
                                     End If
                                 End If
                             End With
                         Next
-                        If bPlay = False Then Sound_Play(.Mesh_Script.sAmbient, Math.VAdd(Physics.GetBodyPosition(lPhyMeshes(intMeshID)), .Mesh_Script.sAmbient.vSOffset))
+                        If bSkipSound = False Then Sound_Play(.Mesh_Script.sAmbient, Math.VAdd(Physics.GetBodyPosition(lPhyMeshes(intMeshID)), .Mesh_Script.sAmbient.vSOffset))
                     End If
                 End If
                 ' The pickup text is held back when the last pickup action refused because the
                 ' player was full, and while a custom player start is pending.
-                If Not .Mesh_Script.szText1 = "" And bOtherPlayerStart = False And bSoundExists = False Then
+                If Not .Mesh_Script.szText1 = "" And bOtherPlayerStart = False And bPickupRefused = False Then
                     If GUI_IsOnList(.Mesh_Script.szText1) = False Then
                         GUI_AddText(.Mesh_Script.szText1)
                     End If
@@ -394,7 +390,7 @@ Partial Module MainEngine
                 End If
                 ' A refused pickup does not count as a run, so it stays for later. A one-shot
                 ' script locks itself out of Script_Update after its first pass.
-                If bSoundExists Then
+                If bPickupRefused Then
                     .Mesh_Script.intRepeatCounter -= 1
                 ElseIf .Mesh_Script.intRepeat = 1 Then
                     .Mesh_Script.bNoPlay = True
@@ -410,7 +406,7 @@ Partial Module MainEngine
 
                     ' The target value is converted to Short and used as the slot index in
                     ' bCustomScriptEnabled.
-                    bCustomScriptEnabled(CShort(.Mesh_Script.intTargetValue(iScript_Action))) = True
+                    bCustomScriptEnabled(CShort(.Mesh_Script.szTargetValue(iScript_Action))) = True
 
             End Select
         End With
@@ -422,7 +418,7 @@ Partial Module MainEngine
                     ' Without actors there is no actor to look up, so the action does nothing.
                     If intNumActors > 0 Then
                         Dim intActorID As Short
-                        intActorID = Script_Get_ActorID(.Mesh_Script.intTargetValue(iScript_Action))
+                        intActorID = Script_Get_ActorID(.Mesh_Script.szTargetValue(iScript_Action))
                         AI_Actor_SEARCH_Path(ENUM_Search_Type.point, intActorID, .Mesh_Script.vCoordinate, 0)
                         Actor(intActorID).sngNotFoundTimer = 0
                     End If
@@ -436,7 +432,7 @@ Partial Module MainEngine
                 Case ENUM_Script_Target.TaActor
                     If intNumActors > 0 Then
                         Dim intActorID As Short
-                        intActorID = Script_Get_ActorID(.Mesh_Script.intTargetValue(iScript_Action))
+                        intActorID = Script_Get_ActorID(.Mesh_Script.szTargetValue(iScript_Action))
                         ' The cruise route needs at least one point, because point 0 is used as
                         ' the first destination.
                         ReDim Actor(intActorID).vCruisePoints(.Mesh_Script.intCruisePointNum - 1)
@@ -473,7 +469,7 @@ Partial Module MainEngine
                 Case ENUM_Script_Target.TaPlayer
                     ' The target value is stored as the level name. intForce supplies the start
                     ' rotation and szText1 the start vis group.
-                    szCHANGELEVEL = .Mesh_Script.intTargetValue(iScript_Action)
+                    szCHANGELEVEL = .Mesh_Script.szTargetValue(iScript_Action)
                     EngineSettings.bNewGame = False
                     EngineSettings.szLevel = szCHANGELEVEL
                     ' A custom start point is used only when all three coordinates are nonzero. A
@@ -509,8 +505,8 @@ Partial Module MainEngine
             Select Case .Mesh_Script.Script_Target(iScript_Action)
                 Case ENUM_Script_Target.TaPlayer
                     ' Return 1 converts to True, meaning the weapon is full and nothing was given.
-                    If Player.Weapon(.Mesh_Script.intTargetValue(iScript_Action)).CurrentAmmo >= Player.Weapon(.Mesh_Script.intTargetValue(iScript_Action)).MaxAmmo Then Return 1
-                    Player.Weapon(.Mesh_Script.intTargetValue(iScript_Action)).CurrentAmmo += .Mesh_Script.intSpeed
+                    If Player.Weapon(.Mesh_Script.szTargetValue(iScript_Action)).CurrentAmmo >= Player.Weapon(.Mesh_Script.szTargetValue(iScript_Action)).MaxAmmo Then Return 1
+                    Player.Weapon(.Mesh_Script.szTargetValue(iScript_Action)).CurrentAmmo += .Mesh_Script.intSpeed
                     Return 0
             End Select
         End With
@@ -519,7 +515,7 @@ Partial Module MainEngine
         With Mesh(intMeshID)
             Select Case .Mesh_Script.Script_Target(iScript_Action)
                 Case ENUM_Script_Target.TaVisGroup
-                    Engine_VisGroup_Disable(.Mesh_Script.intTargetValue(iScript_Action))
+                    Engine_VisGroup_Disable(.Mesh_Script.szTargetValue(iScript_Action))
             End Select
         End With
     End Sub
@@ -601,7 +597,7 @@ Partial Module MainEngine
 
             Select Case .Mesh_Script.Script_Target(iScript_Action)
                 Case ENUM_Script_Target.TaVisGroup
-                    Engine_VisGroup_Enable(.Mesh_Script.intTargetValue(iScript_Action))
+                    Engine_VisGroup_Enable(.Mesh_Script.szTargetValue(iScript_Action))
             End Select
         End With
     End Sub

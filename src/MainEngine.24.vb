@@ -247,11 +247,11 @@ Partial Module MainEngine
 				' Picking up from the player side removes the physics body and hides the mesh.
 				' TaSelf only sets the flag and leaves the mesh in the world.
 				Case ENUM_Script_Target.TaPlayer
-					PlayerItems(.Mesh_Script.intTargetValue(iScript_Action)).bHasIt = True
+					PlayerItems(.Mesh_Script.szTargetValue(iScript_Action)).bHasIt = True
 					Physics.DestroyBody(lPhyMeshes(intMeshID))
 					Meshes(intMeshID).Enable(False)
 				Case ENUM_Script_Target.TaSelf
-					PlayerItems(.Mesh_Script.intTargetValue(iScript_Action)).bHasIt = True
+					PlayerItems(.Mesh_Script.szTargetValue(iScript_Action)).bHasIt = True
 			End Select
 		End With
 	End Sub
@@ -262,8 +262,8 @@ Partial Module MainEngine
 				Case ENUM_Script_Target.TaPlayer
 					' The ownership flag is set at the index from Weapon_GetWeapon, while
 					' Weapon_Change receives the raw target value.
-					Player.Weapon(Weapon_GetWeapon(.Mesh_Script.intTargetValue(iScript_Action))).bHasIt = True
-					Weapon_Change(.Mesh_Script.intTargetValue(iScript_Action))
+					Player.Weapon(Weapon_GetWeapon(.Mesh_Script.szTargetValue(iScript_Action))).bHasIt = True
+					Weapon_Change(.Mesh_Script.szTargetValue(iScript_Action))
 					Physics.DestroyBody(lPhyMeshes(intMeshID))
 					Meshes(intMeshID).Enable(False)
 			End Select
@@ -290,7 +290,7 @@ Partial Module MainEngine
 			If .Mesh_Script.Script_Target(iScript_Action) = ENUM_Script_Target.TaActor Then
 				' Without this guard, the actor lookup would run with no actors loaded.
 				If intNumActors > 0 Then
-					Dim intTargetID As Short = Script_Get_ActorID(CShort(.Mesh_Script.intTargetValue(iScript_Action)))
+					Dim intTargetID As Short = Script_Get_ActorID(CShort(.Mesh_Script.szTargetValue(iScript_Action)))
 					AI_Actor_SEARCH_Path(ENUM_Search_Type.ThePlayer, intTargetID, .Mesh_Script.vCoordinate, 0)
 					' Resetting the timer gives the alerted actor a fresh search, aimed at
 					' vCoordinate.
@@ -445,14 +445,14 @@ Partial Module MainEngine
 					' groups, so every body sharing those groups is affected too.
 					If .Mesh_Script.Script_ActionMoveType(iScript_Action) = ENUM_Script_ActionMoveType.ATNormalTrans Then
 						Physics.SetMaterialInteractionCollision(Physics.GetBodyMaterialGroup(lPhyPlayer(0)), _
-												Physics.GetBodyMaterialGroup(lPhyLandscapes(.Mesh_Script.intTargetValue(iScript_Action))), False)
+												Physics.GetBodyMaterialGroup(lPhyLandscapes(.Mesh_Script.szTargetValue(iScript_Action))), False)
 						Physics.SetMaterialInteractionCollision(Physics.GetBodyMaterialGroup(lPhyPlayer(1)), _
-												Physics.GetBodyMaterialGroup(lPhyLandscapes(.Mesh_Script.intTargetValue(iScript_Action))), False)
+												Physics.GetBodyMaterialGroup(lPhyLandscapes(.Mesh_Script.szTargetValue(iScript_Action))), False)
 					ElseIf .Mesh_Script.Script_ActionMoveType(iScript_Action) = ENUM_Script_ActionMoveType.ATPhysicsTrans Then
 						Physics.SetMaterialInteractionCollision(Physics.GetBodyMaterialGroup(lPhyPlayer(0)), _
-												Physics.GetBodyMaterialGroup(lPhyLandscapes(.Mesh_Script.intTargetValue(iScript_Action))), True)
+												Physics.GetBodyMaterialGroup(lPhyLandscapes(.Mesh_Script.szTargetValue(iScript_Action))), True)
 						Physics.SetMaterialInteractionCollision(Physics.GetBodyMaterialGroup(lPhyPlayer(1)), _
-												Physics.GetBodyMaterialGroup(lPhyLandscapes(.Mesh_Script.intTargetValue(iScript_Action))), True)
+												Physics.GetBodyMaterialGroup(lPhyLandscapes(.Mesh_Script.szTargetValue(iScript_Action))), True)
 					End If
 			End Select
 		End With
@@ -700,7 +700,7 @@ Partial Module MainEngine
 		' The count includes this process, so more than one means another copy with the same
 		' process name is running.
 		If System.Diagnostics.Process.GetProcessesByName(System.Diagnostics.Process.GetCurrentProcess.ProcessName).Length > 1 Then
-			MsgBox("Adlerschluss3D is already running." & vbCrLf & "Please close the running process in Taks Manager.", , )
+			MsgBox("Adlerschluss3D is already running." & vbCrLf & "Please close the running process in Taks Manager.")
 			Application.Exit()
 			End
 		End If

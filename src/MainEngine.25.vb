@@ -427,7 +427,7 @@ Partial Module MainEngine
         Dim Script_Action() As ENUM_Script_Action
         Dim vCoordinate As TV_3DVECTOR 'old/new coordinates and rotation
         Dim Script_Target() As ENUM_Script_Target
-        Dim intTargetValue() As String 'target ID
+        Dim szTargetValue() As String 'target ID
         Dim szSpecial() As String 'used im custom scripts for now
         Dim sngDelay As Short 'milliseconds to start the task
         Dim intSpeed As Short 'speed of a mesh

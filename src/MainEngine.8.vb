@@ -179,12 +179,12 @@ Partial Module MainEngine
                 .vCoordinate.z = CConv(ScriptNode.selectSingleNode("coordinate/z").text)
                 TargetList = ScriptNode.selectNodes("targets/target")
                 ReDim .Script_Target(TargetList.length - 1)
-                ReDim .intTargetValue(TargetList.length - 1)
+                ReDim .szTargetValue(TargetList.length - 1)
                 ReDim .szSpecial(TargetList.length - 1)
                 Count = 0
                 For Each TargetNode In TargetList
                     .Script_Target(Count) = TargetNode.attributes.getNamedItem("type").text
-                    .intTargetValue(Count) = TargetNode.text
+                    .szTargetValue(Count) = TargetNode.text
 
                     ' The special attribute is optional. When it is absent, szSpecial for this
                     ' target is left unset.
@@ -199,16 +199,16 @@ Partial Module MainEngine
                         ' Only custom script slots 1 to 10 are flagged, and any other value is
                         ' ignored. bCustomScriptLoaded must already hold at least 11 entries
                         ' before this runs.
-                        If .intTargetValue(Count) = 1 Then bCustomScriptLoaded(1) = True
-                        If .intTargetValue(Count) = 2 Then bCustomScriptLoaded(2) = True
-                        If .intTargetValue(Count) = 3 Then bCustomScriptLoaded(3) = True
-                        If .intTargetValue(Count) = 4 Then bCustomScriptLoaded(4) = True
-                        If .intTargetValue(Count) = 5 Then bCustomScriptLoaded(5) = True
-                        If .intTargetValue(Count) = 6 Then bCustomScriptLoaded(6) = True
-                        If .intTargetValue(Count) = 7 Then bCustomScriptLoaded(7) = True
-                        If .intTargetValue(Count) = 8 Then bCustomScriptLoaded(8) = True
-                        If .intTargetValue(Count) = 9 Then bCustomScriptLoaded(9) = True
-                        If .intTargetValue(Count) = 10 Then bCustomScriptLoaded(10) = True
+                        If .szTargetValue(Count) = 1 Then bCustomScriptLoaded(1) = True
+                        If .szTargetValue(Count) = 2 Then bCustomScriptLoaded(2) = True
+                        If .szTargetValue(Count) = 3 Then bCustomScriptLoaded(3) = True
+                        If .szTargetValue(Count) = 4 Then bCustomScriptLoaded(4) = True
+                        If .szTargetValue(Count) = 5 Then bCustomScriptLoaded(5) = True
+                        If .szTargetValue(Count) = 6 Then bCustomScriptLoaded(6) = True
+                        If .szTargetValue(Count) = 7 Then bCustomScriptLoaded(7) = True
+                        If .szTargetValue(Count) = 8 Then bCustomScriptLoaded(8) = True
+                        If .szTargetValue(Count) = 9 Then bCustomScriptLoaded(9) = True
+                        If .szTargetValue(Count) = 10 Then bCustomScriptLoaded(10) = True
 
 
                     End If
@@ -236,7 +236,7 @@ Partial Module MainEngine
                     ' And binds tighter than Or here, so the sound follows the camera when the
                     ' first target value is -1 for any target type, or when it is 0 and the first
                     ' target type is the player. At least one target must exist, or index 0 fails.
-                    If Scripts(intNumScripts).intTargetValue(0) = "-1" Or Scripts(intNumScripts).intTargetValue(0) = "0" And Scripts(intNumScripts).Script_Target(0) = ENUM_Script_Target.TaPlayer Then bCamera = True
+                    If Scripts(intNumScripts).szTargetValue(0) = "-1" Or Scripts(intNumScripts).szTargetValue(0) = "0" And Scripts(intNumScripts).Script_Target(0) = ENUM_Script_Target.TaPlayer Then bCamera = True
                     Dim lMin As Single
                     lMin = CSng(ScriptNode.selectSingleNode("sambient").attributes.getNamedItem("min").text)
                     If lMin = -1 Then lMin = 500 : bCamera = True
