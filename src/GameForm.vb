@@ -13,7 +13,7 @@ Public Class GameForm
         InitializeComponent()
     End Sub
 
-#Region "Windows Form Designer generated code"
+#Region "Controls"
     Private Sub InitializeComponent()
         Me.VideoPicture = New System.Windows.Forms.PictureBox
         Me.VideoTimer = New System.Windows.Forms.Timer

@@ -166,7 +166,7 @@ Partial Module MainEngine
 	End Enum
 
 	''' <summary>
-	''' The values start at 10, so they never overlap the state values from 1 to 8.
+	''' The values start at 10 and run to 23.
 	''' </summary>
 	Public Enum ENUM_AI_Actor_Action
 		AI_Actor_Action_IDLE_Alert = 10

@@ -24,8 +24,8 @@ Namespace MTV3D65
         ''' <summary>The frame's drawing surface; a frame is begun if none is open.</summary>
         Friend Shared Function Frame() As Graphics
             If gFrame Is Nothing Then
-                Dim szClient As Size = If(ctlWindow Is Nothing, New Size(640, 480), ctlWindow.ClientSize)
-                bmpFrame = New Bitmap(System.Math.Max(1, szClient.Width), System.Math.Max(1, szClient.Height))
+                Dim sizeClient As Size = If(ctlWindow Is Nothing, New Size(640, 480), ctlWindow.ClientSize)
+                bmpFrame = New Bitmap(System.Math.Max(1, sizeClient.Width), System.Math.Max(1, sizeClient.Height))
                 gFrame = Graphics.FromImage(bmpFrame)
                 gFrame.Clear(Color.Gray)
             End If
@@ -275,8 +275,8 @@ Namespace MTV3D65
             NormalFont_DrawText(szText, x, y, iColor, iFont)
         End Sub
         Public Sub TextureFont_GetTextSize(ByVal szText As String, ByVal iFont As Integer, ByRef sngWidth As Single, ByRef sngHeight As Single)
-            Dim szfText As SizeF = gMeasure.MeasureString(szText, FontOf(iFont))
-            sngWidth = szfText.Width : sngHeight = szfText.Height
+            Dim sizeText As SizeF = gMeasure.MeasureString(szText, FontOf(iFont))
+            sngWidth = sizeText.Width : sngHeight = sizeText.Height
         End Sub
 
         Public Function TextureFont_Create(ByVal szName As String, ByVal szFamily As String, ByVal iSize As Integer, ByVal bBold As Boolean, ByVal bUnderline As Boolean, ByVal bItalic As Boolean, ByVal bFlag As Boolean) As Integer

@@ -508,10 +508,10 @@ Namespace MTV3D65
         End Function
         ''' <summary>The nearest hit on the ray from the camera through the cursor (x, y in the game window), out to the far plane.</summary>
         Public Function MousePick(ByVal x As Single, ByVal y As Single, Optional ByVal iObjectTypes As Integer = 0, Optional ByVal eTest As CONST_TV_TESTTYPE = 0) As TVCollisionResult
-            Dim szWindow As Drawing.Size = If(TVEngine.ctlWindow Is Nothing, New Drawing.Size(640, 480), TVEngine.ctlWindow.ClientSize)
+            Dim sizeWindow As Drawing.Size = If(TVEngine.ctlWindow Is Nothing, New Drawing.Size(640, 480), TVEngine.ctlWindow.ClientSize)
             Dim sngTan As Single = Tan(TVHits.sngFOV * PI / 360)           ' the field of view is vertical
-            Dim sngRight As Single = (2 * x / szWindow.Width - 1) * sngTan * szWindow.Width / szWindow.Height
-            Dim sngUp As Single = (1 - 2 * y / szWindow.Height) * sngTan
+            Dim sngRight As Single = (2 * x / sizeWindow.Width - 1) * sngTan * sizeWindow.Width / sizeWindow.Height
+            Dim sngUp As Single = (1 - 2 * y / sizeWindow.Height) * sngTan
             Dim m As TV_3DMATRIX = TVRotation.Matrix(cCamera.vRot, cCamera.vPos)
             Dim vTo As New TV_3DVECTOR(m.m41 + (sngRight * m.m11 + sngUp * m.m21 + m.m31) * TVHits.sngFar, m.m42 + (sngRight * m.m12 + sngUp * m.m22 + m.m32) * TVHits.sngFar, m.m43 + (sngRight * m.m13 + sngUp * m.m23 + m.m33) * TVHits.sngFar)
             MousePick = New TVCollisionResult
