@@ -1,7 +1,7 @@
 Imports System.Drawing
 Imports System.IO
 
-''' <summary>On foot (issue 8): look, move, weapons, use key, pause, quit, screenshot and viewer mode.</summary>
+''' <summary>On foot: look, move, weapons, use key, pause, quit, screenshot and viewer mode.</summary>
 Public Class PlayerTests
 
 #Region "Helpers"
